@@ -1,0 +1,158 @@
+Imports Dapper
+Imports System.Data.SqlClient
+
+Namespace Au.DataAccess
+''' <summary>
+''' Runs SQL Server queries and commands, opening a fresh connection for every call and disposing it
+''' when the call returns.
+''' </summary>
+Public Class SQLServer
+    Public Property ConnectionString As String = ""
+
+    Sub New(connStr As String)
+        ConnectionString = connStr
+    End Sub
+
+    ''' <summary>
+    ''' Returns an already opened connection that the caller owns and must dispose. Open failures
+    ''' propagate to the caller.
+    ''' </summary>
+    Public Function GetNewConnection() As SqlConnection
+        Try
+            Dim conn As New SqlConnection(ConnectionString)
+            conn.Open()
+            Return conn
+        Catch ex As Exception
+            Throw
+        End Try
+    End Function
+
+    Public Function Query(Of T)(sql As String, Optional param As Object = Nothing, Optional transaction As IDbTransaction = Nothing, Optional buffered As Boolean = True, Optional commandTimeout? As Integer = Nothing, Optional commandType? As CommandType = Nothing) As IEnumerable(Of T)
+        Using con As IDbConnection = GetNewConnection()
+            Return Dapper.SqlMapper.Query(Of T)(con, sql, param, transaction, buffered, commandTimeout, commandType)
+        End Using
+    End Function
+
+    Public Function Query(sql As String, Optional param As Object = Nothing, Optional transaction As IDbTransaction = Nothing, Optional buffered As Boolean = True, Optional commandTimeout? As Integer = Nothing, Optional commandType? As CommandType = Nothing) As IEnumerable(Of Object)
+        Using con As IDbConnection = GetNewConnection()
+            Return Dapper.SqlMapper.Query(con, sql, param, transaction, buffered, commandTimeout, commandType)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Zero rows or more than one row raise InvalidOperationException here, which is mapped to
+    ''' Nothing. For a value type T this means its default, such as 0 for Integer.
+    ''' </summary>
+    Public Function QuerySingle(Of T)(sql As String, Optional param As Object = Nothing, Optional transaction As IDbTransaction = Nothing) As T
+        Using con As IDbConnection = GetNewConnection()
+            Try
+                Return Dapper.SqlMapper.QuerySingle(Of T)(con, sql, param, transaction)
+            Catch ex As InvalidOperationException
+                Return Nothing
+            End Try
+
+        End Using
+    End Function
+    Public Function QuerySingle(sql As String, Optional param As Object = Nothing, Optional transaction As IDbTransaction = Nothing) As Object
+        Using con As IDbConnection = GetNewConnection()
+            Try
+                Return Dapper.SqlMapper.QuerySingle(con, sql, param, transaction)
+            Catch ex As InvalidOperationException
+                Return Nothing
+            End Try
+
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Unlike QuerySingle, more than one row still throws here. Only zero rows give the default.
+    ''' </summary>
+    Public Function QuerySingleOrDefault(Of T)(sql As String, Optional param As Object = Nothing, Optional transaction As IDbTransaction = Nothing) As T
+        Using con As IDbConnection = GetNewConnection()
+            Return Dapper.SqlMapper.QuerySingleOrDefault(Of T)(con, sql, param, transaction)
+        End Using
+    End Function
+    Public Function QuerySingleOrDefault(sql As String, Optional param As Object = Nothing, Optional transaction As IDbTransaction = Nothing) As Object
+        Using con As IDbConnection = GetNewConnection()
+            Return Dapper.SqlMapper.QuerySingleOrDefault(con, sql, param, transaction)
+        End Using
+    End Function
+    ''' <summary>
+    ''' SCOPE_IDENTITY() is appended unless the text already mentions it in any letter case, so the
+    ''' scalar read back is the identity created by this batch.
+    ''' </summary>
+    Public Function InsertUpdateSingle(sql As String, dataObject As Object, Optional transaction As IDbTransaction = Nothing) As Integer
+        Dim rowID As Integer = 0
+        If CBool(Not sql.ToLower().Contains("SCOPE_IDENTITY".ToLower())) Then sql += ";SELECT SCOPE_IDENTITY();"
+
+        Using con As IDbConnection = GetNewConnection()
+            ' SCOPE_IDENTITY() comes back as a decimal. CInt throws OverflowException for
+            ' identities above 2,147,483,647.
+            rowID = CInt(Dapper.SqlMapper.ExecuteScalar(con, sql, dataObject))
+        End Using
+
+        Return rowID
+    End Function
+    Public Function InsertUpdateSingle(Of T)(sql As String, dataObject As T, Optional transaction As IDbTransaction = Nothing) As Integer
+        If CBool(Not sql.ToLower().Contains("SCOPE_IDENTITY".ToLower())) Then sql += ";SELECT SCOPE_IDENTITY();"
+
+        Using con As IDbConnection = GetNewConnection()
+            Return CInt(Dapper.SqlMapper.ExecuteScalar(con, sql, dataObject, transaction))
+        End Using
+    End Function
+    Public Function InsertUpdateSingle(sql As String, fldValuePairs As Dictionary(Of String, Object), Optional transaction As IDbTransaction = Nothing) As Integer
+        Dim rowID As Integer = 0
+        If CBool(Not sql.ToLower().Contains("SCOPE_IDENTITY".ToLower())) Then sql += ";SELECT SCOPE_IDENTITY();"
+
+        Using con As IDbConnection = GetNewConnection()
+            rowID = CInt(Dapper.SqlMapper.ExecuteScalar(con, sql, fldValuePairs))
+        End Using
+
+        Return rowID
+    End Function
+
+    Public Sub Execute(sql As String, Optional transaction As IDbTransaction = Nothing)
+        Using con As IDbConnection = GetNewConnection()
+            Dapper.SqlMapper.Execute(con, sql, Nothing, transaction)
+        End Using
+    End Sub
+    Public Sub Execute(sql As String, params As Object, Optional transaction As IDbTransaction = Nothing)
+        Using con As IDbConnection = GetNewConnection()
+            Dapper.SqlMapper.Execute(con, sql, params, transaction)
+        End Using
+    End Sub
+    Public Sub Execute(sql As String, fldValuePairs As Dictionary(Of String, Object), Optional transaction As IDbTransaction = Nothing)
+        Using con As IDbConnection = GetNewConnection()
+            Dapper.SqlMapper.Execute(con, sql, fldValuePairs, transaction)
+        End Using
+
+    End Sub
+
+    ''' <summary>
+    ''' Returns the first column of the first row, not a row count. An empty result gives 0, because
+    ''' CInt(Nothing) is 0 in Visual Basic.
+    ''' </summary>
+    Public Function ExecuteScalar(sql As String) As Integer
+        Dim rowsAffected As Integer = 0
+
+        Using conn As SqlConnection = GetNewConnection()
+            Try
+                ' The timeout is 300 seconds, against the SqlClient default of 30.
+                Dim command As New SqlCommand() With {
+                    .Connection = conn,
+                    .CommandText = sql,
+                    .CommandTimeout = 300
+                }
+                Using cmmd As SqlCommand = command
+                    rowsAffected = CInt(cmmd.ExecuteScalar())
+                End Using
+
+            Catch ex As Exception
+                Throw
+            End Try
+        End Using
+
+        Return rowsAffected
+    End Function
+End Class
+End Namespace
