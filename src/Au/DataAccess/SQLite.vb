@@ -40,8 +40,8 @@ Namespace Au.DataAccess
         End Sub
 
         Sub New(ByVal fileName As String)
-            ' Forward slashes become backslashes, so "data/app.db" is opened as "data\app.db".
-            fileName = fileName.Replace("/", "\")
+            ' Either slash becomes the platform's separator, so "data/app.db" is opened as "data\app.db" on Windows.
+            fileName = fileName.Replace("/", "\").Replace("\"c, IO.Path.DirectorySeparatorChar)
             _fileName = fileName
             Me._connStringSQLite = $"Data Source={fileName}"
             _inMemoryDB = False
@@ -66,7 +66,7 @@ Namespace Au.DataAccess
         End Sub
         Private Sub loadExtensions(conn As SQLiteConnection)
             conn.EnableExtensions(True)
-            Dim path = IO.Path.Combine(My.Application.Info.DirectoryPath, "x64\SQLite.Interop.dll")
+            Dim path = IO.Path.Combine(My.Application.Info.DirectoryPath, "x64", "SQLite.Interop.dll")
             ' EnableExtensions needs an open connection. The JSON entry point is loaded from the
             ' x64 folder under the application directory.
             conn.LoadExtension(path, "sqlite3_json_init")
