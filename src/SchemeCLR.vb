@@ -441,7 +441,7 @@ Public Class SchemeCLR
                             Catch ex As Exception
 
                                 If debuggerAttached() Then
-                                    MsgBox($"{moduleTypeName} must Implement IPageModal Interface", MsgBoxStyle.Exclamation)
+                                    Interaction.MsgBox($"{moduleTypeName} must Implement IPageModal Interface", MsgBoxStyle.Exclamation)
                                 End If
 
                             End Try
@@ -464,7 +464,7 @@ Public Class SchemeCLR
                     Else
 
                         If debuggerAttached() Then
-                            MsgBox($"Warning, duplicate IPageModal tags detected.", MsgBoxStyle.Exclamation)
+                            Interaction.MsgBox($"Warning, duplicate IPageModal tags detected.", MsgBoxStyle.Exclamation)
 
                             'deal with duplicate POSSiBLE custom element collision.
                         End If
@@ -546,7 +546,7 @@ Public Class SchemeCLR
 
 
         If ret.Length = 0 Then
-            MsgBox($"Page {url} was not found.  Please make sure the URL is correct.", MsgBoxStyle.Exclamation, "Page Not Found")
+            Interaction.MsgBox($"Page {url} was not found.  Please make sure the URL is correct.", MsgBoxStyle.Exclamation, "Page Not Found")
         End If
 
         ret = DoPreCompose(ret)

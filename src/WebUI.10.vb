@@ -68,7 +68,7 @@ Partial Public Class WebUI
     Public Async Function getScrollPosition(selector As String) As Task(Of Integer)
         Dim script As String = $"$('{selector}').scrollTop()"
         Dim response As Object = Await evaluateJavaScript(script)
-        Return response.Result
+        Return response
     End Function
 
     ''' <summary>

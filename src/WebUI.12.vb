@@ -27,7 +27,7 @@ Partial Public Class WebUI
             Exit Sub
         End If
         ' Only the DevTools target listing served on the debugging port is handled here. Any
-        ' failure to read or parse it skips straight to the jsComm_di call.
+        ' failure to read or parse it skips straight to the hideWebUI call.
         If _browserHeadlessDebug.Address.Contains($":{_debuggingPort}") Then
             Try
                 Dim source As String = Await _browserHeadlessDebug.GetBrowser.MainFrame.GetSourceAsync()
@@ -63,7 +63,7 @@ Partial Public Class WebUI
 
 
         ' This runs after every finished load, whether or not a debugger was opened.
-        runOnUIThread(AddressOf jsComm_di)
+        runOnUIThread(AddressOf hideWebUI)
     End Sub
 #End Region
 
@@ -76,7 +76,7 @@ Partial Public Class WebUI
             ' The array is reset first so repeated calls do not append duplicates.
             Await evaluateJavaScript("window._modalsToBind = []")
 
-            For Each val In _dicPageModals
+            For Each val As KeyValuePair(Of String, PageModalData) In _dicPageModals
                 ' Each modal pushes two entries, its bound object name and then its type name, so
                 ' the script reads the array in pairs.
                 Await evaluateJavaScript($"window._modalsToBind.push('{getModalBoundObjectName(val.Value.IPageModal)}')")

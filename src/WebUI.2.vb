@@ -27,43 +27,40 @@ Partial Public Class WebUI
 
 #Region "Fields"
 
-    Private _fullPageMode As Boolean
-    Private _cutsceneCompleteURL As String = ""
-    Private _cutsceneSound As String = ""
     Private _cutsceneAudioChannel As Integer = 0
     Private _cutsceneStopAudioOnClose As Boolean = True
-    Private _modalMode As Boolean
-    Private _pageState As New Dictionary(Of String, Object)
+    Friend _modalMode As Boolean
+    Friend _pageState As New Dictionary(Of String, Object)
     Private pageState As String
-    Private _factory As IPageHandlerFactory
-    Private hasMasterPage As Boolean
-    Private masterPageHandler As BasePageHandler
-    Private masterPageHandlerSearchCompleted As Boolean
+    Friend _factory As ElectricSchemeHandlerFactory
+    Friend hasMasterPage As Boolean
+    Friend masterPageHandler As BasePageHandler
+    Friend masterPageHandlerSearchCompleted As Boolean
 
-    Private _dicIncludeHandlers As New ConcurrentDictionary(Of String, IPageIncludeHandler)
+    Friend _dicIncludeHandlers As New ConcurrentDictionary(Of String, IPageIncludeHandler)
 
-    Private useDefaultMasterPage As Boolean = True
+    Friend useDefaultMasterPage As Boolean = True
 
-    Private _userRequestedCancelProcess As Boolean
-    Private _forceReloadOnNav As Boolean
-    Private _executeCodeOnLoadEnd As String = ""
-    Private _url As String = ""
+    Friend _userRequestedCancelProcess As Boolean
+    Friend _forceReloadOnNav As Boolean
+    Friend _executeCodeOnLoadEnd As String = ""
+    Friend _url As String = ""
 
 
     Private _queryUnloadCancel As Boolean
     Private redirectPageAfterActivate As String = ""
 
-    Private _fontSize As Double = 1
+    Friend _fontSize As Double = 1
 
     Private _browserInitialized As Boolean = False
     Private _browserVisible As Boolean = False
 
     Private _history As New Stack(Of HistoryElement)
     Private _browserHwnd As IntPtr = 0
-    Private BrowserWebView As ChromiumWebBrowser
+    Friend BrowserWebView As ChromiumWebBrowser
 
     Private _appDir As String = ""
-    Private _restoreThisHandler As Type
+    Friend _restoreThisHandler As BasePageHandler
     Private _browserCompatMode As Boolean
 
     Private _repository As IRepo
@@ -93,31 +90,31 @@ Partial Public Class WebUI
     Private _restoreWindowButtonSelector As String = ""
 
     Private arrivedViaBackButton As Boolean = False
-    Private _restorePageState As Boolean = False
+    Friend _restorePageState As Boolean = False
 
-    Private _arrivedViaBackButton As Boolean = False
+    Friend _arrivedViaBackButton As Boolean = False
     Private _arrivedViaF5Refresh As Boolean = False
     Private _addToHistory As Boolean = True
     Private _disableUIOnLoad As Boolean = True
 
-    Private _setScrollPosOnLoadEnd As Integer = 0
+    Friend _setScrollPosOnLoadEnd As Integer = 0
     Private _showDevToolsOnStartUp As Boolean = False
-    Private _uiDisabled As Boolean = False
+    Friend _uiDisabled As Boolean = False
     Private _customSemantic As Boolean = False
 
 
     Private _formanticPath As String = ""
 
 
-    Dim AppData_root_dir As String = ""
+    Friend AppData_root_dir As String = ""
     Dim AppData_static_data_dir As String = ""
     Dim AppData_database_dir As String = ""
-    Dim AppData_temp_dir As String = ""
+    Friend AppData_temp_dir As String = ""
     Dim AppData_saves_dir As String = ""
     Dim AppData_extensions_dir As String = ""
 
-    Private _defaultFomanticVersion As FomanticUIVersions = MiscUtils.FomanticUIVersions.fui_v286_Default_Theme
-    Private _fomanticUIVersion As FomanticUIVersions = MiscUtils.FomanticUIVersions.fui_v286_Default_Theme
+    Private _defaultFomanticVersion As FomanticUIVersions = FomanticUIVersions.fui_v286_Default_Theme
+    Friend _fomanticUIVersion As FomanticUIVersions = FomanticUIVersions.fui_v286_Default_Theme
 
     Private _GPUAcceleration As Boolean = True
     Private _allowRestore As Boolean = True
@@ -126,19 +123,15 @@ Partial Public Class WebUI
     Private _allowBackSpaceKey As Boolean = False
     Private localPathReplace As String = ""
     Private localFirstLoad As Boolean = True
-    Private _allowHamburgerMenu As Boolean = False
+    Friend _allowHamburgerMenu As Boolean = False
     Private _gfx As New GFXInfo
     Private _pendingJSCode As New List(Of String)
     Private _resolutionTarget As CommonResolutions = MiscUtils.CommonResolutions.commonRez_1920_1080_16x9_1080p
-    Private _autoScaleUI As Boolean = True
-    Private _auto_scale_to_largest_possible_size As Boolean = True
-    Private _min_width_when_not_auto_scaled As Integer = 1280
-    Private _min_height_when_not_auto_scaled As Integer = 720
     Private _loadingBrandNewPage As Boolean = True
     Private _formSizeMultiplier As Double = 1.0
     Private _supressAUStartUpLogo As Boolean = False
 
-    Private VB As New VB
+    Friend VB As New VB
     Private _pendingConsoleMessages As New List(Of PendingConsoleMessage)
     Private _userDisableBackspace As Boolean = False
     Private _dicExtScripts As New Dictionary(Of String, String)
@@ -146,7 +139,7 @@ Partial Public Class WebUI
     Private _dicBatch As New Dictionary(Of String, System.Text.StringBuilder)
     Private _inBatch As Boolean = False
  
-    Private _failsafeHideCheck As Boolean = False
+    Friend _failsafeHideCheck As Boolean = False
 
     Private _prevRAFTicks As Int32 = 0
     Private myPageState As Object = New Object
@@ -315,7 +308,7 @@ Partial Public Class WebUI
             End If
 
             _fomanticUIVersion = fomanticUIVersion
-            _customSemantic = (_fomanticUIVersion = MiscUtils.FomanticUIVersions.fui_Custom_theme)
+            _customSemantic = (_fomanticUIVersion = FomanticUIVersions.fui_Custom_theme)
             ' Only theme values below 8 that are not the custom theme unpack a bundled archive
             ' into AppData\semantic. The custom theme and higher values skip extraction.
             If _customSemantic = False AndAlso _fomanticUIVersion < 8 Then
@@ -361,8 +354,8 @@ Partial Public Class WebUI
             _GPUAcceleration = GPUAcceleration
 
 
-            _targetFixedResolutionWidth = getWidthHtForCommonRez(_resolutionTarget).width
-            _targetFixedResolutionHeight = getWidthHtForCommonRez(_resolutionTarget).height
+            _targetFixedResolutionWidth = getWidthHtForCommonRez(_resolutionTarget).w
+            _targetFixedResolutionHeight = getWidthHtForCommonRez(_resolutionTarget).h
 
             ' An empty name falls back to the assembly name. A Nothing name throws on .Length and
             ' ends up in the catch below.

@@ -317,7 +317,7 @@ Partial Public Class WebUI
                                         End If
                                     Else
                                         execDefer(Sub()
-                                                      ds()
+                                                      initializeUIRemoveSplash()
                                                   End Sub, 1, Nothing)
                                     End If
 
@@ -363,7 +363,7 @@ Partial Public Class WebUI
 
                     If page_attribute_show_dev_tools_in_debug Then
                         execDefer(Sub()
-                                      du()
+                                      ShowDevTools()
                                   End Sub, 70, Nothing)
                     End If
                 End If
@@ -375,7 +375,7 @@ Partial Public Class WebUI
 
     Private Sub fireOnShow()
         execDefer(Sub()
-                      dy()
+                      showWebUI()
                   End Sub, 1, Nothing)
     End Sub
 
@@ -617,9 +617,10 @@ Partial Public Class WebUI
             'Force the min height/width
             Dim minWidth = _min_width_when_not_auto_scaled * _gfx.dpiScaleMultiplier
             Dim minHeight = _min_height_when_not_auto_scaled * _gfx.dpiScaleMultiplier
-            runOnUIThreadSync(Sub()
+            runOnUIThreadSync(Function()
                                   _appForm.MinimumSize = New Size(minWidth, minHeight)
-                              End Sub)
+                                  Return Nothing
+                              End Function)
 
 
         End If
@@ -786,10 +787,11 @@ Partial Public Class WebUI
 
         ' MessageBox.Show is modal. The chosen button is discarded, and focus returns to the
         ' browser afterwards.
-        runOnUIThreadSync(Sub()
+        runOnUIThreadSync(Function()
                               System.Windows.Forms.MessageBox.Show(msg, caption, buttons, icon)
                               Me.SetFocus()
-                          End Sub)
+                              Return Nothing
+                          End Function)
 
     End Sub
 

@@ -274,7 +274,6 @@ Partial Public Class WebUI
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "app", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "disk", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "fs", .SchemeHandlerFactory = _factory, .IsStandard = False}) 'Need for filesystem://
-        usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "asu", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "applicationdata", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "http", .DomainName = "ajax", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "ajax", .SchemeHandlerFactory = _factory})

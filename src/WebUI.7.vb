@@ -669,7 +669,7 @@ Partial Public Class WebUI
   ''' Returns the first perfect-fit maximized entry, or (Nothing, -1) when there is none or the list
   ''' is unset.
   ''' </summary>
-  Private Function getPerfectFitMaximized() As (rez As AuResolution, rezIdx As Integer)
+  Private Function getPerfectFitMaximized() As (r As AuResolution, index As Integer)
     Dim rezGuess As AuResolution = Nothing
     Dim rezIdxGuess As Integer = 0
 
@@ -686,7 +686,7 @@ Partial Public Class WebUI
     End If
     Return (Nothing, -1)
   End Function
-  Private Function getResolutionTargetExactFit() As (rez As AuResolution, rezIdx As Integer)
+  Private Function getResolutionTargetExactFit() As (r As AuResolution, index As Integer)
     Dim rezGuess As AuResolution = Nothing
     Dim rezIdxGuess As Integer = 0
     'find the exact pixel match
@@ -699,7 +699,7 @@ Partial Public Class WebUI
     Next
     Return Nothing
   End Function
-  Private Function getBestFitWindowed() As (rez As AuResolution, rezIdx As Integer)
+  Private Function getBestFitWindowed() As (r As AuResolution, index As Integer)
     Dim rezIdxGuess As Integer = 0
     Dim rezGuess As AuResolution = Nothing
     'what about a user that maximized the form. if we go back and force windowed mode,
@@ -725,7 +725,7 @@ Partial Public Class WebUI
     Return (Nothing, -1)
   End Function
 
-  Private Function getBestLetterBox() As (rez As AuResolution, rezIdx As Integer)
+  Private Function getBestLetterBox() As (r As AuResolution, index As Integer)
     Dim rezGuess As AuResolution = Nothing
     Dim rezIdxGuess As Integer = 0
     For Each rez In _compatibleResolutions
@@ -895,6 +895,12 @@ Partial Public Class WebUI
     execDefer(Sub(args) scaleUI(New With {.currentRezIdx = _currentRezIdx, .desiredRezIdx = iBest}), 70, Nothing)
     'the only real job of this function is to dispatch to SetUIResolution
     'if the idx is invalid for some reason, just skip and use the idx listed in the user's settings
+  End Sub
+
+  ''' <summary>Applies args.desiredRezIdx, an entry of the resolution list.</summary>
+  Private Sub scaleUI(args As Object)
+    _currentRezIdx = args.desiredRezIdx
+    updateUIWithCurrentResolution(True, False)
   End Sub
 
   Public Sub SetUIResolution(idx As Integer)

@@ -25,7 +25,6 @@ Partial Public Class WebUI
 
 #Region "Variables"
 
-    Private Property _browserHeadlessDebug As CefSharp.WinForms.ChromiumWebBrowser
 #End Region
 
 
@@ -361,6 +360,11 @@ Partial Public Class WebUI
 
 #Region "PageLoadComplete"
 
+
+    ''' <summary>The splash has had its time: it goes, and the page shows.</summary>
+    Private Sub navigateAfterSplash(args As Object)
+        PageLoaded()
+    End Sub
 
     Private Sub PageLoaded()
         ' The splash and wait browsers are changed only on the UI thread. The show logic below

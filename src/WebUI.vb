@@ -12,23 +12,23 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
     ''' Modals are keyed by string. A second modal added under the same key cannot sit beside the
     ''' first.
     ''' </summary>
-    Friend _dicPageModals As ConcurrentDictionary(Of String, PageModalData)
+    Friend _dicPageModals As New ConcurrentDictionary(Of String, PageModalData)
     Friend _pageModalIsVisible As Boolean
     Friend _findForm As frmFind
 
-    Public Audio As MiscUtils.Audio
-    Private _audioInternal As MiscUtils.Audio
-    Public Compression As MiscUtils.Compression
-    Public DOMAnimation As MiscUtils.DOMAnimation
+    Public Audio As New MiscUtils.Audio
+    Private _audioInternal As New MiscUtils.Audio(True)
+    Public Compression As New MiscUtils.Compression
+    Public DOMAnimation As New MiscUtils.DOMAnimation
     Public InMemoryTempDB As Au.DataAccess.SQLite
     Public MemDB As Au.DataAccess.SQLite
-    Public JSON As MiscUtils.JSONUtils
-    Public OS As MiscUtils.OSUtils
-    Public Random As MiscUtils.RandomGen
-    Public Speech As MiscUtils.Speech
+    Public JSON As New MiscUtils.JSONUtils
+    Public OS As New MiscUtils.OSUtils
+    Public Random As New MiscUtils.RandomGen
+    Public Speech As New MiscUtils.Speech
     Public Registry As MiscUtils.RegistryUtils
-    Public Resources As MiscUtils.ResourceUtils
-    Public Internet As MiscUtils.Internet
+    Public Resources As New MiscUtils.ResourceUtils
+    Public Internet As New MiscUtils.Internet
 
 
     Private _scraperTop As Integer
@@ -107,7 +107,7 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
     Private ReadOnly _handledHostResize As Boolean
 
 
-    Friend AjaxUtils As MiscUtils.AjaxUtils
+    Friend AjaxUtils As New MiscUtils.AjaxUtils
 
     Public g_AppDataDir As String
 
@@ -138,16 +138,14 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
         _letterBoxInWindowedModeHighestRez As Boolean
 
     Dim _splash_zoomDelta As Decimal
-    Dim _saveRezForRestore,
-        _saveRezForRestore_x,
-        _saveRezForRestore_y As Integer
+    Dim _saveRezForRestore As Integer
 
 
     Friend declarativeSettings As DeclarativeSettings
 
     Friend loadedPageAtLeastOnce As Boolean
 
-    Private ReadOnly _dicUnbindJSObjects As ConcurrentDictionary(Of String, Boolean)
+    Private ReadOnly _dicUnbindJSObjects As New ConcurrentDictionary(Of String, Boolean)
     Public UIScale As Double
 
     Friend _customWindowChrome As Boolean
@@ -180,10 +178,26 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
     Friend _cutsceneMode,
            _fullPageMode As Boolean
 
-    Friend _cutsceneCompleteURL,
-           _cutsceneSound As String
+    Friend _cutsceneCompleteURL As String = "",
+           _cutsceneSound As String = ""
 
     Dim _debuggerProcess As Process
+
+    Public Delegate Sub ChannelMessageReceivedEventHandler(message As String)
+    Public Delegate Sub OnLoadEndEventHandler()
+    Public Delegate Sub LoadingStateChangedEventHandler(complete As Boolean)
+    Public Delegate Sub MouseMoveEventHandler(x As Integer, y As Integer)
+    Public Delegate Sub UserCanceledProcessEventHandler()
+    Public Delegate Sub BrowserInitializedEventHandler()
+    Public Delegate Sub JavascriptContextCreatedEventHandler()
+    ''' <summary>Code for runOnUIThread.</summary>
+    Public Delegate Sub invokeUIThread()
+    ''' <summary>Code for runOnUIThreadSync; its result reaches the caller from another thread.</summary>
+    Public Delegate Function invokeUIThreadSync() As Object
+    ''' <summary>Code for execDefer, which hands it execDefer's args.</summary>
+    Public Delegate Sub deferExecDelegate(args As Object)
+    ''' <summary>Called when an element that registerClickHandler's selector matches is clicked.</summary>
+    Public Delegate Sub clickHandler(id As String, webui As WebUI, elementId As String, attribs As Dictionary(Of String, Object))
 
     Public Event ChannelMessageReceived As ChannelMessageReceivedEventHandler
 
@@ -200,9 +214,6 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
     Public UIDisabled, NAVDisabled As Boolean
 
     Dim _lastPageWasExternal As Boolean
-
-    Dim _browserInitialized,
-        _browserVisible As Boolean
 
     Private WithEvents _da As Au.DataAccess.SQLite
 
@@ -238,20 +249,14 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
 
     Private ReadOnly _lastLButtonUp As Integer
 
-    Private ReadOnly _btnBackSelector,
-        _btnBackSelectorUser,
-        _minimizeButtonSelector,
-        _closeButtonSelector,
-        _fullScreenButtonSelector,
-        _restoreWindowButtonSelector As String
 
     Dim _addToHistory_State As Object
 
 
-    Friend _autoScaleUI,
-           _auto_scale_to_largest_possible_size As Boolean
-    Friend _min_width_when_not_auto_scaled,
-           _min_height_when_not_auto_scaled As Integer
+    Friend _autoScaleUI As Boolean = True,
+           _auto_scale_to_largest_possible_size As Boolean = True
+    Friend _min_width_when_not_auto_scaled As Integer = 1280,
+           _min_height_when_not_auto_scaled As Integer = 720
 
     Const WS_EX_TRANSPARENT As Integer = &H20
 
@@ -261,9 +266,6 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
 
     Dim disposedValue As Boolean
 
-
-    Dim _showDebugScraprPage,
-        _scraperInjectJQuery As Boolean
 
     Public Sub internalInit(host As Form)
         ' The host form is published globally before anything else here runs.
@@ -281,7 +283,7 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
         ' The embedded meta.db is copied out only when no file exists yet. An existing file,
         ' including an older or edited one, is kept as it is.
         If Not My.Computer.FileSystem.FileExists(metaDBPath) Then
-            Utils.extractBinaryResource(Utils.ResourceAssembly.JalsaRix, "meta.db", metaDBPath, True)
+            Utils.extractBinaryResource(Utils.ResourceAssembly.ra_Executing, "meta.db", metaDBPath, True)
         End If
 
         ' The metadata database opens only after the file has been made sure to exist on disk.

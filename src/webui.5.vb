@@ -102,11 +102,17 @@ Partial Public Class WebUI
                                          End Sub)
     End Sub
 
+    ''' <summary>Once the window is no longer minimized: the maximized flag and the title-bar icons follow its state.</summary>
+    Private Sub validateLastFormState()
+        _prevMax = (_appForm.WindowState = FormWindowState.Maximized)
+        updateTitleBarIcons()
+    End Sub
+
     Friend Sub increaseRezToMaximize()
         Dim indx As Integer
         If Not _autoScaleUI Then
             runOnUIThread(Sub()
-                              handleMaximize()
+                              maximizeFormAndUpdateUI()
                           End Sub)
             Exit Sub
         End If

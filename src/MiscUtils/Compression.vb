@@ -194,7 +194,7 @@ Public Class Compression
 
         Try
             ' extract the zip file to our target path
-            Utils.extractBinaryResource(JalsaRix.Utils.ResourceAssembly.embeddedResourceAssemblyJalsaRix, zipName, zip, True)
+            Utils.extractBinaryResource(JalsaRix.Utils.ResourceAssembly.ra_Entry, zipName, zip, True)
             Dim compressor As New Compression
             compressor.extractZipFile(zip, targetPath, Sub(pct As Integer)
                                                            ' Runs on every progress step so pending UI messages

@@ -38,6 +38,8 @@ Namespace MiscUtils
         End Class
 
         Private ReadOnly _dicOnCompleteCallbacks As New Dictionary(Of String, OnTweenCompleteParams)
+        ''' <summary>Set when the window changes state, so positions are read again.</summary>
+        Friend _secondPassPositionAdjust As Boolean
         Private ReadOnly _lstEasingStrings As New List(Of String)
 
         ''' <summary>
@@ -87,9 +89,9 @@ Namespace MiscUtils
             Dim res As New ElementPos
             ' A Nothing result yields Nothing rather than a position. CInt rounds fractional
             ' pixels half to even, so 12.5 becomes 12.
-            If rtn.Result IsNot Nothing Then
-                res.x = CInt(rtn.Result.left)
-                res.y = CInt(rtn.Result.top)
+            If rtn IsNot Nothing Then
+                res.x = CInt(rtn.left)
+                res.y = CInt(rtn.top)
                 pos = res
             Else
                 pos = Nothing
@@ -351,11 +353,11 @@ Namespace MiscUtils
                     Dim listing As FluentFTP.FtpListItem() = _FTPClient.GetListing(path)
                     For Each item In listing
                         ' Listing entries that are neither folders nor files are dropped.
-                        If item.Type = FluentFTP.FtpFileSystemObjectType.Directory OrElse item.Type = FluentFTP.FtpFileSystemObjectType.File Then
+                        If item.Type = FluentFTP.FtpObjectType.Directory OrElse item.Type = FluentFTP.FtpObjectType.File Then
                             Dim i As New FTPFileDetails()
-                            If item.Type = FluentFTP.FtpFileSystemObjectType.Directory Then
+                            If item.Type = FluentFTP.FtpObjectType.Directory Then
                                 i.type = FTPFileTypes.type_Folder
-                            ElseIf item.Type = FluentFTP.FtpFileSystemObjectType.File Then
+                            ElseIf item.Type = FluentFTP.FtpObjectType.File Then
                                 i.type = FTPFileTypes.type_File
                             End If
                             i.name = item.Name
