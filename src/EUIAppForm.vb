@@ -62,8 +62,8 @@ Public Class EUIAppForm
     End Property
     Private Sub CheckAeroEnabled()
         ' Desktop composition exists only from Windows major version 6 on, so dwmapi is not called
-        ' on earlier systems.
-        If Environment.OSVersion.Version.Major >= 6 Then
+        ' on earlier systems or off Windows.
+        If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 6 Then
             Dim enabled As Integer = 0
             Call NativeMethods.DwmIsCompositionEnabled(enabled)
             ' The native BOOL is written as 0 or 1, so only 1 counts as enabled.
@@ -151,6 +151,8 @@ Public Class EUIAppForm
     End Sub
 
     Public Sub Run()
+        ' A duplicate start was told so in the constructor and has nothing to show.
+        If components Is Nothing Then Return
         Try
             ' ShowDialog blocks until the form closes, so the Try also covers errors raised while
             ' the form is shown.

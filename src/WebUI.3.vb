@@ -786,10 +786,10 @@ Partial Public Class WebUI
         End If
 
         ' MessageBox.Show is modal. The chosen button is discarded, and focus returns to the
-        ' browser afterwards.
+        ' browser afterwards, once there is one.
         runOnUIThreadSync(Function()
                               System.Windows.Forms.MessageBox.Show(msg, caption, buttons, icon)
-                              Me.SetFocus()
+                              If _browser IsNot Nothing Then Me.SetFocus()
                               Return Nothing
                           End Function)
 

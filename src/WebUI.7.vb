@@ -149,6 +149,8 @@ Partial Public Class WebUI
     Try
       If Not My.Computer.FileSystem.FileExists(filename) Then
         ' An existing sentinel from a run that did not close cleanly is kept, not overwritten.
+        ' On the first run the AppData root does not exist yet.
+        My.Computer.FileSystem.CreateDirectory(AppData_root_dir)
         My.Computer.FileSystem.WriteAllText(filename, Now, False)
       End If
     Catch ex As Exception
@@ -748,7 +750,7 @@ Partial Public Class WebUI
 
     Dim found As Boolean = False
 
-    Dim rez As AuResolution = _metabase.QuerySingle(Of AuResolution)("select * from rez_all where w = @w and h = @h", Au.DataAccess.SQLite.ToParams(
+    Dim rez As AuResolution = _metabase.QuerySingleOrDefault(Of AuResolution)("select * from rez_all where w = @w and h = @h", Au.DataAccess.SQLite.ToParams(
           "w", _targetFixedResolutionWidth, "h", _targetFixedResolutionHeight))
 
     If rez IsNot Nothing Then

@@ -93,7 +93,9 @@ Partial Public Class WebUI
                                                  g_WebUI.DOMAnimation._secondPassPositionAdjust = True
                                              End If
 
-                                             While state = FormWindowState.Minimized OrElse g_WebUI._deferPending <> 0
+                                             ' A minimized window is checked again when it is restored.
+                                             If state = FormWindowState.Minimized Then Exit Sub
+                                             While g_WebUI._deferPending <> 0
                                                  Threading.Thread.Sleep(50)
                                                  Threading.Thread.Yield()
                                              End While
@@ -244,8 +246,29 @@ Partial Public Class WebUI
 
             Dim resizeResult As Boolean = runOnUIThreadSync(Function()
                                                                 'SHOULD ONLY BE ONE ACTION ON THE UI THREAD
-
-                                                                Return Nothing
+                                                                ' Without auto-scale the browser fills the form; with it the
+                                                                ' form takes the entry's size (or is maximized) and the browser
+                                                                ' the entry's size, letterboxed when the entry says so.
+                                                                Dim rez As AuResolution = _compatibleResolutions(_currentRezIdx)
+                                                                If Not _autoScaleUI Then
+                                                                    _browser.Dock = DockStyle.Fill
+                                                                    Return True
+                                                                End If
+                                                                If rez.maximized Then
+                                                                    _appForm.WindowState = FormWindowState.Maximized
+                                                                Else
+                                                                    _appForm.WindowState = FormWindowState.Normal
+                                                                    _appForm.Size = New Size(rez.w, rez.h)
+                                                                    If centerTheForm Then CenterForm(_appForm)
+                                                                End If
+                                                                updateBrowserDimensions(rez.w, rez.h)
+                                                                If rez.maximized AndAlso rez.centerBrowser Then
+                                                                    CenterBrowser(rez)
+                                                                Else
+                                                                    _browser.Location = Point.Empty
+                                                                    If _showWaitPage Then _browserWait.Bounds = _browser.Bounds
+                                                                End If
+                                                                Return True
                                                             End Function)
 
             If _autoScaleUI Then

@@ -46,6 +46,8 @@ Namespace Au.DataAccess
             Me._connStringSQLite = $"Data Source={fileName}"
             _inMemoryDB = False
             Me._connStringSQLite = $"{Me._connStringSQLite}"
+            ' Opening a file that isn't there creates it.
+            CreatedNewDatabaseFile = Not IO.File.Exists(fileName)
             _friendConnection = getNewConnection(Me._connStringSQLite)
         End Sub
         Sub New(fileName As String, additionalParams As String, Optional readOnlyMode As Boolean = False)
