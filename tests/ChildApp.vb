@@ -1,0 +1,25 @@
+Imports System.Diagnostics
+
+''' <summary>
+''' Apps with settings of their own, each in a child process of the test program (the engine is one
+''' per process): a test starts one with ChildApp.Start(mode) and reads what it printed.
+''' </summary>
+Public NotInheritable Class ChildApp
+    ''' <summary>In the child: the app for the mode.</summary>
+    Public Shared Sub Run(mode As String, args As String())
+        Dim settings As New EUIAppSettings With {.appName = "JalsaRix Child " & mode, .startPage = "start.html", .supressAUStartUpLogo = True}
+        Select Case mode
+            Case Else
+                Throw New ArgumentException($"no child app {mode}")
+        End Select
+        Dim form As New EUIAppForm(settings)
+        form.Run()
+    End Sub
+
+    ''' <summary>In the test: starts the child app and returns its process (stdout redirected).</summary>
+    Public Shared Function Start(mode As String, ParamArray args As String()) As Process
+        Dim info As New ProcessStartInfo("mono", $"""{GetType(ChildApp).Assembly.Location}"" --app {mode} {String.Join(" ", args)}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        Return Process.Start(info)
+    End Function
+End Class
