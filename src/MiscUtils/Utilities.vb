@@ -437,7 +437,7 @@ Namespace MiscUtils
             _lastError = ""
             If _connected Then
                 Try
-                    _FTPClient.DeleteDirectory(dir, CType(-1, FluentFTP.FtpListOption))
+                    _FTPClient.DeleteDirectory(dir, FluentFTP.FtpListOption.Recursive Or FluentFTP.FtpListOption.AllFiles)
                     Return True
                 Catch ex As Exception
                     _lastError = ex.Message
