@@ -136,11 +136,27 @@ Public Class Audio
         ' handler checks dicLoopChannels. A flag still present would make the handler rewind and
         ' play the sound again instead of freeing the channel.
         If dicFileNames.ContainsKey(channel) Then
-            Dim file As String = dicFileNames(channel)
             If dicLoopChannels.ContainsKey(channel) Then
                 dicLoopChannels.Remove(channel)
             End If
-            [stop](file)
+            Select Case channel
+                Case 1 : waveOut_1.Stop()
+                Case 2 : waveOut_2.Stop()
+                Case 3 : waveOut_3.Stop()
+                Case 4 : waveOut_4.Stop()
+                Case 5 : waveOut_5.Stop()
+                Case 6 : waveOut_6.Stop()
+                Case 7 : waveOut_7.Stop()
+                Case 8 : waveOut_8.Stop()
+                Case 9 : waveOut_9.Stop()
+                Case 10 : waveOut_10.Stop()
+                Case 11 : waveOut_11.Stop()
+                Case 12 : waveOut_12.Stop()
+                Case 13 : waveOut_13.Stop()
+                Case 14 : waveOut_14.Stop()
+                Case 15 : waveOut_15.Stop()
+                Case 16 : waveOut_16.Stop()
+            End Select
         End If
     End Sub
     ''' <summary>
@@ -163,28 +179,7 @@ Public Class Audio
             ' the search. The comparison ignores case, as Windows file names do.
             For Each kvp As KeyValuePair(Of Integer, String) In dicFileNames
                 If kvp.Value.ToLower() = file.ToLower() Then
-                    Dim channel As Integer = kvp.Key
-                    If dicLoopChannels.ContainsKey(channel) Then dicLoopChannels.Remove(channel)
-
-
-                    Select Case channel
-                        Case 1 : waveOut_1.Stop()
-                        Case 2 : waveOut_2.Stop()
-                        Case 3 : waveOut_3.Stop()
-                        Case 4 : waveOut_4.Stop()
-                        Case 5 : waveOut_5.Stop()
-                        Case 6 : waveOut_6.Stop()
-                        Case 7 : waveOut_7.Stop()
-                        Case 8 : waveOut_8.Stop()
-                        Case 9 : waveOut_9.Stop()
-                        Case 10 : waveOut_10.Stop()
-                        Case 11 : waveOut_11.Stop()
-                        Case 12 : waveOut_12.Stop()
-                        Case 13 : waveOut_13.Stop()
-                        Case 14 : waveOut_14.Stop()
-                        Case 15 : waveOut_15.Stop()
-                        Case 16 : waveOut_16.Stop()
-                    End Select
+                    [stop](kvp.Key)
                     Exit For
                 End If
             Next
@@ -198,9 +193,10 @@ Public Class Audio
         ' An empty channel table means nothing can be playing, so the name is not resolved at all.
         If dicFileNames Is Nothing OrElse dicFileNames.Count = 0 Then Return False
 
-        ' Only the base folder is added; no extension is tried here. A sound that play started by
-        ' appending .wav or .mp3 matches only if the name is passed with that extension.
-        If _baseDir.Length > 0 Then file = Path.Combine(_baseDir, file)
+        ' As in stop(file), the base folder is added only when that file exists, so resource names
+        ' match too; no extension is tried here. A sound that play started by appending .wav or
+        ' .mp3 matches only if the name is passed with that extension.
+        If My.Computer.FileSystem.FileExists(Path.Combine(_baseDir, file)) Then file = Path.Combine(_baseDir, file)
         For Each kvp As KeyValuePair(Of Integer, String) In dicFileNames
             ' A name counts as playing while it stays in dicFileNames. For a looping sound, that
             ' is until stop is called.
@@ -252,8 +248,8 @@ Public Class Audio
                                       If resultFile <> 0 Then
                                           dicAudioChannels.Add(resultFile, True)
                                           dicFileNames.Add(resultFile, _hold_file)
-                                          ' Here looping is only recorded in dicLoopChannels; no
-                                          ' LoopStream is created for resource sounds.
+                                          ' A looping sound is wrapped in a LoopStream below, as
+                                          ' play does.
                                           If loopSound = True Then
                                               dicLoopChannels.Add(resultFile, True)
                                           End If
@@ -272,7 +268,7 @@ Public Class Audio
                                               Else
                                                   audioFile_1_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_1.Init(audioFile_1_rez)
+                                              waveOut_1.Init(If(loopSound, New LoopStream(audioFile_1_rez), audioFile_1_rez))
                                               waveOut_1.Play()
                                           Case 2
                                               waveOut_2 = New WaveOut()
@@ -281,7 +277,7 @@ Public Class Audio
                                               Else
                                                   audioFile_2_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_2.Init(audioFile_2_rez)
+                                              waveOut_2.Init(If(loopSound, New LoopStream(audioFile_2_rez), audioFile_2_rez))
                                               waveOut_2.Play()
                                           Case 3
                                               waveOut_3 = New WaveOut()
@@ -290,7 +286,7 @@ Public Class Audio
                                               Else
                                                   audioFile_3_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_3.Init(audioFile_3_rez)
+                                              waveOut_3.Init(If(loopSound, New LoopStream(audioFile_3_rez), audioFile_3_rez))
                                               waveOut_3.Play()
                                           Case 4
                                               waveOut_4 = New WaveOut()
@@ -299,7 +295,7 @@ Public Class Audio
                                               Else
                                                   audioFile_4_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_4.Init(audioFile_4_rez)
+                                              waveOut_4.Init(If(loopSound, New LoopStream(audioFile_4_rez), audioFile_4_rez))
                                               waveOut_4.Play()
                                           Case 5
                                               waveOut_5 = New WaveOut()
@@ -308,7 +304,7 @@ Public Class Audio
                                               Else
                                                   audioFile_5_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_5.Init(audioFile_5_rez)
+                                              waveOut_5.Init(If(loopSound, New LoopStream(audioFile_5_rez), audioFile_5_rez))
                                               waveOut_5.Play()
                                           Case 6
                                               waveOut_6 = New WaveOut()
@@ -317,7 +313,7 @@ Public Class Audio
                                               Else
                                                   audioFile_6_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_6.Init(audioFile_6_rez)
+                                              waveOut_6.Init(If(loopSound, New LoopStream(audioFile_6_rez), audioFile_6_rez))
                                               waveOut_6.Play()
                                           Case 7
                                               waveOut_7 = New WaveOut()
@@ -326,7 +322,7 @@ Public Class Audio
                                               Else
                                                   audioFile_7_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_7.Init(audioFile_7_rez)
+                                              waveOut_7.Init(If(loopSound, New LoopStream(audioFile_7_rez), audioFile_7_rez))
                                               waveOut_7.Play()
                                           Case 8
                                               waveOut_8 = New WaveOut()
@@ -335,7 +331,7 @@ Public Class Audio
                                               Else
                                                   audioFile_8_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_8.Init(audioFile_8_rez)
+                                              waveOut_8.Init(If(loopSound, New LoopStream(audioFile_8_rez), audioFile_8_rez))
                                               waveOut_8.Play()
                                           Case 9
                                               waveOut_9 = New WaveOut()
@@ -344,7 +340,7 @@ Public Class Audio
                                               Else
                                                   audioFile_9_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_9.Init(audioFile_9_rez)
+                                              waveOut_9.Init(If(loopSound, New LoopStream(audioFile_9_rez), audioFile_9_rez))
                                               waveOut_9.Play()
                                           Case 10
                                               waveOut_10 = New WaveOut()
@@ -353,7 +349,7 @@ Public Class Audio
                                               Else
                                                   audioFile_10_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_10.Init(audioFile_10_rez)
+                                              waveOut_10.Init(If(loopSound, New LoopStream(audioFile_10_rez), audioFile_10_rez))
                                               waveOut_10.Play()
                                           Case 11
                                               waveOut_11 = New WaveOut()
@@ -362,7 +358,7 @@ Public Class Audio
                                               Else
                                                   audioFile_11_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_11.Init(audioFile_11_rez)
+                                              waveOut_11.Init(If(loopSound, New LoopStream(audioFile_11_rez), audioFile_11_rez))
                                               waveOut_11.Play()
                                           Case 12
                                               waveOut_12 = New WaveOut()
@@ -371,7 +367,7 @@ Public Class Audio
                                               Else
                                                   audioFile_12_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_12.Init(audioFile_12_rez)
+                                              waveOut_12.Init(If(loopSound, New LoopStream(audioFile_12_rez), audioFile_12_rez))
                                               waveOut_12.Play()
                                           Case 13
                                               waveOut_13 = New WaveOut()
@@ -380,7 +376,7 @@ Public Class Audio
                                               Else
                                                   audioFile_13_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_13.Init(audioFile_13_rez)
+                                              waveOut_13.Init(If(loopSound, New LoopStream(audioFile_13_rez), audioFile_13_rez))
                                               waveOut_13.Play()
                                           Case 14
                                               waveOut_14 = New WaveOut()
@@ -389,7 +385,7 @@ Public Class Audio
                                               Else
                                                   audioFile_14_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_14.Init(audioFile_14_rez)
+                                              waveOut_14.Init(If(loopSound, New LoopStream(audioFile_14_rez), audioFile_14_rez))
                                               waveOut_14.Play()
                                           Case 15
                                               waveOut_15 = New WaveOut()
@@ -398,7 +394,7 @@ Public Class Audio
                                               Else
                                                   audioFile_15_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_15.Init(audioFile_15_rez)
+                                              waveOut_15.Init(If(loopSound, New LoopStream(audioFile_15_rez), audioFile_15_rez))
                                               waveOut_15.Play()
                                           Case 16
                                               waveOut_16 = New WaveOut()
@@ -407,7 +403,7 @@ Public Class Audio
                                               Else
                                                   audioFile_16_rez = New WaveFileReader(New MemoryStream(data))
                                               End If
-                                              waveOut_16.Init(audioFile_16_rez)
+                                              waveOut_16.Init(If(loopSound, New LoopStream(audioFile_16_rez), audioFile_16_rez))
                                               waveOut_16.Play()
                                       End Select
                                   Else
@@ -440,7 +436,7 @@ Public Class Audio
         End If
 
         If My.Computer.FileSystem.FileExists(s1) = False Then
-            s1 = Path.Combine(_baseDir, String.Format("{0}.mp3", s1))
+            s1 = Path.ChangeExtension(s1, ".mp3")
         Else
             Return True
         End If
@@ -470,15 +466,13 @@ Public Class Audio
                                   End If
 
                                   If My.Computer.FileSystem.FileExists(filename) = False Then
-                                      filename = Path.Combine(_baseDir, String.Format("{0}.mp3", filename))
+                                      filename = Path.ChangeExtension(filename, ".mp3")
                                   End If
 
-                                  ' AudioFileReader opens the file here and reads its format. The
-                                  ' format is chosen by the reader, not by the extension.
-                                  Dim af1 As NAudio.Wave.AudioFileReader = New NAudio.Wave.AudioFileReader(filename)
-
-
                                   If My.Computer.FileSystem.FileExists(filename) Then
+                                      ' AudioFileReader opens the file here and reads its format. The
+                                      ' format is chosen by the reader, not by the extension.
+                                      Dim af1 As NAudio.Wave.AudioFileReader = New NAudio.Wave.AudioFileReader(filename)
 
                                       g_WebUI.runOnUIThread(Sub()
                                                                 resultFile = getAvailableChannel()
@@ -737,6 +731,8 @@ Public Class Audio
                                                                         dicAudioChannels.Add(16, True)
                                                                         dicFileNames.Add(16, filename)
                                                                         waveOut_16.Play()
+                                                                    Case Else
+                                                                        af1.Dispose()
                                                                 End Select
                                                             End Sub)
                                   End If
