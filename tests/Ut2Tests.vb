@@ -1,0 +1,175 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading.Tasks
+Imports JalsaRix.MiscUtils
+
+''' <summary>Local servers and folders for the utilities' tests.</summary>
+Module Ut2
+    ''' <summary>Starts a server and waits until it listens on 127.0.0.1:port.</summary>
+    Function StartServer(program As String, arguments As String, port As Integer) As Process
+        Dim server = Process.Start(New ProcessStartInfo(program, arguments) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        server.BeginOutputReadLine()
+        server.BeginErrorReadLine()
+        Assert.True(TestApp.WaitFor(Function() Listens(port)), $"{program} {arguments} did not start")
+        Return server
+    End Function
+
+    Function Listens(port As Integer) As Boolean
+        Try
+            Using client As New TcpClient("127.0.0.1", port)
+            End Using
+            Return True
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
+
+    Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Return port
+    End Function
+
+    Function NewFolder() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "ut2-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    Sub Run(program As String, arguments As String)
+        Dim p = Process.Start(New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Assert.True(p.ExitCode = 0, $"{program} {arguments} failed")
+    End Sub
+End Module
+
+Public Class Ut2NetTests
+    <Fact>
+    Public Sub FtpUploadsListsResumesAndDeletesOnALocalServer()
+        Dim root = NewFolder(), local = NewFolder()
+        Dim server = StartServer("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p 21 -w -u ut2 -P secret -d ""{root}""", 21)
+        Try
+            Dim ftp As New FTP("127.0.0.1", "ut2", "wrong")
+            Assert.False(ftp.connect())
+            Assert.NotEqual("", ftp.getLastError())
+
+            ftp = New FTP("127.0.0.1", "ut2", "secret")
+            Assert.True(ftp.connect(), ftp.getLastError())
+            Assert.True(ftp.createDir("/a/b"), ftp.getLastError())
+            Assert.Equal(FTP.FTPFileTypes.type_Folder, ftp.dir("/").Single().type)
+            Dim upload = Path.Combine(local, "up.txt")
+            File.WriteAllText(upload, "0123456789abcdef")
+            Dim progress As New List(Of String)
+            Assert.True(ftp.uploadFile("/a/b/f.txt", upload, Sub(pct, speed, eta) progress.Add(pct)), ftp.getLastError())
+            Assert.Equal("100.00%", progress.Last())
+            Dim listed = ftp.dir("/a/b").Single()
+            Assert.Equal({"f.txt", "16"}, {listed.name, listed.size.ToString()})
+
+            ' A local file that is already there is resumed from its length, not replaced.
+            Dim download = Path.Combine(local, "down.txt")
+            File.WriteAllText(download, "XXXXXXXX")
+            Assert.True(ftp.downloadFile("/a/b/f.txt", download), ftp.getLastError())
+            Assert.Equal("XXXXXXXX89abcdef", File.ReadAllText(download))
+
+            Assert.True(ftp.deleteFile("/a/b/f.txt"), ftp.getLastError())
+            Assert.Empty(ftp.dir("/a/b"))
+            Assert.True(ftp.uploadFile("/a/b/.hidden", upload), ftp.getLastError())
+            Assert.True(ftp.deleteDir("/a"), ftp.getLastError())
+            Assert.Empty(ftp.dir("/"))
+            ftp.disconnect()
+        Finally
+            server.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub InternetDownloadsChecksAndReadsTheIPFromALocalServer()
+        Dim root = NewFolder()
+        File.WriteAllText(Path.Combine(root, "f.txt"), "payload")
+        File.WriteAllText(Path.Combine(root, "ip"), "203.0.113.7" & vbLf)
+        Dim port = FreePort()
+        Dim server = StartServer("/usr/bin/python3", $"-m http.server --bind 127.0.0.1 --directory ""{root}"" {port}", port)
+        Try
+            Dim web As New Internet, url = $"http://127.0.0.1:{port}/"
+            Dim target = Path.Combine(root, "copy.txt")
+            Assert.True(web.downloadFileURL(url & "f.txt", target))
+            Assert.Equal("payload", File.ReadAllText(target))
+            Assert.False(web.downloadFileURL(url & "missing.txt", Path.Combine(root, "none.txt")))
+            Assert.True(web.IsUrlValid(url & "f.txt"))
+            Assert.False(web.IsUrlValid(url & "missing.txt"))
+            Assert.Equal("203.0.113.7", web.GetPublicInternetIP(url & "ip").ToString())
+            Assert.Null(web.GetPublicInternetIP(url & "f.txt"))
+        Finally
+            server.Kill()
+        End Try
+    End Sub
+End Class
+
+<Collection("app")>
+Public Class Ut2AppTests
+    ''' <summary>No sound can play here (NAudio's WaveOut needs winmm): only what runs before it.</summary>
+    <Fact>
+    Public Sub AudioResolvesNamesInTheBaseFolderAndGivesNoChannelForAMissingSound()
+        TestApp.Form()
+        Dim folder = NewFolder()
+        File.WriteAllBytes(Path.Combine(folder, "both.wav"), {0})
+        File.WriteAllBytes(Path.Combine(folder, "only.mp3"), {0})
+        Dim sound As New Audio
+        sound.setBaseAudioDir(folder)
+        Assert.True(sound.AudioFileIsOnDisk("both"))
+        Assert.True(sound.AudioFileIsOnDisk("only"))
+        Assert.False(sound.AudioFileIsOnDisk("none"))
+        Assert.Equal(0, TestApp.OnUI(Function() sound.play("none")))
+        Assert.False(sound.isPlaying("none"))
+    End Sub
+
+    <Fact>
+    Public Sub SpeechAndApiSayHandTheTextRateAndVolumeToEspeak()
+        TestApp.Form()
+        ' An espeak-ng first on PATH that notes what it is given, then hands it to the real one.
+        Dim bin = NewFolder()
+        File.WriteAllText(Path.Combine(bin, "espeak-ng"), "#!/bin/sh" & vbLf & "d=$(dirname ""$0""); echo ""$@"" >> ""$d/args""" & vbLf &
+                          "tee -a ""$d/text"" | /usr/bin/espeak-ng ""$@""; r=$?; echo >> ""$d/text""; exit $r" & vbLf)
+        Run("chmod", $"+x ""{bin}/espeak-ng""")
+        Dim path0 = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & path0)
+        Try
+            Dim speech As New Speech
+            speech.say("Ut2 one", -2, False, 50)
+            Call New API().say("Ut2 two")
+            Assert.Throws(Of ArgumentOutOfRangeException)(Sub() speech.say("Ut2 three", 11, False, 100))
+        Finally
+            Environment.SetEnvironmentVariable("PATH", path0)
+        End Try
+        Assert.Equal({"--stdin -b 1 -s 135 -a 100", "--stdin -b 1 -s 195 -a 200"}, File.ReadAllLines(Path.Combine(bin, "args")))
+        Assert.Equal({"Ut2 one", "Ut2 two"}, File.ReadAllLines(Path.Combine(bin, "text")))
+    End Sub
+
+    ''' <summary>
+    ''' Called from a worker thread, as a page's bound calls come: runOnUIThreadSync hands the
+    ''' dialog's answer back only across threads. xdotool types into the dialog on the display.
+    ''' </summary>
+    <Fact>
+    Public Sub PromptForFileAnswersTheTypedPathOrEmptyWhenCancelled()
+        TestApp.Form()
+        Dim folder = NewFolder(), picked = Path.Combine(folder, "pick.txt")
+        File.WriteAllText(picked, "x")
+        Dim os As New OSUtils
+        Dim answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
+        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick""")
+        Run("xdotool", $"type --delay 20 ""{picked}""")
+        Run("xdotool", "key Return")
+        Assert.Equal(picked, answer.Result)
+
+        answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
+        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick""")
+        Run("xdotool", "key Escape")
+        Assert.Equal("", answer.Result)
+    End Sub
+End Class
