@@ -18,7 +18,7 @@ Public Class SchemeCLR
     Private _url As String = ""
     Private _thisHandler As IPageHandler = Nothing
     Private _skipInject As Boolean = False 'when true, no javascript libs (including jquery, or css libs, including semantic will be injected into the page.
-    Private _queryString As Specialized.NameValueCollection = Nothing
+    Private _queryString As New Specialized.NameValueCollection()
     Private _pageAttributeBackgroundImage As String = ""
 
     Sub New(factory As ElectricSchemeHandlerFactory, webUI As WebUI)
@@ -35,8 +35,9 @@ Public Class SchemeCLR
 
         Dim url As String = request.Url
 
-        If Not url.Contains(".") Then
-            url = $"{url}.html"
+        Dim pathEnd As Integer = (url & "?").IndexOf("?"c)
+        If Not url.Substring(0, pathEnd).Contains(".") Then
+            url = url.Insert(pathEnd, ".html")
         End If
 
 
@@ -122,10 +123,6 @@ Public Class SchemeCLR
 
         If Not _thisHandler Is Nothing Then
 
-            If g_WebUI.hasMasterPage AndAlso g_WebUI.masterPageHandler IsNot Nothing Then
-                g_WebUI.masterPageHandler.OnLoadStart(g_WebUI, nvc)
-            End If
-
             g_WebUI.ActiveHandler.OnLoadStart(g_WebUI, nvc)
 
         End If
@@ -154,7 +151,7 @@ Public Class SchemeCLR
 
                             Dim backgroundColor As String = "black"
                             Dim ncContent As String = CType(g_WebUI.ActiveHandler, BasePageHandler).NonClientRender(g_WebUI, ncRect, backgroundColor)
-                            If ncContent.Length = 0 Then
+                            If ncContent.Length = 0 AndAlso g_WebUI.masterPageHandler IsNot Nothing Then
 
                                 ncContent = CType(g_WebUI.masterPageHandler, BasePageHandler).NonClientRender(g_WebUI, ncRect, backgroundColor)
 
@@ -181,7 +178,7 @@ Public Class SchemeCLR
 
                             Dim backgroundColor As String = "black"
                             Dim ncContent As String = CType(g_WebUI.ActiveHandler, BasePageHandler).NonClientRender(g_WebUI, ncRect, backgroundColor)
-                            If ncContent.Length = 0 Then
+                            If ncContent.Length = 0 AndAlso g_WebUI.masterPageHandler IsNot Nothing Then
 
                                 ncContent = CType(g_WebUI.masterPageHandler, BasePageHandler).NonClientRender(g_WebUI, ncRect, backgroundColor)
 
@@ -198,7 +195,7 @@ Public Class SchemeCLR
                             Else
 
 
-                                titlebarNode.InnerHtml = generic_titlebar_html
+                                titlebarNode.InnerHtml = doGenericBarReplacements(generic_titlebar_html)
                                 titlebarNode.InnerHtml = titlebarNode.InnerHtml.Replace("var(--RUNTIME);", "none")
                                 titlebarNode.InnerHtml = titlebarNode.InnerHtml.Replace("var(--RUNTIME_CHROME)", "black")
                             End If
@@ -228,7 +225,7 @@ Public Class SchemeCLR
 
                     If Not _thisHandler Is Nothing AndAlso TypeOf _thisHandler Is ICustomPageBackground Then
 
-                        bg_url = CType(_thisHandler, ICustomPageBackground).getBackgroundURL()
+                        bg_url = $"url('{CType(_thisHandler, ICustomPageBackground).getBackgroundURL()}')"
 
                     End If
 
@@ -236,7 +233,7 @@ Public Class SchemeCLR
 
                     Dim styleNode As String = bodyNode.GetAttributeValue("style", "")
 
-                    styleNode = $"{styleNode}background-image:{bg_url}"
+                    styleNode = $"{styleNode};background-image:{bg_url}"
 
                     bodyNode.SetAttributeValue("style", styleNode)
 
@@ -435,7 +432,7 @@ Public Class SchemeCLR
                                 modalData.FullName = moduleName
                                 modalData.AllowUserCancelWithESC = webComponentNode.GetAttributeValue("esc", "false")
 
-                                Me._webUI._dicPageModals.TryAdd(moduleName, modalData)
+                                Me._webUI._dicPageModals.TryAdd(moduleTypeName, modalData)
 
 
                             Catch ex As Exception
@@ -552,6 +549,8 @@ Public Class SchemeCLR
         ret = DoPreCompose(ret)
 
         Dim modalMarkup As String = getAllModalMarkup(ret, url)
+        'the page's modals are moved to the top of the page, so they leave their place here.
+        If modalMarkup.Length > 0 Then ret = deleteModalNodesFromIncludes(ret)
 
         Dim masterMarkup As String = handleMasterPageDirective(ret)
 
@@ -637,32 +636,30 @@ Public Class SchemeCLR
             Dim replacements As Boolean = False
             If Not precompNodes Is Nothing Then
 
-                Dim oDic As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
                 For Each node As HtmlNode In precompNodes
 
                     Dim attrs = node.GetAttributes()
-
+                    Dim oDic As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
 
                     For Each attr As HtmlAttribute In attrs
 
                         If oDic.ContainsKey(attr.Name) Then oDic.Remove(attr.Name)
                         oDic.Add(attr.Name, attr.Value)
 
+                    Next
 
-                        Dim out As String = ""
+                    Dim out As String = ""
 
-                        If CType(g_WebUI.ActiveHandler, BasePageHandler).OnPreComposeRequest(oDic, out) Then
+                    If CType(g_WebUI.ActiveHandler, BasePageHandler).OnPreComposeRequest(oDic, out) Then
 
-                            If out.Length > 0 Then
+                        If out.Length > 0 Then
 
-                                replacements = True
-                                node.InnerHtml = out
-
-                            End If
+                            replacements = True
+                            node.InnerHtml = out
 
                         End If
 
-                    Next
+                    End If
 
                 Next
 
@@ -797,7 +794,7 @@ Public Class SchemeCLR
             handlesPrefixedTags = False
             If dynamicTag.Contains("*") Then
                 searchString = "//*"
-                prefix = "app-".ToLower()
+                prefix = "au-"
                 handlesPrefixedTags = True
             End If
             Dim dynamicNodes As HtmlNodeCollection = html_doc.DocumentNode.SelectNodes(searchString)
@@ -959,6 +956,8 @@ Public Class SchemeCLR
                 End If
 
                 If dynamicMasterPage.Length > 0 Then
+                    'the master handler starts with each page that has the master; the query is the page's.
+                    g_WebUI.masterPageHandler?.OnLoadStart(g_WebUI, _queryString)
 
                     Dim html_doc2 As New HtmlDocument()
                     html_doc2.LoadHtml(dynamicMasterPage)
@@ -1158,6 +1157,7 @@ Public Class SchemeCLR
         End If
 
         Me._hasMasterPage = False
+        g_WebUI.hasMasterPage = False
         Return ""
 
     End Function
