@@ -85,7 +85,7 @@ Public Class Utils
             If resName.Contains(fileName) Then
                 Using Stream As Stream = assem.GetManifestResourceStream(resName)
                     If Not (Stream Is Nothing) Then
-                        ReDim GetAllBytes(CInt(Stream.Length)) 'Insurance
+                        ReDim GetAllBytes(CInt(Stream.Length) - 1)
                         Stream.Read(GetAllBytes, 0, CInt(Stream.Length))
                         Return GetAllBytes
                     Else
@@ -211,7 +211,7 @@ Public Class Utils
         ' back. The resource is therefore found only when the two are the same.
         Using Stream As Stream = assem.GetManifestResourceStream(System.Reflection.Assembly.GetEntryAssembly.GetName().Name & "." & properName)
             If Not (Stream Is Nothing) Then
-                ReDim GetAllBytes(CInt(Stream.Length)) 'Insurance
+                ReDim GetAllBytes(CInt(Stream.Length) - 1)
                 Stream.Read(GetAllBytes, 0, Stream.Length)
                 returnBytes = GetAllBytes
                 '
@@ -232,7 +232,7 @@ Public Class Utils
         Dim assem As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly
         Using Stream As Stream = assem.GetManifestResourceStream(System.Reflection.Assembly.GetExecutingAssembly.GetName().Name & "." & resName)
             If Not (Stream Is Nothing) Then
-                ReDim GetAllBytes(CInt(Stream.Length)) 'Insurance
+                ReDim GetAllBytes(CInt(Stream.Length) - 1)
                 Stream.Read(GetAllBytes, 0, Stream.Length)
                 returnBytes = GetAllBytes
                 '
@@ -338,7 +338,7 @@ Public Class Utils
         If My.Computer.FileSystem.FileExists(fileName) Then
             Return My.Computer.FileSystem.ReadAllText(fileName)
         Else
-            Return Nothing
+            Return ""
         End If
         '
     End Function
@@ -564,7 +564,7 @@ Public Class Utils
         '
         Dim Contents As String = ""
         '
-        Dim properName As String = GetProperFileNameCaseInAssembly(resName, Reflection.Assembly.GetExecutingAssembly().GetName().Name, Reflection.Assembly.GetEntryAssembly)
+        Dim properName As String = GetProperFileNameCaseInAssembly(resName, Reflection.Assembly.GetExecutingAssembly().GetName().Name, Reflection.Assembly.GetExecutingAssembly)
         Dim names() As String = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceNames()
         Dim theName As String = properName
         '
@@ -1091,7 +1091,7 @@ Public Class Utils
                         '
                         If (Not (classExistsInAssembly(className))) Then
                             ' warning
-                            MsgBox(String.Format("Error embedding <include>. {0} was not found in your project.  Please make sure you have a public class named {1} that implements IPageIncludeHandler", includeURL, includeURL), MsgBoxStyle.Exclamation)
+                            MsgBox(String.Format("Error embedding <include>. {0} was not found in your project.  Please make sure you have a public class named {1} that implements IPageIncludeHandler", includeURL, className), MsgBoxStyle.Exclamation)
                         End If
                     End If
                     '
@@ -1528,7 +1528,7 @@ Public Class Utils
         '
         url = If(url, "")
         If (url.Length > 0) Then
-            Dim uri As New Uri(url)
+            Dim uri As New Uri(New Uri("app://html/"), url)
             Return uri.Query
         End If
         '
