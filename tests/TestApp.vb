@@ -11,6 +11,9 @@ Public NotInheritable Class TestApp
     Public Const AppName As String = "JalsaRix Tests"
     Public Shared ReadOnly Calls As New ConcurrentQueue(Of String)
     Private Shared _form As EUIAppForm
+    ''' <summary>What was recorded while the window started, up to the start page's OnLoadEnd.</summary>
+    Public Shared StartCalls As String()
+    Public Shared StartDocument As String
     Private Shared ReadOnly _started As New ManualResetEventSlim
 
     Public Shared Sub Record(entry As String)
@@ -41,6 +44,8 @@ Public NotInheritable Class TestApp
                 ui.Start()
                 _started.Wait()
                 Assert.True(WaitFor(Function() Recorded().Contains("Start.OnLoadEnd")), "the start page did not load")
+                StartCalls = Recorded()
+                StartDocument = Browser().GetBrowser().MainFrame.GetSourceAsync().Result
             End If
         End SyncLock
         Return _form
