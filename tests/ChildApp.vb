@@ -9,6 +9,13 @@ Public NotInheritable Class ChildApp
     Public Shared Sub Run(mode As String, args As String())
         Dim settings As New EUIAppSettings With {.appName = "JalsaRix Child " & mode, .startPage = "start.html", .supressAUStartUpLogo = True}
         Select Case mode
+            Case "ScrSteam" ' args: app id [subscribed]; prints whether Steam is used unless the check ends the app
+                settings.steamAppId = CUInt(args(0))
+                Environment.SetEnvironmentVariable("XDG_DATA_HOME", IO.Path.Combine(IO.Path.GetTempPath(), "ScrSteam")) ' settings.db apart from the test app's
+                Steamworks.SteamApps.SubscribedForTest = args.Contains("subscribed")
+                Dim steamForm As New EUIAppForm(settings)
+                Console.WriteLine($"UsingSteam {steamForm.WebUI.UsingSteam} SteamAppValid {steamForm.WebUI.SteamAppValid}")
+                Return
             Case Else
                 Throw New ArgumentException($"no child app {mode}")
         End Select
