@@ -29,13 +29,13 @@ Public Class SQLServer
 
     Public Function Query(Of T)(sql As String, Optional param As Object = Nothing, Optional transaction As IDbTransaction = Nothing, Optional buffered As Boolean = True, Optional commandTimeout? As Integer = Nothing, Optional commandType? As CommandType = Nothing) As IEnumerable(Of T)
         Using con As IDbConnection = GetNewConnection()
-            Return Dapper.SqlMapper.Query(Of T)(con, sql, param, transaction, buffered, commandTimeout, commandType)
+            Return Dapper.SqlMapper.Query(Of T)(con, sql, param, transaction, buffered, commandTimeout, commandType).ToList()
         End Using
     End Function
 
     Public Function Query(sql As String, Optional param As Object = Nothing, Optional transaction As IDbTransaction = Nothing, Optional buffered As Boolean = True, Optional commandTimeout? As Integer = Nothing, Optional commandType? As CommandType = Nothing) As IEnumerable(Of Object)
         Using con As IDbConnection = GetNewConnection()
-            Return Dapper.SqlMapper.Query(con, sql, param, transaction, buffered, commandTimeout, commandType)
+            Return Dapper.SqlMapper.Query(con, sql, param, transaction, buffered, commandTimeout, commandType).ToList()
         End Using
     End Function
 

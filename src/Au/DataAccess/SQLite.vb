@@ -200,7 +200,7 @@ Namespace Au.DataAccess
         Public Shared Function ToParams(ParamArray p() As Object) As Dictionary(Of String, Object)
             Dim ht As New Dictionary(Of String, Object)()
             For i = 0 To p.Length - 1 Step 2
-                ht.Add(p(i).ToString(), If(IsNumeric(p(i + 1)), Val(p(i + 1)), p(i + 1).ToString()))
+                ht.Add(p(i).ToString(), p(i + 1))
 
             Next
             Return ht

@@ -1,0 +1,67 @@
+Imports System.Data.SqlClient
+Imports System.Data.SQLite
+Imports System.IO
+Imports JalsaRix.Au.DataAccess
+
+Public Class UtilitiesDataTests
+    Friend Shared Function TempDir() As String
+        Dim dir = Path.Combine(Path.GetTempPath(), "ut-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    <Fact>
+    Public Sub FileDatabaseInsertsAndReadsThroughEveryHelper()
+        Dim file = Path.Combine(TempDir(), "ut.db")
+        SQLite.createDatabase(file)
+        Using db As New SQLite(file)
+            db.executeSQL("create table zips (id integer primary key, code text, n integer)")
+            Dim params As New List(Of insertParameterSQLite) From {
+                New insertParameterSQLite With {.name = "@code", .value = "02134"}, New insertParameterSQLite With {.name = "@n", .value = 1}}
+            Assert.Equal(1, db.preparedInsert("insert into zips (code, n) values (@code, @n)", params))
+            db.Execute("insert into zips (code, n) values (@code, @n)", SQLite.ToParams("code", "00501", "n", 2))
+            Assert.Equal(3, db.InsertUpdateSingle("insert into zips (code, n) values (@code, @n)", New With {.code = Nothing, .n = 3}))
+            Assert.Equal({"02134", "00501", Nothing}, db.Query(Of String)("select code from zips order by id"))
+            Assert.Equal(2L, db.QuerySingle(Of Long)("select n from zips where code = @c", SQLite.ToParams("c", "00501")))
+            Assert.Null(db.QuerySingleOrDefault(Of String)("select code from zips where id = 99"))
+            Assert.Throws(Of InvalidOperationException)(Function() db.QuerySingle(Of String)("select code from zips"))
+            Dim rows = db.loadDataListSQL("select ID, Code from zips order by id")
+            Assert.Equal("00501", rows(1)("CODE"))
+            Assert.Equal("", rows(2)("code"))
+            Using dr = db.executeDataReader("select sum(n) from zips")
+                Assert.True(dr.Read())
+                Assert.Equal(6L, dr.GetInt64(0))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsCopiesTheMemoryDatabaseToAFileAndSavePointsRelease()
+        Dim file = Path.Combine(TempDir(), "copy.db")
+        Using mem As New SQLite()
+            mem.executeSQL("create table t (v text)")
+            mem.BeginSavePoint("ut_save")
+            mem.Execute("insert into t values (@v)", SQLite.ToParams("v", "kept"))
+            mem.EndSavePoint("ut_save")
+            Assert.Throws(Of SQLiteException)(Sub() mem.EndSavePoint("never_begun"))
+            Using copy = mem.saveAs(file)
+                Assert.Equal("kept", copy.QuerySingle(Of String)("select v from t"))
+            End Using
+            mem.executeSQL("insert into t values ('memory only')")
+            Assert.Equal(2L, mem.QuerySingle(Of Long)("select count(*) from t"))
+        End Using
+        Using reopened As New SQLite(file)
+            Assert.False(reopened.CreatedNewDatabaseFile)
+            Assert.Equal("kept", reopened.QuerySingle(Of String)("select v from t"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SqlServerPassesOnAConnectionThatFails()
+        ' Port 1 of this machine: nothing listens there.
+        Dim db As New SQLServer("Server=127.0.0.1,1;User Id=u;Password=p;Connect Timeout=3")
+        Assert.Throws(Of SqlException)(Function() db.Query("select 1"))
+        Assert.Throws(Of SqlException)(Function() db.QuerySingle(Of Integer)("select 1"))
+        Assert.Throws(Of SqlException)(Function() db.ExecuteScalar("select 1"))
+    End Sub
+End Class
