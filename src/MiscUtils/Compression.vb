@@ -67,7 +67,7 @@ Public Class Compression
 
                 zip.AddDirectory(pathToZip)
             ElseIf My.Computer.FileSystem.FileExists(pathToZip) Then
-                zip.AddFile(pathToZip)
+                zip.AddFile(pathToZip, "")
             End If
 
             Try
@@ -94,6 +94,7 @@ Public Class Compression
                                    progressEvent As delegateExtractProgress,
                                    Optional overwrite As Boolean = True) As Boolean
 
+        _prevPct = 0
         If My.Computer.FileSystem.FileExists(zipFile) Then
             Try
                 Using zip As Ionic.Zip.ZipFile = New Ionic.Zip.ZipFile(zipFile)
