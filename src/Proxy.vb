@@ -367,11 +367,13 @@ Public Class API
     Function randomProb(json As String) As Object
         If Not _randomInit Then randomInit()
         Dim dat As List(Of ProbData) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of ProbData))(json)
+        ' Each call rolls on its own table, drawn from the seeded generator.
+        Dim table As New MiscUtils.RandomGen(_random.randomRange(1, Integer.MaxValue - 1))
         For Each probEle As ProbData In dat
-            _random.addWeightedResult(probEle.prob, probEle.result)
+            table.addWeightedResult(probEle.prob, probEle.result)
         Next
 
-        Return _random.roll
+        Return table.roll
 
     End Function
 

@@ -49,7 +49,7 @@ Public Class XMLConfigReader
             ' The first node in document order whose inclusive range holds the value wins. A
             ' missing bound counts as 0. With ranges 10-19 and 20-29, a value of 19.5 matches
             ' neither and the result is Nothing.
-            If xnd.GetAttributeValue("RangeMin", 0) <= lookupValue AndAlso xnd.GetAttributeValue("RangeMax", 0) >= lookupValue Then
+            If Val(xnd.GetAttributeValue("RangeMin", "")) <= lookupValue AndAlso Val(xnd.GetAttributeValue("RangeMax", "")) >= lookupValue Then
                 xnret = xnd
                 Exit For
             End If
@@ -81,7 +81,7 @@ Public Class XMLConfigReader
         Dim xn As HtmlNodeCollection = _documentNode.SelectNodes(nodesPath)
         Dim xnret As HtmlNode = Nothing
         For Each xnd As HtmlNode In xn
-            If xnd.GetAttributeValue("RangeMin", 0) <= lookupValue AndAlso xnd.GetAttributeValue("RangeMax", 0) >= lookupValue Then
+            If Val(xnd.GetAttributeValue("RangeMin", "")) <= lookupValue AndAlso Val(xnd.GetAttributeValue("RangeMax", "")) >= lookupValue Then
                 xnret = xnd
                 Exit For
             End If
