@@ -37,6 +37,7 @@ Public Class SchemeApp
 
         Select Case extension
             Case "jsx"
+                customMimeType = "application/javascript"
         End Select
         Using callback 'Dispose the callback after we're done, it also happens to contain a WeakReference to the Scheme Handler
             Dim resourceStream As System.IO.Stream = Nothing
@@ -51,7 +52,7 @@ Public Class SchemeApp
 
                 Dim _resourceURL As String = ""
                 _resourceURL = request.Url
-                If _webUI.ReadResourcesFromDisk OrElse _resourceURL.StartsWith("disk://") OrElse _resourceURL.StartsWith("tmp://") OrElse _resourceURL.StartsWith("applicationdata://") OrElse _resourceURL.StartsWith("fs://") Then
+                If _webUI.ReadResourcesFromDisk OrElse _resourceURL.StartsWith("disk://") OrElse _resourceURL.StartsWith("tmp://") OrElse _resourceURL.StartsWith("applicationdata://") OrElse _resourceURL.StartsWith("fs://") OrElse _resourceURL.StartsWith("http://tmp/") OrElse _resourceURL.StartsWith("http://fs/") Then
                     Dim relDiskURL As String = ""
                     If _resourceURL.StartsWith("disk://") Then
                         relDiskURL = _resourceURL
@@ -92,8 +93,8 @@ Public Class SchemeApp
                         resourceStream = Utils.readResourceFromDiskAbsolutePath(getFSDiskPath(_resourceURL))
                     ElseIf _resourceURL.StartsWith("applicationdata://") Then
                         resourceStream = Utils.readResourceFromDiskAbsolutePath(Utils.applicationDataURLToDiskFile(_resourceURL))
-                    ElseIf _resourceURL.StartsWith("http://app/") Then
-                        _resourceURL = _resourceURL.Replace("http://app/", "app://")
+                    ElseIf _resourceURL.StartsWith("http://app/") OrElse _resourceURL.StartsWith("http://clr/") OrElse _resourceURL.StartsWith("http://eui/") Then
+                        _resourceURL = "app://" & _resourceURL.Substring("http://app/".Length) ' the factory sends http://clr/ and http://eui/ files here too
                         resourceStream = Utils.readResourceFromDisk("app", _resourceURL, _webUI.AppDir)
                     ElseIf _resourceURL.StartsWith("app://") Then
                         resourceStream = Utils.readResourceFromDisk("app", _resourceURL, _webUI.AppDir)
@@ -125,7 +126,7 @@ Public Class SchemeApp
     End Function
     Private Function getFSDiskPath(url As String) As String
         Dim returnValue As String = ""
-        url = url.ToLower()
+        If IO.Path.DirectorySeparatorChar = "\"c Then url = url.ToLower() ' Windows paths ignore case; elsewhere they keep it
         If g_UserDiskDrives Is Nothing Then
             g_UserDiskDrives = New List(Of String)
             g_UserDiskDrivesMatch = New List(Of String)
@@ -139,11 +140,12 @@ Public Class SchemeApp
         returnValue = url.Replace("fs://", "").Replace("/", "\")
         'Remove any query string...
         If returnValue.Contains("?") = True Then returnValue = Split(returnValue, "?")(0)
-        Dim _FileDone As Boolean = False
+        Dim _FileDone As Boolean = IO.Path.DirectorySeparatorChar = "/"c ' off Windows, fs://dir/f is the plain path /dir/f
+        If _FileDone Then returnValue = "\" & returnValue
         Dim count As Integer = 0
         For Each itm In g_UserDiskDrivesMatch
-            If returnValue.StartsWith(itm) Then
-                returnValue = returnValue.Replace(itm, g_UserDiskDrives(count))
+            If Not _FileDone AndAlso returnValue.StartsWith(itm) Then
+                returnValue = g_UserDiskDrives(count) & returnValue.Substring(itm.Length)
                 _FileDone = True
                 Exit For
             End If
@@ -162,11 +164,14 @@ Public Class SchemeApp
     Private Function processMarkupDirectives(url As String) As String
         Dim _htmlContent As String = ""
         If Utils.isBinaryMimeType(url) Then
+        ElseIf url.StartsWith("applicationdata://") Then
+            _htmlContent = Utils.readResourceFromDiskAbsolutePathAsString(Utils.applicationDataURLToDiskFile(url))
         Else
             If (_webUI.ReadResourcesFromDisk OrElse url.StartsWith("disk://")) And url.StartsWith("tmp://") = False And url.StartsWith("fs://") = False Then
                 If url.StartsWith("disk://") Then
                     url = url.Replace("disk://", "app://")
                 End If
+                url = url.Replace("http://app/", "app://")
                 _htmlContent = Utils.readTextResourceFromDisk("app", url, _webUI.AppDir)
             ElseIf url.StartsWith("tmp://") Then
                 Dim relDiskURL As String = ""

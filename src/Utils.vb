@@ -308,7 +308,7 @@ Public Class Utils
 
     Public Shared Function readResourceFromDiskAbsolutePath(url As String) As System.IO.Stream
         '
-        Dim fileName As String = url.Replace("/", "\")
+        Dim fileName As String = url.Replace("/", "\").Replace("\"c, Path.DirectorySeparatorChar) ' "\" on Windows
         '
         If _resourceCache.ContainsKey(url) Then
             ' The text cache is keyed by the URL exactly as given and is never cleared. Later
@@ -333,7 +333,7 @@ Public Class Utils
 
     Public Shared Function readResourceFromDiskAbsolutePathAsString(url As String) As String
         '
-        Dim fileName As String = url.Replace("/", "\")
+        Dim fileName As String = url.Replace("/", "\").Replace("\"c, Path.DirectorySeparatorChar) ' "\" on Windows
         '
         If My.Computer.FileSystem.FileExists(fileName) Then
             Return My.Computer.FileSystem.ReadAllText(fileName)
