@@ -42,7 +42,7 @@ Public Class SchemeDLL
 
 			If _resourceCache.ContainsKey(request.Url) Then
 				memoryStream = _resourceCache(request.Url)
-				memoryStream.Seek(0, IO.SeekOrigin.Begin)
+				memoryStream?.Seek(0, IO.SeekOrigin.Begin) ' Nothing for a file the library lacks
 			ElseIf _resourceCacheString.ContainsKey(request.Url) Then
 				memoryStream = Utils.convertStringToStream(_resourceCacheString(request.Url))
 			Else

@@ -48,7 +48,7 @@ Public Class SchemeDYN
 
 				' A Stream is sent as is; any other object is sent as its text. Nothing, or an
 				' object whose text is empty, cancels the request.
-				If ret_obj IsNot Nothing AndAlso (TypeOf ret_obj Is Stream OrElse ret_obj & "" <> "") Then
+				If ret_obj IsNot Nothing AndAlso (TypeOf ret_obj Is Stream OrElse ret_obj.ToString() <> "") Then
 					If Not (TypeOf ret_obj Is Stream) Then
 
 						result = Utils.convertStringToStream(ret_obj.ToString())

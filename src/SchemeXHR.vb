@@ -29,7 +29,7 @@ Public Class SchemeXHR
 					' Only the first post data element is read, and its body is parsed as untyped
 					' JSON.
 					Dim body As String = CefSharp.PostDataExtensions.GetBody(request.PostData.Elements(0), Nothing)
-					params = JsonConvert.DeserializeObject(body)
+					params = JsonConvert.DeserializeObject(If(body, ""))
 				End If
 
 				Dim action As String = ""
@@ -67,7 +67,7 @@ Public Class SchemeXHR
 				Else
 					' When there is no response data, the page still gets a 200 reply with this
 					' placeholder body.
-					result = Utils.convertStringToStream("{'nodata': true}")
+					result = Utils.convertStringToStream("{""nodata"": true}")
 				End If
 			Else
 				result = Nothing

@@ -268,6 +268,7 @@ Partial Public Class WebUI
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "https", .DomainName = "clr", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "https", .DomainName = "dll", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "aus", .SchemeHandlerFactory = _factory})
+        usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "dll", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "clr", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "eui", .SchemeHandlerFactory = _factory})
         usersettings.RegisterScheme(New CefCustomScheme With {.SchemeName = "modal", .SchemeHandlerFactory = _factory})
