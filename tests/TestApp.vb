@@ -32,7 +32,7 @@ Public NotInheritable Class TestApp
         SyncLock Calls
             If _form Is Nothing Then
                 Dim ui As New Thread(Sub()
-                                         _form = New EUIAppForm(New EUIAppSettings With {.appName = AppName, .startPage = "start.html", .supressAUStartUpLogo = True})
+                                         _form = New EUIAppForm(New EUIAppSettings With {.appName = AppName, .startPage = "start.html", .supressAUStartUpLogo = True, .ajaxResponder = New ScAjax})
                                          _started.Set()
                                          _form.Run()
                                      End Sub)

@@ -1,0 +1,1 @@
+const ScView = () => <p>Sc</p>;
