@@ -59,7 +59,8 @@ Public NotInheritable Class TestApp
 
     ''' <summary>The main browser: the first one WebUI puts on the form.</summary>
     Public Shared Function Browser() As ChromiumWebBrowser
-        Return OnUI(Function() Form().Controls.OfType(Of ChromiumWebBrowser)().First())
+        Dim f = Form()
+        Return OnUI(Function() f.Controls.OfType(Of ChromiumWebBrowser)().First())
     End Function
 
     Public Shared Function OnUI(Of T)(code As Func(Of T)) As T
