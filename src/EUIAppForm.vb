@@ -178,7 +178,10 @@ Public Class EUIAppForm
 
     Private _NCHitTestSubClass As SubclassHWND = Nothing
 
-    Private Sub EUIAppForm_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
+    ''' <summary>
+    ''' Shown is handled too: without a window manager (X11 under Xvfb) the form is never activated.
+    ''' </summary>
+    Private Sub EUIAppForm_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated, Me.Shown
         If g_WebUI IsNot Nothing Then
             ' The Static keeps its value between activations, so startup events fire once and
             ' later activations call FormActivate.

@@ -476,6 +476,7 @@ Partial Public Class WebUI
 
             _repositionForm = New Point(CInt(getSetting("win_left", -1)), CInt(getSetting("win_top", -1)))
             updateUIWithCurrentResolution(False, False)
+            _appForm.Location = _repositionForm
 
             ' Not scaled and not resizable gives None, not scaled but resizable gives FixedDialog,
             ' and scaled gives FixedSingle.
@@ -877,7 +878,7 @@ getGFXInfo:
             'If the last run autoscale preference
             'differs from the current autoscale preference
             'then return False
-            If getSetting("autoScaleUI", True) <> _autoScaleUI Then
+            If CBool(getSetting("autoScaleUI", True)) <> _autoScaleUI Then
                 _desktopResolutionMatchesLastRun = False
             End If
         End If

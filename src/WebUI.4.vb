@@ -43,7 +43,8 @@ Partial Public Class WebUI
 
         Dim mainScreen As Screen = Screen.FromPoint(savedLoc)
 
-        If mainScreen Is Nothing Then Return False
+        ' FromPoint gives the nearest screen, so the place must lie on it.
+        If Not mainScreen.Bounds.Contains(savedLoc) Then Return False
 
         Return True
     End Function

@@ -838,16 +838,18 @@ Partial Public Class WebUI
       Next
 
       ' No maximized candidate exists, so a maximized, centered copy of the largest one goes in
-      ' front. Indexes are shifted first so rez.index keeps matching list position.
-      If Not compatibleResolutionsHasMaximizedOption() Then
+      ' front. The copy keeps index 0 and the others, the chosen one too, move one place down, so
+      ' rez.index keeps matching list position. With no candidate at all there is nothing to copy.
+      If Not compatibleResolutionsHasMaximizedOption() AndAlso _compatibleResolutions.Count > 0 Then
         'no option for BIGGEST window on desktop found
         'ergo, we need to engage same logic used above to force the form to be center screen at the largest available window size
+        'need a deep copy
+        Dim newRez = Newtonsoft.Json.JsonConvert.DeserializeObject(Of AuResolution)(Newtonsoft.Json.JsonConvert.SerializeObject(_compatibleResolutions(0)))
+
         For Each rez4 As AuResolution In _compatibleResolutions
           rez4.index += 1
         Next
-
-        'need a deep copy
-        Dim newRez = Newtonsoft.Json.JsonConvert.DeserializeObject(Of AuResolution)(Newtonsoft.Json.JsonConvert.SerializeObject(_compatibleResolutions(0)))
+        If _currentRezIdx <> -1 Then _currentRezIdx += 1
 
         newRez.maximized = True
         newRez.centerBrowser = True
