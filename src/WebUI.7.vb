@@ -904,6 +904,8 @@ Partial Public Class WebUI
   ''' <summary>Applies args.desiredRezIdx, an entry of the resolution list.</summary>
   Private Sub scaleUI(args As Object)
     _currentRezIdx = args.desiredRezIdx
+    ' Applied even when the index is unchanged: the form was resized by hand.
+    _prevRezIndex = -99
     updateUIWithCurrentResolution(True, False)
   End Sub
 

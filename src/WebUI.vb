@@ -138,7 +138,7 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
         _letterBoxInWindowedModeHighestRez As Boolean
 
     Dim _splash_zoomDelta As Decimal
-    Dim _saveRezForRestore As Integer
+    Dim _saveRezForRestore As Integer = -1
 
 
     Friend declarativeSettings As DeclarativeSettings

@@ -42,8 +42,9 @@ Partial Public Class WebUI
         End If
 
 
-        ' Return to the size saved before maximizing; resetting the marker makes the next call
-        ' search the list instead.
+        ' Return to the size and place saved before maximizing; resetting the marker makes the
+        ' next call search the list instead.
+        Dim restorePlace As Boolean = (_saveRezForRestore <> -1)
         If _saveRezForRestore <> -1 Then
             _currentRezIdx = _saveRezForRestore
             _saveRezForRestore = -1
@@ -57,12 +58,18 @@ Partial Public Class WebUI
                 indx += 1
             Next
 
-            If _currentRezIdx <= _compatibleResolutions.Count - 1 Then
+            If _currentRezIdx < _compatibleResolutions.Count - 1 Then
                 _currentRezIdx += 1
             End If
         End If
 
         updateUIWithCurrentResolution(True, True)
+        If restorePlace Then
+            runOnUIThreadSync(Function()
+                                  _appForm.Location = New Point(_saveRezForRestore_x, _saveRezForRestore_y)
+                                  Return Nothing
+                              End Function)
+        End If
         updateTitleBarIcons()
     End Sub
     Friend Sub setToLargestWindowed()
