@@ -463,12 +463,8 @@ Partial Public Class WebUI
   Public Sub execDefer(de As deferExecDelegate, Optional delay_ms As Integer = 70, Optional args As Object = Nothing)
     'usage:
     'g_WebUI.execDefer(function(args) msgbox("hello"))
-    runOnUIThread(Sub()
-                    ' The sleep runs on the UI thread and freezes the form for delay_ms, 70 by
-                    ' default.
-                    Threading.Thread.Sleep(delay_ms)
-                    de.Invoke(args)
-                  End Sub)
+    ' The wait runs off the UI thread, so the form stays responsive; the delegate then runs on it.
+    Threading.Tasks.Task.Delay(delay_ms).ContinueWith(Sub(t) runOnUIThread(Sub() de.Invoke(args)))
   End Sub
 
 #End Region
@@ -1047,8 +1043,7 @@ Partial Public Class WebUI
                           Return Nothing
                         Else
                           _appForm.Timer1.Interval = interval_milliseconds
-                          'multicast delegates are awesome
-                          AddHandler _appForm.Timer1.Tick, AddressOf TimerTick
+                          ' EUIAppForm's Timer1_Tick hands each tick to TimerTick.
                           _appForm.Timer1.Enabled = True
                           fRet = True
                           Return Nothing
@@ -1059,10 +1054,8 @@ Partial Public Class WebUI
   End Function
 
   Public Sub DisableTimer()
-    ' The handler is removed only while the timer is enabled.
     If _appForm.Timer1.Enabled Then
       _appForm.Timer1.Enabled = False
-      RemoveHandler _appForm.Timer1.Tick, AddressOf TimerTick
     End If
 
   End Sub
