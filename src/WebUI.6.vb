@@ -676,6 +676,8 @@ Partial Public Class WebUI
 
             End If
 
+        Else
+            setMainContentHeightNoScale()
         End If
 
     End Sub
