@@ -463,12 +463,8 @@ Partial Public Class WebUI
   Public Sub execDefer(de As deferExecDelegate, Optional delay_ms As Integer = 70, Optional args As Object = Nothing)
     'usage:
     'g_WebUI.execDefer(function(args) msgbox("hello"))
-    runOnUIThread(Sub()
-                    ' The sleep runs on the UI thread and freezes the form for delay_ms, 70 by
-                    ' default.
-                    Threading.Thread.Sleep(delay_ms)
-                    de.Invoke(args)
-                  End Sub)
+    ' The wait runs off the UI thread, so the form stays responsive; the delegate then runs on it.
+    Threading.Tasks.Task.Delay(delay_ms).ContinueWith(Sub(t) runOnUIThread(Sub() de.Invoke(args)))
   End Sub
 
 #End Region
@@ -838,16 +834,18 @@ Partial Public Class WebUI
       Next
 
       ' No maximized candidate exists, so a maximized, centered copy of the largest one goes in
-      ' front. Indexes are shifted first so rez.index keeps matching list position.
-      If Not compatibleResolutionsHasMaximizedOption() Then
+      ' front. The copy keeps index 0 and the others, the chosen one too, move one place down, so
+      ' rez.index keeps matching list position. With no candidate at all there is nothing to copy.
+      If Not compatibleResolutionsHasMaximizedOption() AndAlso _compatibleResolutions.Count > 0 Then
         'no option for BIGGEST window on desktop found
         'ergo, we need to engage same logic used above to force the form to be center screen at the largest available window size
+        'need a deep copy
+        Dim newRez = Newtonsoft.Json.JsonConvert.DeserializeObject(Of AuResolution)(Newtonsoft.Json.JsonConvert.SerializeObject(_compatibleResolutions(0)))
+
         For Each rez4 As AuResolution In _compatibleResolutions
           rez4.index += 1
         Next
-
-        'need a deep copy
-        Dim newRez = Newtonsoft.Json.JsonConvert.DeserializeObject(Of AuResolution)(Newtonsoft.Json.JsonConvert.SerializeObject(_compatibleResolutions(0)))
+        If _currentRezIdx <> -1 Then _currentRezIdx += 1
 
         newRez.maximized = True
         newRez.centerBrowser = True
@@ -902,6 +900,8 @@ Partial Public Class WebUI
   ''' <summary>Applies args.desiredRezIdx, an entry of the resolution list.</summary>
   Private Sub scaleUI(args As Object)
     _currentRezIdx = args.desiredRezIdx
+    ' Applied even when the index is unchanged: the form was resized by hand.
+    _prevRezIndex = -99
     updateUIWithCurrentResolution(True, False)
   End Sub
 
@@ -1043,8 +1043,7 @@ Partial Public Class WebUI
                           Return Nothing
                         Else
                           _appForm.Timer1.Interval = interval_milliseconds
-                          'multicast delegates are awesome
-                          AddHandler _appForm.Timer1.Tick, AddressOf TimerTick
+                          ' EUIAppForm's Timer1_Tick hands each tick to TimerTick.
                           _appForm.Timer1.Enabled = True
                           fRet = True
                           Return Nothing
@@ -1055,10 +1054,8 @@ Partial Public Class WebUI
   End Function
 
   Public Sub DisableTimer()
-    ' The handler is removed only while the timer is enabled.
     If _appForm.Timer1.Enabled Then
       _appForm.Timer1.Enabled = False
-      RemoveHandler _appForm.Timer1.Tick, AddressOf TimerTick
     End If
 
   End Sub

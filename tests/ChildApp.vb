@@ -16,6 +16,8 @@ Public NotInheritable Class ChildApp
                 Dim steamForm As New EUIAppForm(settings)
                 Console.WriteLine($"UsingSteam {steamForm.WebUI.UsingSteam} SteamAppValid {steamForm.WebUI.SteamAppValid}")
                 Return
+            Case "WinPlace", "WinNoScale", "WinTiny"
+                WinTests.Child(mode, settings, args)
             Case Else
                 Throw New ArgumentException($"no child app {mode}")
         End Select
