@@ -124,6 +124,8 @@ Public Class API
             res.PageHandler = Nothing
         End If
 
+        ' The state persisted for the page we return to; OnLoadStart hands it on.
+        restoreThisPageState = If(g_WebUI._pageState.ContainsKey(res.instanceID), g_WebUI._pageState(res.instanceID), Nothing)
         ' Leaving the last history entry also discards all saved page state.
         If g_WebUI.History.Count = 0 Then g_WebUI._pageState.Clear()
 
@@ -141,19 +143,16 @@ Public Class API
         ' Names that already contain a dot are left alone.
         If Not res.url.Contains(".") Then res.url = String.Format("{0}.html", res.url)
 
-        If Utils.debuggerAttached() Then
-            Dim newID As String = Guid.NewGuid.ToString.Replace("-", "")
-            ' These flags are read when the load ends. The script call hands the stored instanceID
-            ' back so the page can restore its own state.
-            With g_WebUI
-                ._restorePageState = True
-                ._arrivedViaBackButton = True 'ONLY set this for the screen when processing.
-                ._setScrollPosOnLoadEnd = res.scrollPos
-                ._forceReloadOnNav = _forceReloadAfterNav
-                ._executeCodeOnLoadEnd = String.Format("_e.restorePageStateInvoke('{0}')", res.instanceID)
-                .executeJavaScript("window.location.href = '" & res.url & "';")
-            End With
-        End If
+        ' These flags are read when the load ends. The script call hands the stored instanceID
+        ' back so the page can restore its own state.
+        With g_WebUI
+            ._restorePageState = True
+            ._arrivedViaBackButton = True 'ONLY set this for the screen when processing.
+            ._setScrollPosOnLoadEnd = res.scrollPos
+            ._forceReloadOnNav = _forceReloadAfterNav
+            ._executeCodeOnLoadEnd = String.Format("_e.restorePageStateInvoke('{0}')", res.instanceID)
+            .executeJavaScript("window.location.href = '" & res.url & "';")
+        End With
 
     End Sub
 

@@ -31,7 +31,7 @@ Partial Public Class WebUI
     Private _cutsceneStopAudioOnClose As Boolean = True
     Friend _modalMode As Boolean
     Friend _pageState As New Dictionary(Of String, Object)
-    Private pageState As String
+    Private pageState As Object
     Friend _factory As ElectricSchemeHandlerFactory
     Friend hasMasterPage As Boolean
     Friend masterPageHandler As BasePageHandler

@@ -147,6 +147,12 @@ Partial Public Class WebUI
                             ' The typeof guard keeps pages without the _e script object from
                             ' raising an error.
                             executeJavaScript("if (typeof _e !== 'undefined') {_e.usingDefaultPageHandler = true}")
+                        Else
+                            If Not _url.ToLower.StartsWith("http") AndAlso Not _url.ToLower.StartsWith("https") Then
+                                MsgBox("No IPageHandler Class found for this page!")
+                            End If
+                            _lastPageWasExternal = True
+                            executeJavaScript($"var b = document.getElementsByTagName('body')[0];b.insertAdjacentHTML('beforebegin', ""<div style='opacity:.25;height:30px;background-color:black;color:white;width:100%'>External Website:&nbsp;{_browser.Address}</div>"");")
                         End If
                     Else
                         executeJavaScript("if (typeof _e !== 'undefined') {_e.usingDefaultPageHandler = false}")
@@ -342,13 +348,6 @@ Partial Public Class WebUI
                                 _browser.Reload(True)
                             End If
 
-
-                        ElseIf _activeHandler Is Nothing And _pageLoadComplete
-                            If Not _url.ToLower.StartsWith("http") AndAlso Not _url.ToLower.StartsWith("https") Then
-                                MsgBox("No IPageHandler Class found for this page!")
-                            End If
-                            _lastPageWasExternal = True
-                            executeJavaScript($"var b = document.getElementsByTagName('body')[0];b.insertAdjacentHTML('beforebegin', ""<div style='opacity:.25;height:30px;background-color:black;color:white;width:100%'>External Website:&nbsp;{_browser.Address}</div>"");")
                         End If
                     End If
 

@@ -156,7 +156,7 @@ Partial Public Class WebUI
         End Get
         Set(value As IPageHandler)
             _activeHandler = value
-            _activeHandlerBasePageHandler = DirectCast(_activeHandler, BasePageHandler)
+            _activeHandlerBasePageHandler = TryCast(_activeHandler, BasePageHandler)
 
             _browser.JavascriptObjectRepository.UnRegister("_page")
             For Each kvp In _dicExposed
@@ -405,7 +405,7 @@ Partial Public Class WebUI
         'As this is pressed before form is displayed we cannot determine screen when using primaryScreen
         Dim primScreen = Screen.PrimaryScreen
 
-        If UIDisabled AndAlso windowsKeyCode <> Keys.Escape Then Return False
+        If _uiDisabled AndAlso windowsKeyCode <> Keys.Escape Then Return False
 
         Dim bResults = False
 
@@ -440,7 +440,7 @@ Partial Public Class WebUI
                 End If
 
                 If vbHotKeyIntercceptHit = False Then
-                    g_myApp.HandleHotKey(Me, windowsKeyCode)
+                    g_myApp?.HandleHotKey(Me, windowsKeyCode)
                 End If
             Case Keys.Escape
                 HideSystemWarningStrip()
@@ -473,7 +473,7 @@ Partial Public Class WebUI
                     End If
 
                     If vbHotKeyIntercceptHit = False Then
-                        g_myApp.HandleHotKey(Me, Keys.Escape)
+                        g_myApp?.HandleHotKey(Me, Keys.Escape)
                     End If
 
                     fireJSEvent("eui_os_key_escape", Nothing)
@@ -535,7 +535,7 @@ Partial Public Class WebUI
                 If type = KeyType.KeyUp Then
                     If _pageModalIsVisible = False Then
                         If _allowF5Refresh AndAlso Not NAVDisabled OrElse debuggerAttached() And Not NAVDisabled Then
-                            Nav(_url, False, 0, False, False)
+                            Nav(_url, False, 0, False, True)
                         End If
                     End If
                 End If
@@ -586,7 +586,7 @@ Partial Public Class WebUI
                     End If
 
                     If vbHotKeyIntercceptHit = False Then
-                        g_myApp.HandleHotKey(Me, windowsKeyCode)
+                        g_myApp?.HandleHotKey(Me, windowsKeyCode)
                     End If
                 End If
 
@@ -595,7 +595,7 @@ Partial Public Class WebUI
     End Function
 
     Friend Function AllowBackNav() As Boolean
-        If _activeHandler IsNot Nothing Then Return DirectCast(_activeHandler, BasePageHandler).AllowBackNav() Else Return True
+        If TypeOf _activeHandler Is BasePageHandler Then Return DirectCast(_activeHandler, BasePageHandler).AllowBackNav() Else Return True
     End Function
 
 #End Region

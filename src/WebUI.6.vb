@@ -538,7 +538,7 @@ Partial Public Class WebUI
                         _history.Push(New HistoryElement(_browser.Address, _api.getscrollPos(), CType(_activeHandler, BasePageHandler).instanceID, CType(_activeHandler, BasePageHandler)))
 
                     Else
-                        _history.Push(New HistoryElement(_browser.Address, _api.getscrollPos(), "", CType(_activeHandler, BasePageHandler)))
+                        _history.Push(New HistoryElement(_browser.Address, _api.getscrollPos(), "", Nothing))
 
                     End If
 

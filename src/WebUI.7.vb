@@ -365,9 +365,9 @@ Partial Public Class WebUI
 
   Public Sub broadcastJSEvent(eventName As String, Optional args As Object = Nothing)
     'runCodeBroadcast all active handler code
-    If _activeHandler IsNot Nothing Then
-      ' The active page handler sees the event before the app handler. DirectCast throws if the
-      ' handler is not a BasePageHandler.
+    If TypeOf _activeHandler Is BasePageHandler Then
+      ' The active page handler sees the event before the app handler; a plain IPageHandler has
+      ' no HandleCustomEvent.
       DirectCast(_activeHandler, BasePageHandler).HandleCustomEvent(eventName, args)
     End If
 
