@@ -9,10 +9,10 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
 
     Friend _activePageModal As PageModalData
     ''' <summary>
-    ''' Modals are keyed by string. A second modal added under the same key cannot sit beside the
+    ''' Modals are keyed by name in any case. A second modal added under the same key cannot sit beside the
     ''' first.
     ''' </summary>
-    Friend _dicPageModals As New ConcurrentDictionary(Of String, PageModalData)
+    Friend _dicPageModals As New ConcurrentDictionary(Of String, PageModalData)(StringComparer.OrdinalIgnoreCase)
     Friend _pageModalIsVisible As Boolean
     Friend _findForm As frmFind
 

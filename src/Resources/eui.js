@@ -120,6 +120,12 @@
     });
   }
 
+  // A link to pagemodal://Name?k=v opens that page modal (OnShowFromLink) instead of navigating.
+  $(document).on('click', 'a[href^="pagemodal://"]', e => {
+    e.preventDefault();
+    _webUI.showPageModal(e.currentTarget.getAttribute('href'), null, false);
+  });
+
   $(document).on('click', '.system-warning-strip .close', () => {
     $('.system-warning-strip').hide();
     _e.sysytemWarningStripVisible = false;
