@@ -230,12 +230,12 @@ Public Class API
 
         ' Each element gets the disabled-by-eui marker, so enableUI only re-enables elements that
         ' this call disabled.
-        g_WebUI.executeJavaScript("$('a').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('.disable-ui').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('.ui.button').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('.ui.checkbox').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('a.ui').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('.menu .item').not('disabled').addClass('ui disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('a').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('.disable-ui').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('.ui.button').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('.ui.checkbox').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('a.ui').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('.menu .item').not('.disabled').addClass('ui disabled disabled-by-eui')")
 
         'Remove the disable css class from ele.  Keep the default value
         g_WebUI.executeJavaScript("$('.always-enabled-when-ui-disabled').removeClass('disabled');")
@@ -339,11 +339,11 @@ Public Class API
     End Function
 
     Sub showPleaseWait()
-
+        g_WebUI.showPleaseWait()
     End Sub
 
     Sub hidePleaseWait()
-
+        g_WebUI.hidePleaseWait()
     End Sub
 
     Sub messagePump()

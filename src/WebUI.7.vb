@@ -655,14 +655,18 @@ Partial Public Class WebUI
 #End Region
 
   Friend Sub showPleaseWait()
-
+    If Not _showWaitPage Then Return
+    hideBrowser()
+    _browserVisible = False
+    pleaseWaitShown()
   End Sub
 
   ''' <summary>
   ''' App is responsible for calling this function, so that we can update the status of the wait page
   ''' </summary>
   Friend Sub hidePleaseWait()
-
+    showBrowser()
+    pleaseWaitHidden()
   End Sub
 
 #Region "function to quickly 'find' the best resolution to fit gracefully on the current monitor"
