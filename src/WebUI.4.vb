@@ -64,6 +64,8 @@ Partial Public Class WebUI
         _da.executeSQL("create table if not exists settings (key text coallate nocase, value)", Nothing)
         Dim entry = _da.QuerySingleOrDefault(Of Object)("select value from settings where key = @key", New With {.key = key}, Nothing)
         If entry Is Nothing Then Return defaultValue
+        ' SQLite keeps a Boolean as 1 or 0: it comes back as the default's type.
+        If TypeOf defaultValue Is Boolean Then Return CBool(entry.value)
         Return entry.value
     End Function
 
