@@ -18,6 +18,7 @@ Public Class frmFind
     Public Sub OnFindResult(chromiumWebBrowser As IWebBrowser, browser As IBrowser, identifier As Integer, count As Integer, selectionRect As CefSharp.Structs.Rect, activeMatchOrdinal As Integer, finalUpdate As Boolean) Implements IFindHandler.OnFindResult
 
         _webUI.runOnUIThread(sub()
+             _findStack = count
              If count > 0 Then
                 btnNext.Enabled = activeMatchOrdinal >= 0
                 btnPrev.Enabled = activeMatchOrdinal >= 1
@@ -43,7 +44,7 @@ Public Class frmFind
     End Sub
 
     Private Sub btnPrev_Click(sender As Object, e As System.EventArgs) Handles btnPrev.Click
-        CefSharp.WebBrowserExtensions.Find(_webUI.Browser, 0, txtFind.Text, False, False, False)
+        CefSharp.WebBrowserExtensions.Find(_webUI.Browser, 0, txtFind.Text, False, False, _findStack > 0)
     End Sub
 
     Private Sub txtFind_GotFocus(sender As Object, e As System.EventArgs) Handles txtFind.GotFocus
