@@ -9,6 +9,8 @@ Public NotInheritable Class ChildApp
     Public Shared Sub Run(mode As String, args As String())
         Dim settings As New EUIAppSettings With {.appName = "JalsaRix Child " & mode, .startPage = "start.html", .supressAUStartUpLogo = True}
         Select Case mode
+            Case "Nav"
+                NavChildApp.Setup(settings, args)
             Case Else
                 Throw New ArgumentException($"no child app {mode}")
         End Select

@@ -11,6 +11,8 @@ Public NotInheritable Class TestApp
     Public Const AppName As String = "JalsaRix Tests"
     Public Shared ReadOnly Calls As New ConcurrentQueue(Of String)
     Private Shared _form As EUIAppForm
+    ''' <summary>The calls recorded while the app started (later tests clear Calls).</summary>
+    Public Shared StartCalls As String()
     Private Shared ReadOnly _started As New ManualResetEventSlim
 
     Public Shared Sub Record(entry As String)
@@ -32,7 +34,7 @@ Public NotInheritable Class TestApp
         SyncLock Calls
             If _form Is Nothing Then
                 Dim ui As New Thread(Sub()
-                                         _form = New EUIAppForm(New EUIAppSettings With {.appName = AppName, .startPage = "start.html", .supressAUStartUpLogo = True})
+                                         _form = New EUIAppForm(New EUIAppSettings With {.appName = AppName, .startPage = "start.html", .supressAUStartUpLogo = True, .allowF5Refresh = True, .allowBackSpaceKey = True})
                                          _started.Set()
                                          _form.Run()
                                      End Sub)
@@ -41,6 +43,7 @@ Public NotInheritable Class TestApp
                 ui.Start()
                 _started.Wait()
                 Assert.True(WaitFor(Function() Recorded().Contains("Start.OnLoadEnd")), "the start page did not load")
+                StartCalls = Recorded()
             End If
         End SyncLock
         Return _form

@@ -1,0 +1,100 @@
+Imports CefSharp
+
+''' <summary>
+''' The app of the "Nav" child (ChildApp): settings saved in one run and read in the next, the
+''' please-wait overlay, the form's context menu, F12, and the close that EuiApp.QueryUnload vetoes
+''' once. It prints what it sees, one "name=value" a line.
+''' </summary>
+Public Class NavChildApp
+    Inherits EuiApp
+    Private ReadOnly _step As String
+    Private _vetoed As Boolean
+
+    Public Shared Sub Setup(settings As EUIAppSettings, args As String())
+        Dim app As New NavChildApp(args(0))
+        settings.myApp = app
+        Dim t As New Threading.Thread(Sub() app.Run()) With {.IsBackground = True}
+        t.Start()
+        settings.allowDevTools = True
+        settings.showWaitSpinnerOnPageTransition = True
+    End Sub
+
+    Private Sub New([step] As String)
+        _step = [step]
+    End Sub
+
+    Public Overrides Sub ContextMenuClick(webui As WebUI, id As String)
+        Console.WriteLine("menu=" & id)
+    End Sub
+
+    Public Overrides Function QueryUnload() As Boolean
+        If _vetoed Then Return False
+        _vetoed = True
+        Return True
+    End Function
+
+    ''' <summary>Shows the form's context menu and clicks the item id with the mouse (xdotool), as the user would.</summary>
+    Private Shared Sub ChooseMenuItem(webui As WebUI, id As String)
+        Dim menu = webui.HostForm.ContextMenuStrip1
+        Dim at = OnUI(webui, Function()
+                                 menu.Show(webui.HostForm, New Point(20, 20))
+                                 Dim item = menu.Items.Cast(Of ToolStripItem)().First(Function(i) CStr(i.Tag) = id)
+                                 Return menu.PointToScreen(New Point(item.Bounds.X + 10, item.Bounds.Y + item.Bounds.Height \ 2))
+                             End Function)
+        Threading.Thread.Sleep(300)
+        Process.Start("xdotool", $"mousemove {at.X} {at.Y} click 1").WaitForExit()
+    End Sub
+
+    Private Shared Function OnUI(Of T)(webui As WebUI, code As Func(Of T)) As T
+        Return CType(webui.HostForm.Invoke(code), T)
+    End Function
+
+    Private Sub Run()
+        TestApp.WaitFor(Function() g_WebUI IsNot Nothing AndAlso g_WebUI.PageLoadComplete)
+        Dim webui = g_WebUI
+        Dim form = webui.HostForm
+        Select Case _step
+            Case "save"
+                webui.saveSetting("nav_flag", True)
+                webui.saveSetting("Nav_Count", 5)
+                webui.saveSetting("nav_gone", "x")
+                webui.deleteSetting("nav_gone")
+            Case "read"
+                Dim flag = webui.getSetting("nav_flag", False)
+                Console.WriteLine($"flag={flag.GetType().Name}:{flag}")
+                Console.WriteLine("count=" & webui.getSetting("Nav_Count", 0).ToString())
+                Console.WriteLine("gone=" & webui.getSetting("nav_gone", "none").ToString())
+            Case "ui"
+                Dim front = Function() OnUI(webui, Function() If(form.Controls.GetChildIndex(webui._browserWait) < form.Controls.GetChildIndex(webui.Browser), "wait", "page"))
+                g_API.showPleaseWait()
+                TestApp.WaitFor(Function() front() = "wait", 5)
+                Console.WriteLine("shown=" & front())
+                g_API.hidePleaseWait()
+                TestApp.WaitFor(Function() front() = "page", 5)
+                Console.WriteLine("hidden=" & front())
+
+                webui.AddContextMenuItem("NAV_ITEM", "Nav item")
+                TestApp.WaitFor(Function() OnUI(webui, Function() form.ContextMenuStrip1.Items.Count = 2), 5)
+                For Each id In {"NAV_ITEM", "DEV_TOOLS"}
+                    g_showedDevToolsForDebugger = False
+                    ChooseMenuItem(webui, id)
+                    TestApp.WaitFor(Function() g_showedDevToolsForDebugger OrElse id = "NAV_ITEM", 3)
+                    Console.WriteLine($"devtools {id}={g_showedDevToolsForDebugger}")
+                Next
+                g_showedDevToolsForDebugger = False
+                Dim b = webui.Browser
+                b.KeyboardHandler.OnKeyEvent(b, b.GetBrowser(), KeyType.KeyUp, Keys.F12, Keys.F12, CefEventFlags.None, False)
+                Console.WriteLine("devtools F12=" & g_showedDevToolsForDebugger)
+                webui.ClearContextMenuItem("NAV_ITEM", "Nav item")
+                TestApp.WaitFor(Function() OnUI(webui, Function() form.ContextMenuStrip1.Items.Count = 0), 5)
+                Console.WriteLine("items=" & OnUI(webui, Function() form.ContextMenuStrip1.Items.Count))
+        End Select
+        ' The first close is refused by QueryUnload, the second ends the app.
+        OnUI(webui, Function()
+                        form.Close()
+                        Return True
+                    End Function)
+        Console.WriteLine("open after veto=" & OnUI(webui, Function() form.Visible))
+        form.BeginInvoke(New MethodInvoker(AddressOf form.Close))
+    End Sub
+End Class
