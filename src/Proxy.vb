@@ -124,6 +124,8 @@ Public Class API
             res.PageHandler = Nothing
         End If
 
+        ' The state persisted for the page we return to; OnLoadStart hands it on.
+        restoreThisPageState = If(g_WebUI._pageState.ContainsKey(res.instanceID), g_WebUI._pageState(res.instanceID), Nothing)
         ' Leaving the last history entry also discards all saved page state.
         If g_WebUI.History.Count = 0 Then g_WebUI._pageState.Clear()
 
@@ -141,19 +143,16 @@ Public Class API
         ' Names that already contain a dot are left alone.
         If Not res.url.Contains(".") Then res.url = String.Format("{0}.html", res.url)
 
-        If Utils.debuggerAttached() Then
-            Dim newID As String = Guid.NewGuid.ToString.Replace("-", "")
-            ' These flags are read when the load ends. The script call hands the stored instanceID
-            ' back so the page can restore its own state.
-            With g_WebUI
-                ._restorePageState = True
-                ._arrivedViaBackButton = True 'ONLY set this for the screen when processing.
-                ._setScrollPosOnLoadEnd = res.scrollPos
-                ._forceReloadOnNav = _forceReloadAfterNav
-                ._executeCodeOnLoadEnd = String.Format("_e.restorePageStateInvoke('{0}')", res.instanceID)
-                .executeJavaScript("window.location.href = '" & res.url & "';")
-            End With
-        End If
+        ' These flags are read when the load ends. The script call hands the stored instanceID
+        ' back so the page can restore its own state.
+        With g_WebUI
+            ._restorePageState = True
+            ._arrivedViaBackButton = True 'ONLY set this for the screen when processing.
+            ._setScrollPosOnLoadEnd = res.scrollPos
+            ._forceReloadOnNav = _forceReloadAfterNav
+            ._executeCodeOnLoadEnd = String.Format("_e.restorePageStateInvoke('{0}')", res.instanceID)
+            .executeJavaScript("window.location.href = '" & res.url & "';")
+        End With
 
     End Sub
 
@@ -231,12 +230,12 @@ Public Class API
 
         ' Each element gets the disabled-by-eui marker, so enableUI only re-enables elements that
         ' this call disabled.
-        g_WebUI.executeJavaScript("$('a').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('.disable-ui').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('.ui.button').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('.ui.checkbox').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('a.ui').not('disabled').addClass('disabled disabled-by-eui')")
-        g_WebUI.executeJavaScript("$('.menu .item').not('disabled').addClass('ui disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('a').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('.disable-ui').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('.ui.button').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('.ui.checkbox').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('a.ui').not('.disabled').addClass('disabled disabled-by-eui')")
+        g_WebUI.executeJavaScript("$('.menu .item').not('.disabled').addClass('ui disabled disabled-by-eui')")
 
         'Remove the disable css class from ele.  Keep the default value
         g_WebUI.executeJavaScript("$('.always-enabled-when-ui-disabled').removeClass('disabled');")
@@ -340,11 +339,11 @@ Public Class API
     End Function
 
     Sub showPleaseWait()
-
+        g_WebUI.showPleaseWait()
     End Sub
 
     Sub hidePleaseWait()
-
+        g_WebUI.hidePleaseWait()
     End Sub
 
     Sub messagePump()

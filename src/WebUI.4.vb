@@ -65,6 +65,8 @@ Partial Public Class WebUI
         _da.executeSQL("create table if not exists settings (key text coallate nocase, value)", Nothing)
         Dim entry = _da.QuerySingleOrDefault(Of Object)("select value from settings where key = @key", New With {.key = key}, Nothing)
         If entry Is Nothing Then Return defaultValue
+        ' SQLite keeps a Boolean as 1 or 0: it comes back as the default's type.
+        If TypeOf defaultValue Is Boolean Then Return CBool(entry.value)
         Return entry.value
     End Function
 
@@ -157,7 +159,7 @@ Partial Public Class WebUI
         End Get
         Set(value As IPageHandler)
             _activeHandler = value
-            _activeHandlerBasePageHandler = DirectCast(_activeHandler, BasePageHandler)
+            _activeHandlerBasePageHandler = TryCast(_activeHandler, BasePageHandler)
 
             _browser.JavascriptObjectRepository.UnRegister("_page")
             For Each kvp In _dicExposed
@@ -407,7 +409,7 @@ Partial Public Class WebUI
         'As this is pressed before form is displayed we cannot determine screen when using primaryScreen
         Dim primScreen = Screen.PrimaryScreen
 
-        If UIDisabled AndAlso windowsKeyCode <> Keys.Escape Then Return False
+        If _uiDisabled AndAlso windowsKeyCode <> Keys.Escape Then Return False
 
         Dim bResults = False
 
@@ -442,7 +444,7 @@ Partial Public Class WebUI
                 End If
 
                 If vbHotKeyIntercceptHit = False Then
-                    g_myApp.HandleHotKey(Me, windowsKeyCode)
+                    g_myApp?.HandleHotKey(Me, windowsKeyCode)
                 End If
             Case Keys.Escape
                 HideSystemWarningStrip()
@@ -475,7 +477,7 @@ Partial Public Class WebUI
                     End If
 
                     If vbHotKeyIntercceptHit = False Then
-                        g_myApp.HandleHotKey(Me, Keys.Escape)
+                        g_myApp?.HandleHotKey(Me, Keys.Escape)
                     End If
 
                     fireJSEvent("eui_os_key_escape", Nothing)
@@ -537,7 +539,7 @@ Partial Public Class WebUI
                 If type = KeyType.KeyUp Then
                     If _pageModalIsVisible = False Then
                         If _allowF5Refresh AndAlso Not NAVDisabled OrElse debuggerAttached() And Not NAVDisabled Then
-                            Nav(_url, False, 0, False, False)
+                            Nav(_url, False, 0, False, True)
                         End If
                     End If
                 End If
@@ -588,7 +590,7 @@ Partial Public Class WebUI
                     End If
 
                     If vbHotKeyIntercceptHit = False Then
-                        g_myApp.HandleHotKey(Me, windowsKeyCode)
+                        g_myApp?.HandleHotKey(Me, windowsKeyCode)
                     End If
                 End If
 
@@ -597,7 +599,7 @@ Partial Public Class WebUI
     End Function
 
     Friend Function AllowBackNav() As Boolean
-        If _activeHandler IsNot Nothing Then Return DirectCast(_activeHandler, BasePageHandler).AllowBackNav() Else Return True
+        If TypeOf _activeHandler Is BasePageHandler Then Return DirectCast(_activeHandler, BasePageHandler).AllowBackNav() Else Return True
     End Function
 
 #End Region

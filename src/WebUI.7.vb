@@ -365,9 +365,9 @@ Partial Public Class WebUI
 
   Public Sub broadcastJSEvent(eventName As String, Optional args As Object = Nothing)
     'runCodeBroadcast all active handler code
-    If _activeHandler IsNot Nothing Then
-      ' The active page handler sees the event before the app handler. DirectCast throws if the
-      ' handler is not a BasePageHandler.
+    If TypeOf _activeHandler Is BasePageHandler Then
+      ' The active page handler sees the event before the app handler; a plain IPageHandler has
+      ' no HandleCustomEvent.
       DirectCast(_activeHandler, BasePageHandler).HandleCustomEvent(eventName, args)
     End If
 
@@ -651,14 +651,18 @@ Partial Public Class WebUI
 #End Region
 
   Friend Sub showPleaseWait()
-
+    If Not _showWaitPage Then Return
+    hideBrowser()
+    _browserVisible = False
+    pleaseWaitShown()
   End Sub
 
   ''' <summary>
   ''' App is responsible for calling this function, so that we can update the status of the wait page
   ''' </summary>
   Friend Sub hidePleaseWait()
-
+    showBrowser()
+    pleaseWaitHidden()
   End Sub
 
 #Region "function to quickly 'find' the best resolution to fit gracefully on the current monitor"

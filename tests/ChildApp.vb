@@ -18,6 +18,8 @@ Public NotInheritable Class ChildApp
                 Return
             Case "WinPlace", "WinNoScale", "WinTiny"
                 WinTests.Child(mode, settings, args)
+            Case "Nav"
+                NavChildApp.Setup(settings, args)
             Case Else
                 Throw New ArgumentException($"no child app {mode}")
         End Select

@@ -35,7 +35,7 @@ Public NotInheritable Class TestApp
         SyncLock Calls
             If _form Is Nothing Then
                 Dim ui As New Thread(Sub()
-                                         _form = New EUIAppForm(New EUIAppSettings With {.appName = AppName, .startPage = "start.html", .supressAUStartUpLogo = True, .enableWebScrapingEngine = True, .ajaxResponder = New ScAjax})
+                                         _form = New EUIAppForm(New EUIAppSettings With {.appName = AppName, .startPage = "start.html", .supressAUStartUpLogo = True, .enableWebScrapingEngine = True, .ajaxResponder = New ScAjax, .allowF5Refresh = True, .allowBackSpaceKey = True})
                                          _started.Set()
                                          _form.Run()
                                      End Sub)
