@@ -11,7 +11,6 @@ Public NotInheritable Class ChildApp
         Select Case mode
             Case "ScrSteam" ' args: app id [subscribed]; prints whether Steam is used unless the check ends the app
                 settings.steamAppId = CUInt(args(0))
-                Environment.SetEnvironmentVariable("XDG_DATA_HOME", IO.Path.Combine(IO.Path.GetTempPath(), "ScrSteam")) ' settings.db apart from the test app's
                 Steamworks.SteamApps.SubscribedForTest = args.Contains("subscribed")
                 Dim steamForm As New EUIAppForm(settings)
                 Console.WriteLine($"UsingSteam {steamForm.WebUI.UsingSteam} SteamAppValid {steamForm.WebUI.SteamAppValid}")
@@ -27,10 +26,15 @@ Public NotInheritable Class ChildApp
         form.Run()
     End Sub
 
-    ''' <summary>In the test: starts the child app and returns its process (stdout redirected).</summary>
+    ''' <summary>
+    ''' In the test: starts the child app and returns its process (stdout redirected). Each mode has a
+    ''' HOME of its own under the test run's, so its settings stay apart from the test app's and
+    ''' from other modes', and carry over between its runs.
+    ''' </summary>
     Public Shared Function Start(mode As String, ParamArray args As String()) As Process
         Dim info As New ProcessStartInfo("mono", $"""{GetType(ChildApp).Assembly.Location}"" --app {mode} {String.Join(" ", args)}") With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
+        info.EnvironmentVariables("HOME") = IO.Directory.CreateDirectory(IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "child-" & mode)).FullName
         Return Process.Start(info)
     End Function
 End Class

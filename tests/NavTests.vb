@@ -161,7 +161,7 @@ Public Class NavTests
         Assert.Contains($"_e.persistPageStateInvoke('{id}')", ScriptsSince(mark))
 
         ' The page, then the master, says no; NAV disabled and a visible modal refuse without asking.
-        Dim master As New NavPage
+        Dim master As New NavPage, appMaster = W.masterPageHandler
         Try
             For Each vetoer In {"NavTwo", "NavPage"}
                 TestApp.Clear()
@@ -170,11 +170,11 @@ Public Class NavTests
                 W.GoToPage("navone.html")
                 Assert.True(TestApp.WaitFor(Function() Has(vetoer & ".QueryUnload")))
                 NavPage.Veto = False
-                W.masterPageHandler = Nothing
+                W.masterPageHandler = appMaster
             Next
         Finally
             NavPage.Veto = False
-            W.masterPageHandler = Nothing
+            W.masterPageHandler = appMaster
         End Try
         Assert.False(Has("NavTwo.CloseDown"))
         W.disableNAV()

@@ -1,3 +1,6 @@
+' The tests share one app window, the X display and local server ports: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Module Program
     ''' <summary>
     ''' Runs the tests; with "--app mode ..." runs a child app instead (ChildApp), for the tests that

@@ -148,7 +148,6 @@ Public Class ScrSteamTests
             For Each f In files
                 File.Delete(f)
             Next
-            Directory.Delete(Path.Combine(Path.GetTempPath(), "ScrSteam"), True)
         End Try
     End Sub
 End Class

@@ -43,9 +43,9 @@ Module Ut2
 
     Sub Run(program As String, arguments As String)
         Dim p = Process.Start(New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Assert.True(p.ExitCode = 0, $"{program} {arguments} failed")
+        p.StandardOutput.ReadToEndAsync()
+        If Not p.WaitForExit(30000) Then p.Kill()
+        Assert.True(p.HasExited AndAlso p.ExitCode = 0, $"{program} {arguments} failed")
     End Sub
 End Module
 
@@ -162,13 +162,13 @@ Public Class Ut2AppTests
         File.WriteAllText(picked, "x")
         Dim os As New OSUtils
         Dim answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
-        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick""")
+        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
         Run("xdotool", $"type --delay 20 ""{picked}""")
         Run("xdotool", "key Return")
         Assert.Equal(picked, answer.Result)
 
         answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
-        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick""")
+        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
         Run("xdotool", "key Escape")
         Assert.Equal("", answer.Result)
     End Sub
