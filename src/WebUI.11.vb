@@ -31,6 +31,8 @@ Partial Public Class WebUI
             .Result = returnVal?.Result,
             .Success = returnVal?.Success
         }
+        ' A failed script or a null result gives T's default, as evaluateJavaScript gives Nothing.
+        If myEUIJSResponse.Result Is Nothing Then Return Nothing
         Dim sRet As String = JsonConvert.SerializeObject(myEUIJSResponse.Result)
         ' The round trip through JSON lets T be any type Json.NET can map the result onto, such as
         ' a class built from a JS object.
@@ -47,7 +49,8 @@ Partial Public Class WebUI
             .Success = returnVal?.Success
         }
         ' DirectCast applies no conversion, so the boxed result's runtime type must match T
-        ' exactly.
+        ' exactly. A failed script or a null result gives T's default.
+        If myEUIJSResponse.Result Is Nothing Then Return Nothing
         Dim aRet As T = DirectCast(myEUIJSResponse.Result, T)
         Return aRet
     End Function

@@ -21,9 +21,9 @@ Partial Public Class WebUI
     Public Function setHTML(selector As String, content As String, Optional append As Boolean = False) As String
 
         If content.Contains("""") Then
-        End If
-        If content.Contains("'") Then
-
+            ' As in the batch path: double quotes become single quotes inside the double-quoted
+            ' script string.
+            content = content.Replace("""", "'")
         End If
 
         If content.Contains(vbCrLf) Then
@@ -603,6 +603,9 @@ Partial Public Class WebUI
                                               _dicUnbindJSObjects.TryAdd(getActiveHandlerJSBoundObjectName, True)
                                           End If
                                           _browser.JavascriptObjectRepository.UnRegister(getActiveHandlerJSBoundObjectName)
+                                          ' Its other names go too, so the next page binds its own handler.
+                                          _browser.JavascriptObjectRepository.UnRegister(TypeName(_activeHandler))
+                                          _browser.JavascriptObjectRepository.UnRegister("_page")
 
                                       End If
 
@@ -610,6 +613,13 @@ Partial Public Class WebUI
                                           If Not _dicUnbindJSObjects.ContainsKey(getIncludeBoundObjectName(inc.Value)) Then
                                               _dicUnbindJSObjects.TryAdd(getIncludeBoundObjectName(inc.Value), True)
                                           End If
+                                          _browser.JavascriptObjectRepository.UnRegister(getIncludeBoundObjectName(inc.Value))
+                                          _browser.JavascriptObjectRepository.UnRegister(TypeName(inc.Value))
+                                      Next
+                                      For Each modal In _dicPageModals.Values
+                                          If modal.IPageModal Is Nothing Then Continue For
+                                          _browser.JavascriptObjectRepository.UnRegister(getModalBoundObjectName(modal.IPageModal))
+                                          _browser.JavascriptObjectRepository.UnRegister(TypeName(modal.IPageModal))
                                       Next
 
                                       _activeHandler = Nothing

@@ -324,6 +324,8 @@ Partial Public Class WebUI
 
 #Region "Debug"
     Public Sub ShowDevTools()
+        ' Without allowDevTools there is no debug browser: nothing to show.
+        If _browserHeadlessDebug Is Nothing Then Return
         g_showedDevToolsForDebugger = True
         runOnUIThreadSync(Function()
                               _browserHeadlessDebug.Visible = True
@@ -716,7 +718,8 @@ Partial Public Class WebUI
         ' they must not contain quotes.
         msg = msg.Replace("'", "\'")
         msg = msg.Replace("""", "\""")
-        Dim showProgress As String = ""
+        ' Fomantic takes 'top' or 'bottom' for a progress bar; anything else shows none.
+        Dim showProgress As String = If(progressBar, "bottom", "")
 
         If Not mustClickToDismiss Then
             executeJavaScript($"$('body').toast({{showProgress: '{showProgress}', title: '{title}', position: '{pos}', message: '{msg}', class: 'eui-exit-full-screen', className: {{toast: 'ui {color} message'}}  }});")
