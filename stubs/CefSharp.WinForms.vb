@@ -3,7 +3,8 @@
 ' own worker thread (as CEF calls its handlers off the UI thread): it gets each document from the
 ' registered scheme handler factories (or from the network for http/https without one), raises the
 ' request, load, display, keyboard, find and download callbacks JalsaRix handles, keeps the
-' document's source and the scripts it is sent, and paints the document's text.
+' document's source and the scripts it is sent, and paints the document's text. With a remote
+' debugging port set, http://localhost:<port>/json lists the open browsers as Chromium does.
 Imports System.IO
 Imports System.Net
 Imports System.Collections.Concurrent
@@ -20,6 +21,9 @@ Namespace CefSharp.WinForms
 
         ' A script that assigns a quoted URL to window.location.href or location.href navigates there.
         Private Shared ReadOnly NavigationScript As New Regex("(?<![\w.$])(?:window\.)?location\.href\s*=\s*(['""])(?<url>.*?)\1")
+        ' The open browsers, for the remote debugging server's page list.
+        Private Shared ReadOnly OpenBrowsers As New List(Of ChromiumWebBrowser)
+        Private ReadOnly _debugId As String = Guid.NewGuid().ToString("N").ToUpperInvariant()
 
         Private ReadOnly _lock As New Object
         Private ReadOnly _work As New BlockingCollection(Of Action)
@@ -57,6 +61,9 @@ Namespace CefSharp.WinForms
             _initialAddress = address
             _address = address
             _browser = New StandInBrowser(Me)
+            SyncLock OpenBrowsers
+                OpenBrowsers.Add(Me)
+            End SyncLock
             SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw Or ControlStyles.Selectable, True)
             BackColor = Color.White
             ForeColor = Color.Black
@@ -165,7 +172,7 @@ Namespace CefSharp.WinForms
                     If addToBackList AndAlso Not String.IsNullOrEmpty(_loadedAddress) AndAlso _loadedAddress <> url Then _backList.Add(_loadedAddress)
                     _loadedAddress = url
                     _address = url
-                    _document = response.Text
+                    _document = ShownDocument(response)
                     _documentText = VisibleText(_document)
                     frame.Url = url
                 End SyncLock
@@ -208,6 +215,8 @@ Namespace CefSharp.WinForms
             SplitUrl(request.Url, scheme, host)
 
             If scheme = "about" Then Return New FetchResponse(200, "text/html", New Byte() {})
+            Dim debugging = DebuggingTargets(request.Url)
+            If debugging IsNot Nothing Then Return debugging
 
             Dim registration = Cef.FindScheme(scheme, host)
             Dim handler As IResourceHandler = Nothing
@@ -221,6 +230,34 @@ Namespace CefSharp.WinForms
             errorCode = CefErrorCode.UnknownUrlScheme
             errorText = $"No handler for the scheme of {request.Url}"
             Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' What the remote debugging server answers at http://localhost:{port}/json: one entry per
+        ''' open browser, with its DevTools front end. Nothing for any other URL.
+        ''' </summary>
+        Private Shared Function DebuggingTargets(url As String) As FetchResponse
+            Dim port As Integer = Cef.RemoteDebuggingPort
+            Dim target As Uri = Nothing
+            If port = 0 OrElse Not Uri.TryCreate(url, UriKind.Absolute, target) OrElse Not target.IsLoopback OrElse
+               target.Port <> port OrElse target.AbsolutePath.TrimEnd("/"c) <> "/json" Then Return Nothing
+            Dim entries As New List(Of String)
+            SyncLock OpenBrowsers
+                For Each browser In OpenBrowsers
+                    Dim page As String = $"localhost:{port}/devtools/page/{browser._debugId}"
+                    Dim address As String = System.Web.HttpUtility.JavaScriptStringEncode(browser.Address, True)
+                    entries.Add($"{{""description"": """", ""devtoolsFrontendUrl"": ""/devtools/inspector.html?ws={page}"", ""id"": ""{browser._debugId}"", " &
+                                $"""title"": {address}, ""type"": ""page"", ""url"": {address}, ""webSocketDebuggerUrl"": ""ws://{page}""}}")
+                Next
+            End SyncLock
+            Return New FetchResponse(200, "application/json", Encoding.UTF8.GetBytes("[" & String.Join(", ", entries) & "]"))
+        End Function
+
+        ''' <summary>The document a response makes: Chromium shows plain text and JSON in a pre element.</summary>
+        Private Shared Function ShownDocument(response As FetchResponse) As String
+            Dim mime As String = If(response.MimeType, "").ToLowerInvariant()
+            If mime <> "text/plain" AndAlso mime <> "application/json" Then Return response.Text
+            Return "<html><head></head><body><pre>" & response.Text.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;") & "</pre></body></html>"
         End Function
 
         Private Shared Function RunHandler(handler As IResourceHandler, request As IRequest, ByRef errorCode As CefErrorCode, ByRef errorText As String) As FetchResponse
@@ -509,6 +546,9 @@ Namespace CefSharp.WinForms
 
         Protected Overrides Sub Dispose(disposing As Boolean)
             If disposing Then _work.CompleteAdding()
+            SyncLock OpenBrowsers
+                OpenBrowsers.Remove(Me)
+            End SyncLock
             MyBase.Dispose(disposing)
         End Sub
 

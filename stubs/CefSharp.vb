@@ -14,6 +14,7 @@ Namespace CefSharp
 
         Private Shared ReadOnly _lock As New Object
         Private Shared _schemes As New List(Of CefCustomScheme)
+        Private Shared _remoteDebuggingPort As Integer
 
         Private Sub New()
         End Sub
@@ -23,9 +24,17 @@ Namespace CefSharp
             If settings Is Nothing Then Throw New ArgumentNullException(NameOf(settings))
             SyncLock _lock
                 _schemes = New List(Of CefCustomScheme)(settings.CefCustomSchemes)
+                _remoteDebuggingPort = settings.RemoteDebuggingPort
             End SyncLock
             Return True
         End Function
+
+        ''' <summary>The port of the remote debugging server the settings asked for (0: none).</summary>
+        Friend Shared ReadOnly Property RemoteDebuggingPort As Integer
+            Get
+                Return _remoteDebuggingPort
+            End Get
+        End Property
 
         ''' <summary>No display scaling is set up here.</summary>
         Public Shared Sub EnableHighDPISupport()
