@@ -20,6 +20,8 @@ Public NotInheritable Class ChildApp
                 WinTests.Child(mode, settings, args)
             Case "Nav"
                 NavChildApp.Setup(settings, args)
+            Case "JsQueue", "JsDevTools"
+                JsTests.Child(mode, settings)
             Case Else
                 Throw New ArgumentException($"no child app {mode}")
         End Select

@@ -1,5 +1,7 @@
 Imports System.Text.RegularExpressions
+Imports System.Threading
 Imports CefSharp
+Imports CefSharp.WinForms
 
 ''' <summary>
 ''' The page-scripting API on the test window: the scripts each call sends (the browser stand-in's
@@ -72,10 +74,10 @@ Public Class JsTests
                                w.html("#dropped", "x")
                                w.html_ClearBatch()
                                w.html("#v", "after")
-                               w.showToast("it's ""done""", "Saved", progressBar:=True)
+                               w.showToast("it's ""done""", "Bob's", progressBar:=True)
                                w.showToast("stay", mustClickToDismiss:=True)
-                               w.setLeftWindowRegion("<b>L</b>")
-                               w.setCenterWindowRegion("C")
+                               w.setLeftWindowRegion("<b class='l'>L</b>")
+                               w.setCenterWindowRegion("Bob's")
                                w.setRightWindowRegion("R")
                            End Sub)
         Assert.Equal("jQuery(""#t"").html(""<a href='x'>it's</a>"");", direct)
@@ -85,10 +87,10 @@ Public Class JsTests
         Assert.DoesNotContain(scripts, Function(s) s.Contains("#dropped"))
         Assert.Contains("jQuery(""#v"").html(""after"");", scripts)
         Dim toast = Assert.Single(scripts, Function(s) s.Contains("message: 'it\'s \""done\""'"))
-        Assert.Contains("showProgress: 'bottom', title: 'Saved'", toast)
+        Assert.Contains("showProgress: 'bottom', title: 'Bob\'s'", toast)
         Assert.Contains("displayTime: 0, closeIcon: true, showProgress: '', title: '', position: 'top right', message: 'stay'", Assert.Single(scripts, Function(s) s.Contains("'stay'")))
-        Assert.Contains("_e.setLeftWindowRegion('<b>L</b>')", scripts)
-        Assert.Contains("$('.eui-center-window-region').empty().append('C');", scripts)
+        Assert.Contains("_e.setLeftWindowRegion('<b class=\'l\'>L</b>')", scripts)
+        Assert.Contains("$('.eui-center-window-region').empty().append('Bob\'s');", scripts)
         Assert.Contains("_e.setRightWindowRegion('R')", scripts)
     End Sub
 
@@ -217,6 +219,83 @@ Public Class JsTests
         Assert.Equal({"console.warn(""hello"");", "console.log(""plain"");"}, scripts)
         Assert.Null(w.getHeadlessDebugBrowser())
     End Sub
+
+    ''' <summary>Runs a child app to its end and returns what it printed.</summary>
+    Private Shared Function ChildOutput(mode As String) As String()
+        Using child = ChildApp.Start(mode)
+            Dim output = child.StandardOutput.ReadToEndAsync()
+            If Not child.WaitForExit(60000) Then child.Kill()
+            Return output.Result.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ScriptsSentBeforeThePageCanRunThemAreHeldThenSentFirstInOrder()
+        Dim lines = ChildOutput("JsQueue")
+        Dim main = lines.Where(Function(l) l.StartsWith("main: ")).Select(Function(l) l.Substring(6)).ToList()
+        Dim first = main.IndexOf("jsQueued(1)")
+        Assert.InRange(first, 0, main.Count - 3)
+        Assert.Contains("_e.exec(function() {", main(first + 1))
+        Assert.Contains("jsQueued(2)", main(first + 1))
+        Assert.Equal("window._euidebug = false;", main(first + 2))
+        Assert.Contains("wait: jsWait()", lines)
+        Assert.DoesNotContain("jsWait()", main)
+        ' Here there is no wait browser: the script is dropped.
+        Assert.DoesNotContain("jsNoWait()", Sent(Sub() TestApp.WebUI.executeJavaScriptWaitBrowser("jsNoWait()")))
+    End Sub
+
+    <Fact>
+    Public Sub DevToolsWhenAllowedStartChromeWithThePagesDevToolsFrontEnd()
+        ' chrome.exe is echo here: it prints the arguments it is started with.
+        Dim bin = IO.Path.Combine(IO.Path.GetTempPath(), "JsChrome")
+        IO.Directory.CreateDirectory(bin)
+        IO.File.Copy("/bin/echo", IO.Path.Combine(bin, "chrome.exe"), True)
+        Dim path = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", bin & IO.Path.PathSeparator & path)
+        Dim lines As String()
+        Try
+            lines = ChildOutput("JsDevTools")
+        Finally
+            Environment.SetEnvironmentVariable("PATH", path)
+            IO.Directory.Delete(bin, True)
+        End Try
+        Dim launch = Assert.Single(lines, Function(l) l.StartsWith("--app="))
+        Assert.Matches("^--app=http://localhost:(\d+)/devtools/inspector\.html\?ws=localhost:\1/devtools/page/\w+ --user-data-dir=\S+debugger_cache$", launch)
+    End Sub
+
+    ''' <summary>In the child app: its settings, and what it does once its start page has loaded.</summary>
+    Friend Shared Sub Child(mode As String, settings As EUIAppSettings)
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", IO.Path.Combine(IO.Path.GetTempPath(), mode)) ' settings.db apart from the test app's
+        If mode = "JsQueue" Then
+            settings.startPage = "jsqueue.html"
+            settings.showWaitSpinnerOnPageTransition = True
+        Else
+            settings.allowDevTools = True
+        End If
+        Dim steps As New Thread(Sub() ChildSteps(mode)) With {.IsBackground = True}
+        steps.Start()
+    End Sub
+
+    Private Shared Sub ChildSteps(mode As String)
+        TestApp.WaitFor(Function() TestApp.Recorded().Any(Function(c) c.EndsWith(".OnLoadEnd")), 60)
+        Dim form = g_HostForm
+        Dim browsers = CType(form.Invoke(Function() form.Controls.OfType(Of ChromiumWebBrowser)().ToList()), List(Of ChromiumWebBrowser))
+        If mode = "JsQueue" Then
+            Dim wait = browsers.Single(Function(b) b.Address.Contains("wait"))
+            TestApp.WaitFor(Function() wait.CanExecuteJavascriptInMainFrame)
+            g_WebUI.executeJavaScriptWaitBrowser("jsWait()")
+            For Each b In {browsers(0), wait}
+                For Each s In b.ExecutedScripts
+                    Console.WriteLine(If(b Is wait, "wait: ", "main: ") & s.Replace(vbLf, " "))
+                Next
+            Next
+        Else
+            Dim debug = g_WebUI.getHeadlessDebugBrowser()
+            g_WebUI.ShowDevTools()
+            TestApp.WaitFor(Function() Not CBool(form.Invoke(Function() debug.Visible)))
+        End If
+        form.Invoke(New Action(AddressOf form.Close))
+    End Sub
 End Class
 
 Public Class JsPage
@@ -239,6 +318,16 @@ End Class
 
 Public Class JsBind
     Inherits RecordingPage
+End Class
+
+''' <summary>Child app JsQueue's start page: it sends scripts before its page can run any.</summary>
+Public Class JsQueue
+    Inherits RecordingPage
+    Public Overrides Sub OnLoadStart(webui As WebUI, queryStringParams As Specialized.NameValueCollection)
+        MyBase.OnLoadStart(webui, queryStringParams)
+        webui.executeJavaScript("jsQueued(1)")
+        webui.executeCodeAfterRender("jsQueued(2)")
+    End Sub
 End Class
 
 Public Class JsInclude
