@@ -324,6 +324,8 @@ Partial Public Class WebUI
 
 #Region "Debug"
     Public Sub ShowDevTools()
+        ' Without allowDevTools there is no debug browser: nothing to show.
+        If _browserHeadlessDebug Is Nothing Then Return
         g_showedDevToolsForDebugger = True
         runOnUIThreadSync(Function()
                               _browserHeadlessDebug.Visible = True
@@ -712,11 +714,13 @@ Partial Public Class WebUI
 
     End Sub
     Public Sub showToast(msg As String, Optional title As String = "", Optional pos As String = "top right", Optional mustClickToDismiss As Boolean = False, Optional progressBar As Boolean = False, Optional color As String = "black")
-        ' Only msg is escaped; title, pos and color go into single-quoted script as they are, so
+        ' msg and title are escaped; pos and color go into single-quoted script as they are, so
         ' they must not contain quotes.
         msg = msg.Replace("'", "\'")
         msg = msg.Replace("""", "\""")
-        Dim showProgress As String = ""
+        title = title.Replace("'", "\'")
+        ' Fomantic takes 'top' or 'bottom' for a progress bar; anything else shows none.
+        Dim showProgress As String = If(progressBar, "bottom", "")
 
         If Not mustClickToDismiss Then
             executeJavaScript($"$('body').toast({{showProgress: '{showProgress}', title: '{title}', position: '{pos}', message: '{msg}', class: 'eui-exit-full-screen', className: {{toast: 'ui {color} message'}}  }});")
