@@ -32,21 +32,9 @@ Public NotInheritable Class ScrServer
         Directory.CreateDirectory(Dir)
         File.WriteAllText(Path.Combine(Dir, "page.html"), "<html><body><h1>Scraped on 127.0.0.1</h1></body></html>")
         File.WriteAllText(Path.Combine(Dir, "data.csv"), "fruit,count" & vbLf & "apple,3" & vbLf)
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
         Url = $"http://127.0.0.1:{port}/"
-        _server = Process.Start(New ProcessStartInfo("python3", $"-m http.server {port} --bind 127.0.0.1 --directory ""{Dir}""") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
-        Assert.True(TestApp.WaitFor(Function()
-                                        Try
-                                            Using client As New TcpClient("127.0.0.1", port)
-                                            End Using
-                                            Return True
-                                        Catch ex As SocketException
-                                            Return False
-                                        End Try
-                                    End Function), "the local HTTP server did not start")
+        _server = StartServer("python3", $"-m http.server {port} --bind 127.0.0.1 --directory ""{Dir}""", port)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
