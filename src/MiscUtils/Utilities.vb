@@ -38,7 +38,7 @@ Namespace MiscUtils
         End Class
 
         Private ReadOnly _dicOnCompleteCallbacks As New Dictionary(Of String, OnTweenCompleteParams)
-        ''' <summary>Set when the window changes state, so positions are read again.</summary>
+        ''' <summary>Set by WindowStateChanged when the window changes state.</summary>
         Friend _secondPassPositionAdjust As Boolean
         Private ReadOnly _lstEasingStrings As New List(Of String)
 
