@@ -1,6 +1,5 @@
 ' Stand-in for System.Speech.Synthesis (Windows' speech synthesizer; Mono has none): hands the text
-' to espeak-ng (Debian package espeak-ng), which plays it or, after SetOutputToWaveFile, writes it to
-' a .wav file.
+' to espeak-ng (Debian package espeak-ng), which speaks it.
 Imports System.Diagnostics
 Imports System.Text
 
@@ -12,7 +11,6 @@ Namespace System.Speech.Synthesis
         Private ReadOnly _running As New List(Of Process)
         Private _rate As Integer = 0
         Private _volume As Integer = 100
-        Private _waveFile As String
 
         ''' <summary>Speaking rate, -10 (slowest) to 10 (fastest).</summary>
         Public Property Rate As Integer
@@ -36,12 +34,6 @@ Namespace System.Speech.Synthesis
             End Set
         End Property
 
-        ''' <summary>From now on speech is written to this .wav file instead of played.</summary>
-        Public Sub SetOutputToWaveFile(path As String)
-            If path Is Nothing Then Throw New ArgumentNullException(NameOf(path))
-            _waveFile = IO.Path.GetFullPath(path)
-        End Sub
-
         ''' <summary>Speaks the text and returns when it is done.</summary>
         Public Sub Speak(textToSpeak As String)
             Dim espeak As Process = Start(textToSpeak)
@@ -64,7 +56,6 @@ Namespace System.Speech.Synthesis
         Private Function Start(textToSpeak As String) As Process
             If textToSpeak Is Nothing Then Throw New ArgumentNullException(NameOf(textToSpeak))
             Dim arguments As String = $"--stdin -b 1 -s {175 + _rate * 20} -a {_volume * 2}"
-            If _waveFile IsNot Nothing Then arguments &= " -w " & Quote(_waveFile)
             Dim info As New ProcessStartInfo("espeak-ng", arguments) With {
                 .UseShellExecute = False,
                 .RedirectStandardInput = True,
@@ -79,11 +70,6 @@ Namespace System.Speech.Synthesis
             espeak.StandardInput.BaseStream.Write(bytes, 0, bytes.Length)
             espeak.StandardInput.Close()
             Return espeak
-        End Function
-
-        ' One argument in double quotes, with its backslashes and quotes escaped.
-        Private Shared Function Quote(argument As String) As String
-            Return """" & argument.Replace("\", "\\").Replace("""", "\""") & """"
         End Function
 
         Private Sub Forget(espeak As Process)
