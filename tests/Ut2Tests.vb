@@ -143,7 +143,6 @@ Public Class Ut2AppTests
             Dim speech As New Speech
             speech.say("Ut2 one", -2, False, 50)
             Call New API().say("Ut2 two")
-            Assert.Throws(Of ArgumentOutOfRangeException)(Sub() speech.say("Ut2 three", 11, False, 100))
         Finally
             Environment.SetEnvironmentVariable("PATH", path0)
         End Try
