@@ -125,7 +125,7 @@ Namespace CefSharp.WinForms
         ''' cancelled. Runs on the caller's thread.
         ''' </summary>
         Public Function Fetch(url As String, Optional postBody As String = Nothing) As FetchResponse
-            Return GetResponse(New StandInRequest(url, postBody), Nothing, Nothing)
+            Return GetResponse(New StandInRequest(url, postBody))
         End Function
 
 #Region "Navigation"
@@ -157,15 +157,13 @@ Namespace CefSharp.WinForms
 
             RaiseLoadingState(True)
 
-            Dim errorCode As CefErrorCode
-            Dim errorText As String = Nothing
-            Dim response = GetResponse(request, errorCode, errorText)
+            Dim response = GetResponse(request)
 
             If response Is Nothing Then
-                LoadHandler?.OnLoadError(Me, New LoadErrorEventArgs(_browser, frame, errorCode, errorText, url))
+                LoadHandler?.OnLoadError(Me, New LoadErrorEventArgs())
             ElseIf DownloadHandler IsNot Nothing AndAlso IsDownload(response.MimeType) Then
                 ' A file the browser saves rather than shows: the page stays as it is.
-                Dim item As New DownloadItem With {.Url = url, .MimeType = response.MimeType, .SuggestedFileName = FileNameFromUrl(url)}
+                Dim item As New DownloadItem With {.MimeType = response.MimeType, .SuggestedFileName = FileNameFromUrl(url)}
                 DownloadHandler.OnBeforeDownload(Me, _browser, item, New BeforeDownloadCallback(Me, item, response.Bytes))
             Else
                 SyncLock _lock
@@ -176,19 +174,19 @@ Namespace CefSharp.WinForms
                     _documentText = VisibleText(_document)
                     frame.Url = url
                 End SyncLock
-                DisplayHandler?.OnAddressChanged(Me, New AddressChangedEventArgs(_browser, url))
-                LoadHandler?.OnFrameLoadStart(Me, New FrameLoadStartEventArgs(_browser, frame))
+                DisplayHandler?.OnAddressChanged(Me, New AddressChangedEventArgs())
+                LoadHandler?.OnFrameLoadStart(Me, New FrameLoadStartEventArgs())
                 Repaint()
                 _documentLoaded = True
                 RenderProcessMessageHandler?.OnContextCreated(Me, _browser, frame)
-                LoadHandler?.OnFrameLoadEnd(Me, New FrameLoadEndEventArgs(_browser, frame, response.StatusCode))
+                LoadHandler?.OnFrameLoadEnd(Me, New FrameLoadEndEventArgs())
             End If
 
             RaiseLoadingState(False)
         End Sub
 
         Private Sub RaiseLoadingState(isLoading As Boolean)
-            Dim args As New LoadingStateChangedEventArgs(_browser, CanGoBack, isLoading)
+            Dim args As New LoadingStateChangedEventArgs(_browser, isLoading)
             LoadHandler?.OnLoadingStateChange(Me, args)
             RaiseEvent LoadingStateChanged(Me, args)
         End Sub
@@ -208,9 +206,9 @@ Namespace CefSharp.WinForms
 
         ''' <summary>
         ''' The response to a request: from the scheme handler factory registered for the URL's scheme
-        ''' and host, else from the network for http/https. Nothing (with the error) when it fails.
+        ''' and host, else from the network for http/https. Nothing when it fails.
         ''' </summary>
-        Private Function GetResponse(request As StandInRequest, ByRef errorCode As CefErrorCode, ByRef errorText As String) As FetchResponse
+        Private Function GetResponse(request As StandInRequest) As FetchResponse
             Dim scheme As String = "", host As String = ""
             SplitUrl(request.Url, scheme, host)
 
@@ -224,11 +222,8 @@ Namespace CefSharp.WinForms
                 handler = registration.SchemeHandlerFactory.Create(_browser, _browser.Frame, scheme, request)
             End If
 
-            If handler IsNot Nothing Then Return RunHandler(handler, request, errorCode, errorText)
-            If scheme = "http" OrElse scheme = "https" Then Return FetchFromNetwork(request, errorCode, errorText)
-
-            errorCode = CefErrorCode.UnknownUrlScheme
-            errorText = $"No handler for the scheme of {request.Url}"
+            If handler IsNot Nothing Then Return RunHandler(handler, request)
+            If scheme = "http" OrElse scheme = "https" Then Return FetchFromNetwork(request)
             Return Nothing
         End Function
 
@@ -260,7 +255,7 @@ Namespace CefSharp.WinForms
             Return "<html><head></head><body><pre>" & response.Text.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;") & "</pre></body></html>"
         End Function
 
-        Private Shared Function RunHandler(handler As IResourceHandler, request As IRequest, ByRef errorCode As CefErrorCode, ByRef errorText As String) As FetchResponse
+        Private Shared Function RunHandler(handler As IResourceHandler, request As IRequest) As FetchResponse
             Try
                 Dim callback As New StandInCallback()
                 Dim result As CefReturnValue = handler.ProcessRequestAsync(request, callback)
@@ -273,19 +268,11 @@ Namespace CefSharp.WinForms
                     Case Else
                         ' ContinueAsync, or any other value (the handlers return CType(-1, ...) after
                         ' Continue()): handled once the handler has called Continue().
-                        If Not callback.WaitForAnswer(TimeSpan.FromSeconds(30)) Then
-                            errorCode = CefErrorCode.TimedOut
-                            errorText = $"The handler for {request.Url} did not answer"
-                            Return Nothing
-                        End If
+                        If Not callback.WaitForAnswer(TimeSpan.FromSeconds(30)) Then Return Nothing
                         handled = callback.Continued
                 End Select
 
-                If Not handled Then
-                    errorCode = CefErrorCode.Aborted
-                    errorText = $"The handler for {request.Url} cancelled the request"
-                    Return Nothing
-                End If
+                If Not handled Then Return Nothing
 
                 Return New FetchResponse(handler.StatusCode, handler.MimeType, ReadAll(handler.Stream))
             Finally
@@ -302,12 +289,12 @@ Namespace CefSharp.WinForms
             End Using
         End Function
 
-        Private Shared Function FetchFromNetwork(request As IRequest, ByRef errorCode As CefErrorCode, ByRef errorText As String) As FetchResponse
+        Private Shared Function FetchFromNetwork(request As IRequest) As FetchResponse
             Dim response As HttpWebResponse
             Try
                 Dim web = CType(WebRequest.Create(request.Url), HttpWebRequest)
-                web.Method = request.Method
                 If request.PostData IsNot Nothing Then
+                    web.Method = "POST"
                     Dim body As Byte() = request.PostData.Elements(0).Bytes
                     web.ContentLength = body.Length
                     Using requestStream = web.GetRequestStream()
@@ -318,8 +305,6 @@ Namespace CefSharp.WinForms
             Catch ex As WebException When ex.Response IsNot Nothing
                 response = CType(ex.Response, HttpWebResponse)
             Catch ex As Exception
-                errorCode = CefErrorCode.Failed
-                errorText = ex.Message
                 Return Nothing
             End Try
             Using response
@@ -687,7 +672,6 @@ Namespace CefSharp.WinForms
             Dim path As String = IO.Path.GetFullPath(If(String.IsNullOrEmpty(downloadPath), _item.SuggestedFileName, downloadPath))
             Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
             File.WriteAllBytes(path, _bytes)
-            _item.FullPath = path
             _item.IsComplete = True
             _owner.DownloadHandler?.OnDownloadUpdated(_owner, _owner.GetBrowser(), _item, Me)
         End Sub

@@ -121,14 +121,10 @@ Namespace CefSharp
         Public Property MimeType As String Implements IResourceHandler.MimeType
         Public Property StatusCode As Integer Implements IResourceHandler.StatusCode
         Public Property ResponseLength As Long?
-        Public Property Charset As String
-        Public Property AutoDisposeStream As Boolean
 
-        Public Sub New(Optional mimeType As String = "text/html", Optional stream As IO.Stream = Nothing, Optional autoDisposeStream As Boolean = False, Optional charset As String = Nothing)
+        Public Sub New(Optional mimeType As String = "text/html", Optional stream As IO.Stream = Nothing)
             Me.MimeType = mimeType
             Me.Stream = stream
-            Me.AutoDisposeStream = autoDisposeStream
-            Me.Charset = charset
             Me.StatusCode = 200
         End Sub
 
@@ -149,8 +145,7 @@ Namespace CefSharp
             Return memory
         End Function
 
-        Public Overridable Sub Dispose() Implements IDisposable.Dispose
-            If AutoDisposeStream AndAlso Stream IsNot Nothing Then Stream.Dispose()
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
@@ -168,7 +163,6 @@ Namespace CefSharp
 
     Public Interface IRequest
         ReadOnly Property Url As String
-        ReadOnly Property Method As String
         ReadOnly Property PostData As IPostData
     End Interface
 
@@ -196,28 +190,16 @@ Namespace CefSharp
         Implements IRequest
 
         Private ReadOnly _url As String
-        Private ReadOnly _method As String
         Private ReadOnly _postData As IPostData
 
         Public Sub New(url As String, Optional body As String = Nothing)
             _url = url
-            If body Is Nothing Then
-                _method = "GET"
-            Else
-                _method = "POST"
-                _postData = New StandInPostData(Encoding.UTF8.GetBytes(body))
-            End If
+            If body IsNot Nothing Then _postData = New StandInPostData(Encoding.UTF8.GetBytes(body))
         End Sub
 
         Public ReadOnly Property Url As String Implements IRequest.Url
             Get
                 Return _url
-            End Get
-        End Property
-
-        Public ReadOnly Property Method As String Implements IRequest.Method
-            Get
-                Return _method
             End Get
         End Property
 
@@ -355,7 +337,6 @@ Namespace CefSharp
     End Class
 
     Public Class JavascriptException
-        Public Property Message As String
     End Class
 
     Public Class BindingOptions
@@ -455,10 +436,8 @@ Namespace CefSharp
 #Region "Handler parameter types"
 
     Public Class DownloadItem
-        Public Property Url As String
         Public Property SuggestedFileName As String
         Public Property MimeType As String
-        Public Property FullPath As String
         Public Property IsComplete As Boolean
     End Class
 
@@ -515,74 +494,32 @@ Namespace CefSharp
 
     Public Class LoadingStateChangedEventArgs
         Inherits EventArgs
-        Public Sub New(browser As IBrowser, canGoBack As Boolean, isLoading As Boolean)
+        Public Sub New(browser As IBrowser, isLoading As Boolean)
             Me.Browser = browser
-            Me.CanGoBack = canGoBack
             Me.IsLoading = isLoading
         End Sub
         Public ReadOnly Property Browser As IBrowser
-        Public ReadOnly Property CanGoBack As Boolean
         Public ReadOnly Property IsLoading As Boolean
     End Class
 
     Public Class FrameLoadStartEventArgs
         Inherits EventArgs
-        Public Sub New(browser As IBrowser, frame As IFrame)
-            Me.Browser = browser
-            Me.Frame = frame
-            Me.Url = frame.Url
-        End Sub
-        Public ReadOnly Property Browser As IBrowser
-        Public ReadOnly Property Frame As IFrame
-        Public ReadOnly Property Url As String
     End Class
 
     Public Class FrameLoadEndEventArgs
         Inherits EventArgs
-        Public Sub New(browser As IBrowser, frame As IFrame, httpStatusCode As Integer)
-            Me.Browser = browser
-            Me.Frame = frame
-            Me.Url = frame.Url
-            Me.HttpStatusCode = httpStatusCode
-        End Sub
-        Public ReadOnly Property Browser As IBrowser
-        Public ReadOnly Property Frame As IFrame
-        Public ReadOnly Property Url As String
-        Public ReadOnly Property HttpStatusCode As Integer
     End Class
 
     Public Class LoadErrorEventArgs
         Inherits EventArgs
-        Public Sub New(browser As IBrowser, frame As IFrame, errorCode As CefErrorCode, errorText As String, failedUrl As String)
-            Me.Browser = browser
-            Me.Frame = frame
-            Me.ErrorCode = errorCode
-            Me.ErrorText = errorText
-            Me.FailedUrl = failedUrl
-        End Sub
-        Public ReadOnly Property Browser As IBrowser
-        Public ReadOnly Property Frame As IFrame
-        Public ReadOnly Property ErrorCode As CefErrorCode
-        Public ReadOnly Property ErrorText As String
-        Public ReadOnly Property FailedUrl As String
     End Class
 
     Public Class AddressChangedEventArgs
         Inherits EventArgs
-        Public Sub New(browser As IBrowser, address As String)
-            Me.Browser = browser
-            Me.Address = address
-        End Sub
-        Public ReadOnly Property Browser As IBrowser
-        Public ReadOnly Property Address As String
     End Class
 
     Public Class TitleChangedEventArgs
         Inherits EventArgs
-        Public Sub New(title As String)
-            Me.Title = title
-        End Sub
-        Public ReadOnly Property Title As String
     End Class
 
     Public Class StatusMessageEventArgs
@@ -609,49 +546,30 @@ Namespace CefSharp
         RawKeyDown
         KeyDown
         KeyUp
-        [Char]
     End Enum
 
     <Flags>
     Public Enum CefEventFlags
         None = 0
-        CapsLockOn = 1
         ShiftDown = 2
         ControlDown = 4
         AltDown = 8
     End Enum
 
     Public Enum LogSeverity
-        [Default]
-        Verbose
-        Info
-        Warning
-        [Error]
         Fatal
-        Disable
     End Enum
 
     Public Enum CefErrorCode
         None = 0
-        Failed = -2
-        Aborted = -3
-        TimedOut = -7
-        UnknownUrlScheme = -302
     End Enum
 
     Public Enum WindowOpenDisposition
         Unknown
-        CurrentTab
-        NewForegroundTab
-        NewBackgroundTab
-        NewPopup
-        NewWindow
     End Enum
 
     Public Enum CefTerminationStatus
         AbnormalTermination
-        ProcessWasKilled
-        ProcessCrashed
     End Enum
 
     Public Enum CefMenuCommand
