@@ -39,4 +39,13 @@ Public NotInheritable Class ChildApp
         info.EnvironmentVariables("HOME") = IO.Directory.CreateDirectory(IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "child-" & mode)).FullName
         Return Process.Start(info)
     End Function
+
+    ''' <summary>In the test: runs the child app to its end (killed after a minute) and returns what it printed.</summary>
+    Public Shared Function Output(mode As String, ParamArray args As String()) As String
+        Using child = Start(mode, args)
+            Dim text = child.StandardOutput.ReadToEndAsync()
+            If Not child.WaitForExit(60000) Then child.Kill()
+            Return text.Result
+        End Using
+    End Function
 End Class

@@ -220,13 +220,9 @@ Public Class JsTests
         Assert.Null(w.getHeadlessDebugBrowser())
     End Sub
 
-    ''' <summary>Runs a child app to its end and returns what it printed.</summary>
+    ''' <summary>Runs a child app to its end and returns the lines it printed.</summary>
     Private Shared Function ChildOutput(mode As String) As String()
-        Using child = ChildApp.Start(mode)
-            Dim output = child.StandardOutput.ReadToEndAsync()
-            If Not child.WaitForExit(60000) Then child.Kill()
-            Return output.Result.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-        End Using
+        Return ChildApp.Output(mode).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
     <Fact>
@@ -265,7 +261,6 @@ Public Class JsTests
 
     ''' <summary>In the child app: its settings, and what it does once its start page has loaded.</summary>
     Friend Shared Sub Child(mode As String, settings As EUIAppSettings)
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", IO.Path.Combine(IO.Path.GetTempPath(), mode)) ' settings.db apart from the test app's
         If mode = "JsQueue" Then
             settings.startPage = "jsqueue.html"
             settings.showWaitSpinnerOnPageTransition = True

@@ -363,19 +363,10 @@ Public Class NavTests
         Assert.True(TestApp.WaitFor(Function() W._findForm Is Nothing))
     End Sub
 
-    ''' <summary>Runs the "Nav" child app for one step and returns what it printed.</summary>
-    Private Shared Function Child([step] As String) As String
-        Using p = ChildApp.Start("Nav", [step])
-            Dim output = p.StandardOutput.ReadToEnd()
-            Assert.True(p.WaitForExit(60000))
-            Return output
-        End Using
-    End Function
-
     <Fact>
     Public Sub SettingsComeBackOnTheNextRun()
-        Child("save")
-        Dim output = Child("read")
+        ChildApp.Output("Nav", "save")
+        Dim output = ChildApp.Output("Nav", "read")
         Assert.Contains("flag=Boolean:True", output)
         Assert.Contains("count=5", output)
         Assert.Contains("gone=none", output)
@@ -383,7 +374,7 @@ Public Class NavTests
 
     <Fact>
     Public Sub PleaseWaitContextMenuAndTheCloseVeto()
-        Dim output = Child("ui")
+        Dim output = ChildApp.Output("Nav", "ui")
         For Each expected In {"shown=wait", "hidden=page", "menu=NAV_ITEM", "devtools DEV_TOOLS=True", "devtools F12=True", "items=0", "open after veto=True"}
             Assert.Contains(expected, output)
         Next
