@@ -104,8 +104,8 @@ Public Class ScrSteamTests
     Private Shared Function RunChild(ParamArray args As String()) As (output As String, messageBox As Boolean)
         Using child = ChildApp.Start("ScrSteam", args)
             Dim output = child.StandardOutput.ReadToEndAsync()
-            Dim boxSeen = False
-            While Not child.WaitForExit(200)
+            Dim boxSeen = False, until = DateTime.Now.AddSeconds(60)
+            While Not child.WaitForExit(200) AndAlso DateTime.Now < until
                 Dim search = Process.Start(New ProcessStartInfo("xdotool", "search --onlyvisible --name ""^JalsaRix Child ScrSteam$""") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
                 Dim window = search.StandardOutput.ReadToEnd().Trim()
                 search.WaitForExit()
@@ -114,6 +114,8 @@ Public Class ScrSteamTests
                     Process.Start(New ProcessStartInfo("xdotool", $"key --window {window.Split()(0)} Return") With {.UseShellExecute = False, .RedirectStandardError = True}).WaitForExit()
                 End If
             End While
+            If Not child.HasExited Then child.Kill()
+            child.WaitForExit()
             Assert.Equal(0, child.ExitCode)
             Return (output.Result.Trim(), boxSeen)
         End Using
