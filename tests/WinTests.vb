@@ -81,7 +81,7 @@ Public Class WinTests
 
         ' Each tick of Timer1 reaches TimerTick once, with the time since the previous one.
         Assert.True(TestApp.WebUI.ActivateTimer(50))
-        Thread.Sleep(700)
+        Assert.True(TestApp.WaitFor(Function() WinLoop.Ticks.Count >= 5))
         OnUI(Sub() TestApp.WebUI.DisableTimer())
         Dim ticks = WinLoop.Ticks.ToArray()
         Assert.InRange(ticks.Length, 5, 20)
