@@ -79,8 +79,6 @@ End Enum
 ''' <summary>Win32 MONITOR_DPI_TYPE.</summary>
 Public Enum DpiType
     Effective = 0
-    Angular = 1
-    Raw = 2
 End Enum
 
 Namespace MiscUtils
