@@ -24,12 +24,11 @@ End Class
 ''' <summary>A page and a CSV file served on 127.0.0.1 by python3's http.server, for the scraper to load.</summary>
 Public NotInheritable Class ScrServer
     Implements IDisposable
-    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "scr" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Dir As String = NewFolder()
     Public ReadOnly Url As String
     Private ReadOnly _server As Process
 
     Public Sub New()
-        Directory.CreateDirectory(Dir)
         File.WriteAllText(Path.Combine(Dir, "page.html"), "<html><body><h1>Scraped on 127.0.0.1</h1></body></html>")
         File.WriteAllText(Path.Combine(Dir, "data.csv"), "fruit,count" & vbLf & "apple,3" & vbLf)
         Dim port = FreePort()

@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 Imports System.Threading.Tasks
 Imports JalsaRix.MiscUtils
 
-''' <summary>Local servers and folders for the utilities' tests.</summary>
+''' <summary>Local servers and temporary folders for the tests.</summary>
 Module Ut2
     ''' <summary>Starts a server and waits until it listens on 127.0.0.1:port.</summary>
     Function StartServer(program As String, arguments As String, port As Integer) As Process

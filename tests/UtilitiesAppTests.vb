@@ -6,7 +6,7 @@ Public Class UtilitiesAppTests
     <Fact>
     Public Sub CompressionZipsFoldersAndSingleFilesWithProgressWhileTheUIIsDisabled()
         Dim zipper = TestApp.WebUI.Compression
-        Dim dir = UtilitiesDataTests.TempDir(), src = Path.Combine(dir, "src"), out = Path.Combine(dir, "out")
+        Dim dir = NewFolder(), src = Path.Combine(dir, "src"), out = Path.Combine(dir, "out")
         Directory.CreateDirectory(src)
         File.WriteAllText(Path.Combine(src, "a.txt"), "alpha")
         File.WriteAllText(Path.Combine(src, "b.txt"), "beta")

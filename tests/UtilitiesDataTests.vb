@@ -4,15 +4,9 @@ Imports System.IO
 Imports JalsaRix.Au.DataAccess
 
 Public Class UtilitiesDataTests
-    Friend Shared Function TempDir() As String
-        Dim dir = Path.Combine(Path.GetTempPath(), "ut-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Return dir
-    End Function
-
     <Fact>
     Public Sub FileDatabaseInsertsAndReadsThroughEveryHelper()
-        Dim file = Path.Combine(TempDir(), "ut.db")
+        Dim file = Path.Combine(NewFolder(), "ut.db")
         SQLite.createDatabase(file)
         Using db As New SQLite(file)
             db.executeSQL("create table zips (id integer primary key, code text, n integer)")
@@ -37,7 +31,7 @@ Public Class UtilitiesDataTests
 
     <Fact>
     Public Sub SaveAsCopiesTheMemoryDatabaseToAFileAndSavePointsRelease()
-        Dim file = Path.Combine(TempDir(), "copy.db")
+        Dim file = Path.Combine(NewFolder(), "copy.db")
         Using mem As New SQLite()
             mem.executeSQL("create table t (v text)")
             mem.BeginSavePoint("ut_save")

@@ -49,7 +49,7 @@ Public Class UtilitiesTests
 
     <Fact>
     Public Sub XMLConfigReaderLooksUpFractionalRangesAndRollsTables()
-        Dim file = Path.Combine(UtilitiesDataTests.TempDir(), "game.xml")
+        Dim file = Path.Combine(NewFolder(), "game.xml")
         System.IO.File.WriteAllText(file,
             "<config><damage><band RangeMin=""0"" RangeMax=""9.5"" mult=""1.5"">low</band><band RangeMin=""9.5"" RangeMax=""20"" mult=""2"">high</band></damage>" &
             "<loot><probability weight=""1"" result=""sword""/><probability weight=""0"" result=""null""/></loot>" &

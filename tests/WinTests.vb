@@ -101,7 +101,7 @@ Public Class WinTests
 
     <Fact>
     Public Sub FirstRunFitsTheScreenAndTheNextRunRestoresSizeAndPlace()
-        Dim home = NewHome()
+        Dim home = NewFolder()
         Assert.Equal({"list 0:1920x1080 max, 1:1920x1080, 2:1600x900, 3:1366x768, 4:1280x720", "at 0,0 page 1920x1080", "at 160,90 page 1600x900"},
                      RunChild(home, "WinPlace", "move"))
         Assert.Equal("at 50,60 page 1600x900", RunChild(home, "WinPlace", "keep")(1))
@@ -109,7 +109,7 @@ Public Class WinTests
 
     <Fact>
     Public Sub ClearRequestOrAbnormalEndCleansSettingsAndCache()
-        Dim home = NewHome()
+        Dim home = NewFolder()
         RunChild(home, "WinPlace", "clear")
         Assert.Equal("at 0,0 page 1920x1080", RunChild(home, "WinPlace", "move")(1))
         ' A run that did not end normally leaves the launch sentinel.
@@ -123,12 +123,12 @@ Public Class WinTests
 
     <Fact>
     Public Sub WithoutAutoScaleTheFormKeepsItsMinimumAndRefitsTheContent()
-        Assert.Equal({"min 1400x800 Sizable", "refit 1 1500x900 True"}, RunChild(NewHome(), "WinNoScale"))
+        Assert.Equal({"min 1400x800 Sizable", "refit 1 1500x900 True"}, RunChild(NewFolder(), "WinNoScale"))
     End Sub
 
     <Fact>
     Public Sub ATargetTheScreenCannotHoldEndsTheApp()
-        Dim lines = RunChild(NewHome(), "WinTiny", Nothing, "xvfb-run", "-a -s ""-screen 0 1024x768x24"" mono")
+        Dim lines = RunChild(NewFolder(), "WinTiny", Nothing, "xvfb-run", "-a -s ""-screen 0 1024x768x24"" mono")
         Assert.Equal({"box Resolution 1920 x 1080 (1080p) is not supported on this PC"}, lines)
     End Sub
 
@@ -156,12 +156,6 @@ Public Class WinTests
         g_API.win(cmd)
         TestApp.OnUI(Function() 0)
     End Sub
-
-    Private Shared Function NewHome() As String
-        Dim home = Path.Combine(Path.GetTempPath(), "win-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(home)
-        Return home
-    End Function
 
     ''' <summary>Runs a child app of these tests with its own HOME; returns the lines it printed for them.</summary>
     Private Shared Function RunChild(home As String, mode As String, Optional action As String = Nothing, Optional command As String = "mono", Optional prefix As String = "") As String()
