@@ -164,11 +164,13 @@ Public Class Ut2AppTests
         Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
         Run("xdotool", $"type --delay 20 ""{picked}""")
         Run("xdotool", "key Return")
+        Assert.True(answer.Wait(30000), "the file dialog did not answer")
         Assert.Equal(picked, answer.Result)
 
         answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
         Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
         Run("xdotool", "key Escape")
+        Assert.True(answer.Wait(30000), "the file dialog did not answer")
         Assert.Equal("", answer.Result)
     End Sub
 End Class
