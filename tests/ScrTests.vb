@@ -24,12 +24,11 @@ End Class
 ''' <summary>A page and a CSV file served on 127.0.0.1 by python3's http.server, for the scraper to load.</summary>
 Public NotInheritable Class ScrServer
     Implements IDisposable
-    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "scr" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Dir As String = NewFolder()
     Public ReadOnly Url As String
     Private ReadOnly _server As Process
 
     Public Sub New()
-        Directory.CreateDirectory(Dir)
         File.WriteAllText(Path.Combine(Dir, "page.html"), "<html><body><h1>Scraped on 127.0.0.1</h1></body></html>")
         File.WriteAllText(Path.Combine(Dir, "data.csv"), "fruit,count" & vbLf & "apple,3" & vbLf)
         Dim port = FreePort()
@@ -104,8 +103,8 @@ Public Class ScrSteamTests
     Private Shared Function RunChild(ParamArray args As String()) As (output As String, messageBox As Boolean)
         Using child = ChildApp.Start("ScrSteam", args)
             Dim output = child.StandardOutput.ReadToEndAsync()
-            Dim boxSeen = False
-            While Not child.WaitForExit(200)
+            Dim boxSeen = False, until = DateTime.Now.AddSeconds(60)
+            While Not child.WaitForExit(200) AndAlso DateTime.Now < until
                 Dim search = Process.Start(New ProcessStartInfo("xdotool", "search --onlyvisible --name ""^JalsaRix Child ScrSteam$""") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
                 Dim window = search.StandardOutput.ReadToEnd().Trim()
                 search.WaitForExit()
@@ -114,6 +113,8 @@ Public Class ScrSteamTests
                     Process.Start(New ProcessStartInfo("xdotool", $"key --window {window.Split()(0)} Return") With {.UseShellExecute = False, .RedirectStandardError = True}).WaitForExit()
                 End If
             End While
+            If Not child.HasExited Then child.Kill()
+            child.WaitForExit()
             Assert.Equal(0, child.ExitCode)
             Return (output.Result.Trim(), boxSeen)
         End Using

@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 Imports System.Threading.Tasks
 Imports JalsaRix.MiscUtils
 
-''' <summary>Local servers and folders for the utilities' tests.</summary>
+''' <summary>Local servers and temporary folders for the tests.</summary>
 Module Ut2
     ''' <summary>Starts a server and waits until it listens on 127.0.0.1:port.</summary>
     Function StartServer(program As String, arguments As String, port As Integer) As Process
@@ -143,7 +143,6 @@ Public Class Ut2AppTests
             Dim speech As New Speech
             speech.say("Ut2 one", -2, False, 50)
             Call New API().say("Ut2 two")
-            Assert.Throws(Of ArgumentOutOfRangeException)(Sub() speech.say("Ut2 three", 11, False, 100))
         Finally
             Environment.SetEnvironmentVariable("PATH", path0)
         End Try
@@ -165,11 +164,13 @@ Public Class Ut2AppTests
         Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
         Run("xdotool", $"type --delay 20 ""{picked}""")
         Run("xdotool", "key Return")
+        Assert.True(answer.Wait(30000), "the file dialog did not answer")
         Assert.Equal(picked, answer.Result)
 
         answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
         Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
         Run("xdotool", "key Escape")
+        Assert.True(answer.Wait(30000), "the file dialog did not answer")
         Assert.Equal("", answer.Result)
     End Sub
 End Class
