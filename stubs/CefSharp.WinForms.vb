@@ -142,6 +142,8 @@ Namespace CefSharp.WinForms
             For Each work In _work.GetConsumingEnumerable()
                 Try
                     work()
+                Catch ex As ThreadAbortException
+                    ' The process is ending.
                 Catch ex As Exception
                     Console.Error.WriteLine("ChromiumWebBrowser stand-in: a callback threw: " & ex.ToString())
                 End Try

@@ -37,6 +37,7 @@ Public NotInheritable Class ChildApp
         Dim info As New ProcessStartInfo("mono", $"""{GetType(ChildApp).Assembly.Location}"" --app {mode} {String.Join(" ", args)}") With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
         info.EnvironmentVariables("HOME") = IO.Directory.CreateDirectory(IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "child-" & mode)).FullName
+        info.EnvironmentVariables.Remove("XDG_DATA_HOME")
         Return Process.Start(info)
     End Function
 
