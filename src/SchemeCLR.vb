@@ -418,6 +418,10 @@ Public Class SchemeCLR
                     End If
 
 
+                    ' A bare esc attribute, as in <eui-modal esc>, means True.
+                    Dim esc As String = webComponentNode.GetAttributeValue("esc", "false")
+                    Dim allowEsc As Boolean = esc.Length = 0 OrElse CBool(esc)
+
                     If Not Me._webUI._dicPageModals.ContainsKey(moduleTypeName) Then
 
                         If Me._factory.classExistsInAssembly(moduleTypeName) Then
@@ -430,7 +434,7 @@ Public Class SchemeCLR
                                 modalData.IPageModal = CType(typeHandler, IPageModal)
                                 modalData.TypeName = moduleTypeName
                                 modalData.FullName = moduleName
-                                modalData.AllowUserCancelWithESC = webComponentNode.GetAttributeValue("esc", "false")
+                                modalData.AllowUserCancelWithESC = allowEsc
 
                                 Me._webUI._dicPageModals.TryAdd(moduleTypeName, modalData)
 
@@ -454,7 +458,7 @@ Public Class SchemeCLR
                             modalData.IPageModal = module_type
                             modalData.TypeName = moduleTypeName
                             modalData.FullName = moduleName
-                            modalData.AllowUserCancelWithESC = webComponentNode.GetAttributeValue("esc", "false")
+                            modalData.AllowUserCancelWithESC = allowEsc
                             Me._webUI._dicPageModals.TryAdd(moduleTypeName, modalData)
                         End If
 

@@ -88,7 +88,7 @@ Public Class PageTests
     Public Sub PageModalsMoveToTheTopOfTheBodyAndTheirClassesAreKept()
         TestApp.Navigate("pg_modals.html", "Pg_Modals")
         Dim page = Doc()
-        Assert.Contains("<body><eui-modal ipagemodal=""dlg/pg_dlg"" src=""app://html/pg_dlg.html"" esc=""true"" eui-skip-modal=""1""><p>Pg dialog</p><script src='app://html/pg_dlg.js'></script></eui-modal><eui-modal ipagemodal=""pg_note""", page)
+        Assert.Contains("<body><eui-modal ipagemodal=""dlg/pg_dlg"" src=""app://html/pg_dlg.html"" esc eui-skip-modal=""1""><p>Pg dialog</p><script src='app://html/pg_dlg.js'></script></eui-modal><eui-modal ipagemodal=""pg_note""", page)
         Assert.Single(Regex.Matches(page, "Pg dialog"))
         Dim modals = TestApp.WebUI._dicPageModals
         Assert.IsType(Of Pg_Dlg)(modals("pg_dlg").IPageModal)
