@@ -1,0 +1,1 @@
+var ov = "OV-APP-JS";

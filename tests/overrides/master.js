@@ -1,0 +1,1 @@
+var ovMaster = "OV-MASTER-JS";
