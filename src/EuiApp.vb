@@ -3,7 +3,6 @@
 ''' window and input events, and for what no page handles; an app overrides what it needs.
 ''' </summary>
 Public Class EuiApp
-    Implements IHotKeyHandler
     ''' <summary>The window has been shown for the first time.</summary>
     Public Overridable Sub platformInitialized(webui As WebUI)
     End Sub
@@ -14,7 +13,7 @@ Public Class EuiApp
     Public Overridable Sub ContextMenuClick(webui As WebUI, id As String)
     End Sub
     ''' <summary>A key that the page did not take.</summary>
-    Public Overridable Function HandleHotKey(webui As WebUI, windowsKeyCode As Integer) As Boolean Implements IHotKeyHandler.HandleHotKey
+    Public Overridable Function HandleHotKey(webui As WebUI, windowsKeyCode As Integer) As Boolean
         Return False
     End Function
     Public Overridable Sub HandleCustomEvent(eventName As String, args As Object)

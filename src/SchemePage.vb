@@ -35,10 +35,9 @@ Public Class SchemePage
 
             If request.PostData IsNot Nothing Then
 
-                requestArgs = JsonConvert.DeserializeObject(Of CallPageArgs)(If(CefSharp.PostDataExtensions.GetBody(request.PostData.Elements(0)), ""))
+                requestArgs = JsonConvert.DeserializeObject(Of CallPageArgs)(CefSharp.PostDataExtensions.GetBody(request.PostData.Elements(0)))
 
             End If
-            If requestArgs Is Nothing Then requestArgs = New CallPageArgs ' no body: no method to call
 
             Dim result As Object = Nothing
 

@@ -29,7 +29,7 @@ Public Class SchemeXHR
 					' Only the first post data element is read, and its body is parsed as untyped
 					' JSON.
 					Dim body As String = CefSharp.PostDataExtensions.GetBody(request.PostData.Elements(0), Nothing)
-					params = JsonConvert.DeserializeObject(If(body, ""))
+					params = JsonConvert.DeserializeObject(body)
 				End If
 
 				Dim action As String = ""

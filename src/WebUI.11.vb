@@ -31,8 +31,6 @@ Partial Public Class WebUI
             .Result = returnVal?.Result,
             .Success = returnVal?.Success
         }
-        ' A failed script or a null result gives T's default, as evaluateJavaScript gives Nothing.
-        If myEUIJSResponse.Result Is Nothing Then Return Nothing
         Dim sRet As String = JsonConvert.SerializeObject(myEUIJSResponse.Result)
         ' The round trip through JSON lets T be any type Json.NET can map the result onto, such as
         ' a class built from a JS object.
@@ -49,8 +47,7 @@ Partial Public Class WebUI
             .Success = returnVal?.Success
         }
         ' DirectCast applies no conversion, so the boxed result's runtime type must match T
-        ' exactly. A failed script or a null result gives T's default.
-        If myEUIJSResponse.Result Is Nothing Then Return Nothing
+        ' exactly.
         Dim aRet As T = DirectCast(myEUIJSResponse.Result, T)
         Return aRet
     End Function

@@ -185,17 +185,17 @@ Partial Public Class WebUI
   End Function
 
   Sub setLeftWindowRegion(html As String)
-    ' html goes into a single-quoted script string with its single quotes escaped; it must not
-    ' contain a line break.
-    executeJavaScript(String.Format("_e.setLeftWindowRegion('{0}')", html.Replace("'", "\'")))
+    ' html goes into a single-quoted script string as is, so it must not contain a single quote or
+    ' a line break.
+    executeJavaScript(String.Format("_e.setLeftWindowRegion('{0}')", html))
   End Sub
 
   Sub setCenterWindowRegion(html As String)
-    executeJavaScript(String.Format("$('.eui-center-window-region').empty().append('{0}');", html.Replace("'", "\'")))
+    executeJavaScript(String.Format("$('.eui-center-window-region').empty().append('{0}');", html))
   End Sub
 
   Sub setRightWindowRegion(html As String)
-    executeJavaScript(String.Format("_e.setRightWindowRegion('{0}')", html.Replace("'", "\'")))
+    executeJavaScript(String.Format("_e.setRightWindowRegion('{0}')", html))
   End Sub
 
 #End Region

@@ -714,11 +714,10 @@ Partial Public Class WebUI
 
     End Sub
     Public Sub showToast(msg As String, Optional title As String = "", Optional pos As String = "top right", Optional mustClickToDismiss As Boolean = False, Optional progressBar As Boolean = False, Optional color As String = "black")
-        ' msg and title are escaped; pos and color go into single-quoted script as they are, so
+        ' Only msg is escaped; title, pos and color go into single-quoted script as they are, so
         ' they must not contain quotes.
         msg = msg.Replace("'", "\'")
         msg = msg.Replace("""", "\""")
-        title = title.Replace("'", "\'")
         ' Fomantic takes 'top' or 'bottom' for a progress bar; anything else shows none.
         Dim showProgress As String = If(progressBar, "bottom", "")
 

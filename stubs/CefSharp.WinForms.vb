@@ -295,14 +295,6 @@ Namespace CefSharp.WinForms
             Dim response As HttpWebResponse
             Try
                 Dim web = CType(WebRequest.Create(request.Url), HttpWebRequest)
-                If request.PostData IsNot Nothing Then
-                    web.Method = "POST"
-                    Dim body As Byte() = request.PostData.Elements(0).Bytes
-                    web.ContentLength = body.Length
-                    Using requestStream = web.GetRequestStream()
-                        requestStream.Write(body, 0, body.Length)
-                    End Using
-                End If
                 response = CType(web.GetResponse(), HttpWebResponse)
             Catch ex As WebException When ex.Response IsNot Nothing
                 response = CType(ex.Response, HttpWebResponse)

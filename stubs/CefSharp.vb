@@ -21,7 +21,6 @@ Namespace CefSharp
 
         ''' <summary>Keeps the schemes registered on the settings; the browser control routes URLs by them.</summary>
         Public Shared Function Initialize(settings As CefSettings) As Boolean
-            If settings Is Nothing Then Throw New ArgumentNullException(NameOf(settings))
             SyncLock _lock
                 _schemes = New List(Of CefCustomScheme)(settings.CefCustomSchemes)
                 _remoteDebuggingPort = settings.RemoteDebuggingPort
@@ -45,7 +44,6 @@ Namespace CefSharp
         End Function
 
         Public Shared Function GetMimeType(extension As String) As String
-            If extension Is Nothing Then Throw New ArgumentNullException(NameOf(extension))
             If extension.StartsWith(".") Then extension = extension.Substring(1)
             If extension.Length = 0 Then Return "application/octet-stream"
             Dim mime As String = System.Web.MimeMapping.GetMimeMapping("file." & extension)
@@ -88,7 +86,6 @@ Namespace CefSharp
         End Sub
 
         Public Sub RegisterScheme(scheme As CefCustomScheme)
-            If scheme Is Nothing Then Throw New ArgumentNullException(NameOf(scheme))
             CefCustomSchemes.Add(scheme)
         End Sub
     End Class
@@ -623,8 +620,6 @@ Namespace CefSharp.Internals
         End Function
 
         Public Sub Register(name As String, objectToBind As Object, Optional isAsync As Boolean = False, Optional options As BindingOptions = Nothing)
-            If name Is Nothing Then Throw New ArgumentNullException(NameOf(name))
-            If objectToBind Is Nothing Then Throw New ArgumentNullException(NameOf(objectToBind))
             SyncLock _objects
                 If _objects.ContainsKey(name) Then Throw New ArgumentException($"An object named '{name}' is already bound.", NameOf(name))
                 _objects.Add(name, objectToBind)

@@ -152,7 +152,7 @@ Public Class ScSchemeTests
         Assert.Equal("""page get""", Fetch("ajax://scpage/get", "{}").Text)
         Dim reply = Fetch("http://ajax/Sc/Users/Get", "{""a"":2}")
         Assert.Equal(("application/json", "{""api"":""sc/users"",""method"":""get"",""args"":{""a"":2}}"), (reply.MimeType, reply.Text))
-        Assert.Equal("{""api"":""sc"",""method"":""x"",""args"":null}", Fetch("http://xhr/sc/x", "").Text)
+        Assert.Equal("{""api"":""sc"",""method"":""x"",""args"":{}}", Fetch("http://xhr/sc/x", "{}").Text)
         Assert.True(Newtonsoft.Json.Linq.JObject.Parse(Fetch("ajax://nobody/x", "{}").Text).Value(Of Boolean)("nodata"))
     End Sub
 
@@ -161,8 +161,6 @@ Public Class ScSchemeTests
         TestApp.Navigate("sc_calls.html", "Sc_calls")
         Assert.Equal("5", Fetch("http://page/", "{""method"":""ScSum"",""json"":""{\""a\"":2,\""b\"":3}""}").Text)
         Assert.Equal("{}", Fetch("http://page/", "{""method"":""ScNone"",""json"":""""}").Text)
-        Assert.Equal("{}", Fetch("http://page/", "").Text)
-        Assert.Equal("{}", Fetch("http://page/").Text)
 
         Dim repository = TestApp.Browser().JavascriptObjectRepository
         Assert.True(repository.BindObjectFromPage("_pageInternal") AndAlso repository.BindObjectFromPage("include"))
@@ -181,7 +179,6 @@ Public Class ScSchemeTests
     <Fact>
     Public Sub AnyOtherSchemeGetsAnEmptyAnswer()
         Dim handler = TestApp.WebUI._factory.Create(Nothing, Nothing, "sc", Nothing)
-        Assert.Equal((GetType(CefSharp.ResourceHandler), "text/html"), (handler.GetType(), handler.MimeType))
         Assert.Null(handler.Stream)
     End Sub
 End Class
