@@ -34,19 +34,33 @@ Public NotInheritable Class ChildApp
     ''' from other modes', and carry over between its runs.
     ''' </summary>
     Public Shared Function Start(mode As String, ParamArray args As String()) As Process
-        Dim info As New ProcessStartInfo("mono", $"""{GetType(ChildApp).Assembly.Location}"" --app {mode} {String.Join(" ", args)}") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True}
-        info.EnvironmentVariables("HOME") = IO.Directory.CreateDirectory(IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "child-" & mode)).FullName
+        Return StartIn(IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "child-" & mode), "mono", $"{Arguments(mode)} {String.Join(" ", args)}")
+    End Function
+
+    ''' <summary>The arguments that start this program as the child app of the mode.</summary>
+    Public Shared Function Arguments(mode As String) As String
+        Return $"""{GetType(ChildApp).Assembly.Location}"" --app {mode}"
+    End Function
+
+    ''' <summary>In the test: starts a program (stdout redirected) with HOME at home, made if missing.</summary>
+    Public Shared Function StartIn(home As String, command As String, arguments As String) As Process
+        Dim info As New ProcessStartInfo(command, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        info.EnvironmentVariables("HOME") = IO.Directory.CreateDirectory(home).FullName
         info.EnvironmentVariables.Remove("XDG_DATA_HOME")
         Return Process.Start(info)
     End Function
 
-    ''' <summary>In the test: runs the child app to its end (killed after a minute) and returns what it printed.</summary>
+    ''' <summary>In the test: runs the child app to its end and returns what it printed.</summary>
     Public Shared Function Output(mode As String, ParamArray args As String()) As String
         Using child = Start(mode, args)
-            Dim text = child.StandardOutput.ReadToEndAsync()
-            If Not child.WaitForExit(60000) Then child.Kill()
-            Return text.Result
+            Return Output(child)
         End Using
+    End Function
+
+    ''' <summary>What a started program printed, once it ended (killed after 90 s).</summary>
+    Public Shared Function Output(child As Process) As String
+        Dim text = child.StandardOutput.ReadToEndAsync()
+        If Not child.WaitForExit(90000) Then child.Kill()
+        Return text.Result
     End Function
 End Class

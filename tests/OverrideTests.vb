@@ -1,5 +1,3 @@
-Imports System.Diagnostics
-
 ''' <summary>
 ''' The app's own master.html, inject_head.html, app.js, master.js, app.css, semantic_overrides.css
 ''' and default_theme.css: the app tests/overrides (built with the tests) brings them all and prints
@@ -10,14 +8,9 @@ Public Class OverrideTests
     Public Sub TheAppsOwnMasterHeadScriptsAndStylesReplaceTheLibrarys()
         Dim dir As New IO.DirectoryInfo(AppContext.BaseDirectory) ' tests/bin/<configuration>/net48
         Dim exe = IO.Path.Combine(dir.Parent.Parent.Parent.FullName, "overrides", "bin", dir.Parent.Name, dir.Name, "Overrides.exe")
-        Dim info As New ProcessStartInfo("mono", $"""{exe}""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        info.EnvironmentVariables("HOME") = IO.Directory.CreateDirectory(IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "child-Overrides")).FullName
-        info.EnvironmentVariables.Remove("XDG_DATA_HOME")
         Dim doc As String
-        Using app = Process.Start(info)
-            Dim text = app.StandardOutput.ReadToEndAsync()
-            If Not app.WaitForExit(60000) Then app.Kill()
-            doc = text.Result
+        Using app = ChildApp.StartIn(IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "child-Overrides"), "mono", $"""{exe}""")
+            doc = ChildApp.Output(app)
         End Using
         Dim at = Function(marker As String) doc.IndexOf(marker)
         ' the app's master, not the library's; the page in its content zone

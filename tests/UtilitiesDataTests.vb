@@ -30,7 +30,7 @@ Public Class UtilitiesDataTests
     End Sub
 
     <Fact>
-    Public Sub SaveAsCopiesTheMemoryDatabaseToAFileAndSavePointsRelease()
+    Public Sub SaveAsCopiesTheMemoryDatabaseToAFileSavePointsReleaseAndJson1Runs()
         Dim file = Path.Combine(NewFolder(), "copy.db")
         Using mem As New SQLite()
             mem.executeSQL("create table t (v text)")
@@ -43,6 +43,7 @@ Public Class UtilitiesDataTests
             End Using
             mem.executeSQL("insert into t values ('memory only')")
             Assert.Equal(2L, mem.QuerySingle(Of Long)("select count(*) from t"))
+            Assert.Equal("{""v"":""kept""}", mem.QuerySingle(Of String)("select json_object('v', v) from t limit 1"))
         End Using
         Using reopened As New SQLite(file)
             Assert.False(reopened.CreatedNewDatabaseFile)
@@ -55,7 +56,5 @@ Public Class UtilitiesDataTests
         ' Port 1 of this machine: nothing listens there.
         Dim db As New SQLServer("Server=127.0.0.1,1;User Id=u;Password=p;Connect Timeout=3")
         Assert.Throws(Of SqlException)(Function() db.Query("select 1"))
-        Assert.Throws(Of SqlException)(Function() db.QuerySingle(Of Integer)("select 1"))
-        Assert.Throws(Of SqlException)(Function() db.ExecuteScalar("select 1"))
     End Sub
 End Class

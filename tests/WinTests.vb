@@ -159,14 +159,10 @@ Public Class WinTests
 
     ''' <summary>Runs a child app of these tests with its own HOME; returns the lines it printed for them.</summary>
     Private Shared Function RunChild(home As String, mode As String, Optional action As String = Nothing, Optional command As String = "mono", Optional prefix As String = "") As String()
-        Dim info As New ProcessStartInfo(command, $"{prefix} ""{GetType(ChildApp).Assembly.Location}"" --app {mode} {action}") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True}
-        info.EnvironmentVariables("HOME") = home
-        Using p = Process.Start(info)
-            Dim output = p.StandardOutput.ReadToEndAsync()
-            If Not p.WaitForExit(90000) Then p.Kill()
+        Using p = ChildApp.StartIn(home, command, $"{prefix} {ChildApp.Arguments(mode)} {action}")
+            Dim output = ChildApp.Output(p)
             Assert.Equal(0, p.ExitCode)
-            Return output.Result.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(l) l.StartsWith("win:")).Select(Function(l) l.Substring(4).TrimEnd()).ToArray()
+            Return output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(l) l.StartsWith("win:")).Select(Function(l) l.Substring(4).TrimEnd()).ToArray()
         End Using
     End Function
 
