@@ -436,7 +436,7 @@ Public Class SchemeCLR
                                 modalData.FullName = moduleName
                                 modalData.AllowUserCancelWithESC = allowEsc
 
-                                Me._webUI._dicPageModals.TryAdd(moduleTypeName, modalData)
+                                Me._webUI._dicPageModals.TryAdd(moduleName, modalData)
 
 
                             Catch ex As Exception
@@ -459,7 +459,7 @@ Public Class SchemeCLR
                             modalData.TypeName = moduleTypeName
                             modalData.FullName = moduleName
                             modalData.AllowUserCancelWithESC = allowEsc
-                            Me._webUI._dicPageModals.TryAdd(moduleTypeName, modalData)
+                            Me._webUI._dicPageModals.TryAdd(moduleName, modalData)
                         End If
 
                     Else

@@ -42,6 +42,10 @@ Public Class NavModal
     Inherits NavPage
 End Class
 
+Public Class NavPathModal
+    Inherits NavPage
+End Class
+
 ''' <summary>A handler that is an IPageHandler only, not a BasePageHandler.</summary>
 Public Class NavPlain
     Implements IPageHandler
@@ -292,6 +296,25 @@ Public Class NavTests
 
         TestApp.Navigate("navone.html", "NavOne")
         Assert.True(Has("NavDialog.OnHostPageCloseDown"))
+    End Sub
+
+    <Fact>
+    Public Sub APageModalDeclaredWithAPathOpensAndClosesByThatPath()
+        TestApp.Navigate("navpathmodal.html", "NavPathModal")
+        Assert.Contains("<eui-modal ipagemodal=""dialogs/navdialog""", TestApp.Browser().GetBrowser().MainFrame.GetSourceAsync().Result)
+        Dim mark = TestApp.Browser().ExecutedScripts.Count
+        W.showPageModal("dialogs/NavDialog", "8")
+        Assert.True(Has("NavDialog.OnShow 8"))
+        W.closePageModal("dialogs/NavDialog")
+        Assert.True(Has("NavDialog.OnClose"))
+        Assert.Contains("$(""eui-modal[IPageModal='dialogs/navdialog']"").show();", ScriptsSince(mark))
+        Assert.Contains("$(""eui-modal[IPageModal='dialogs/navdialog']"").hide();", ScriptsSince(mark))
+
+        TestApp.Clear()
+        W.showPageModal("pagemodal://dialogs/NavDialog?k=w", Nothing, False) ' as eui.js's link handler calls it
+        Assert.True(Has("NavDialog.OnShowFromLink w"))
+        Key(Keys.Escape)
+        Assert.True(Has("NavDialog.OnClose"))
     End Sub
 
     <Fact>

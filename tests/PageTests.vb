@@ -91,8 +91,8 @@ Public Class PageTests
         Assert.Contains("<body><eui-modal ipagemodal=""dlg/pg_dlg"" src=""app://html/pg_dlg.html"" esc eui-skip-modal=""1""><p>Pg dialog</p><script src='app://html/pg_dlg.js'></script></eui-modal><eui-modal ipagemodal=""pg_note""", page)
         Assert.Single(Regex.Matches(page, "Pg dialog"))
         Dim modals = TestApp.WebUI._dicPageModals
-        Assert.IsType(Of Pg_Dlg)(modals("pg_dlg").IPageModal)
-        Assert.True(modals("pg_dlg").AllowUserCancelWithESC)
+        Assert.IsType(Of Pg_Dlg)(modals("dlg/pg_dlg").IPageModal)
+        Assert.True(modals("dlg/pg_dlg").AllowUserCancelWithESC)
         Assert.Null(modals("pg_note").IPageModal)
 
         TestApp.Navigate("pg_handler.html", "Pg_Handler")
