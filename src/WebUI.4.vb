@@ -625,7 +625,7 @@ Partial Public Class WebUI
     Public Sub closePageModal(modal As String, Optional fromVB As Boolean = True)
         If _dicPageModals.ContainsKey(modal) Then
             ' Close Dimmers
-            executeJavaScript("$('#dimmer-no-spin').dimmer({closable: false}).dimmer('hide');")
+            hideGlobalDimmer()
 
             executeJavaScript($"$(""eui-modal[IPageModal='{modal.ToLower}']"").hide();")
 

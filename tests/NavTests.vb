@@ -318,6 +318,18 @@ Public Class NavTests
     End Sub
 
     <Fact>
+    Public Sub ClosingAPageModalFromCodeHidesTheDimmerItsShowShowed()
+        TestApp.Navigate("navmodal.html", "NavModal")
+        Dim mark = TestApp.Browser().ExecutedScripts.Count
+        W.showPageModal("NavDialog")
+        W.closePageModal("NavDialog")
+        Assert.Matches("(?s)_e\.showGlobalDimmer\('black', 0\.65\);.*_e\.hideGlobalDimmer\(\);", ScriptsSince(mark))
+        ' eui.js shows and hides #eui-global-dimmer, which the page holds.
+        Assert.Contains("hideGlobalDimmer: () => $('#eui-global-dimmer').hide()", TestApp.Browser().Fetch("http://dll/eui.js").Text)
+        Assert.Contains("<div id=""eui-global-dimmer""", TestApp.Browser().GetBrowser().MainFrame.GetSourceAsync().Result)
+    End Sub
+
+    <Fact>
     Public Sub UILocksAndOverlays()
         TestApp.Navigate("navone.html", "NavOne")
         Dim mark = TestApp.Browser().ExecutedScripts.Count
