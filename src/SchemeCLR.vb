@@ -1442,7 +1442,8 @@ Public Class SchemeCLR
             Dim unprocessedContentNodes As HtmlNodeCollection = prepPageDOM.DocumentNode.SelectNodes($"//*[@data-content-id]")
 
             If Not unprocessedContentNodes Is Nothing Then
-                For Each mainContent As HtmlNode In unprocessedContentNodes
+                ' Main goes last, so the other zones' content has left it by then.
+                For Each mainContent As HtmlNode In unprocessedContentNodes.OrderBy(Function(n) n.GetAttributeValue("data-content-id", "") = firstContentZoneIdentifier)
 
                     Dim dContentID As String = mainContent.GetAttributeValue("data-content-id", "")
 
@@ -1470,6 +1471,7 @@ Public Class SchemeCLR
                         Else
                             'inject some kind of notification here that additional content was left over that is no longer in use.
                             contentReplacements(dContentID).InnerHtml = $"{contentReplacements(dContentID).InnerHtml}{miscTags}{mainContent.OuterHtml}"
+                            mainContent.Remove()
 
                         End If
                     End If

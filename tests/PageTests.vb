@@ -45,6 +45,13 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub PageContentForAnotherZoneShowsInThatZoneOnly()
+        TestApp.Navigate("pg_explicit.html", "Pg_Explicit")
+        Assert.Contains("<aside data-content-id=""side""><div data-content-id=""side"">Pg explicit side</div></aside>", Doc())
+        Assert.Single(Regex.Matches(Doc(), "Pg explicit side"))
+    End Sub
+
+    <Fact>
     Public Sub TheLibraryIsInjectedIntoHeadAndBodyAndMacrosAreReplaced()
         TestApp.Navigate("pg_macros.html", "Pg_Macros")
         Dim web = TestApp.WebUI
