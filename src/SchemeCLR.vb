@@ -256,7 +256,7 @@ Public Class SchemeCLR
 
                     If TypeOf Me._thisHandler Is ICustomPageBackground Then
 
-                        bg_url = CType(Me._thisHandler, ICustomPageBackground).getBackgroundURL()
+                        bg_url = If(CType(Me._thisHandler, ICustomPageBackground).getBackgroundURL(), "")
 
                     End If
 

@@ -62,6 +62,15 @@ Public Class Pg_Generic
     Inherits PgPage
 End Class
 
+''' <summary>Asks for no background of its own: Nothing.</summary>
+Public Class Pg_NoBg
+    Inherits PgPage
+    Implements ICustomPageBackground
+    Public Function getBackgroundURL() As String Implements ICustomPageBackground.getBackgroundURL
+        Return Nothing
+    End Function
+End Class
+
 Public Class Pg_Attrs
     Inherits PgPage
     Public Overrides Function OnPreComposeRequest(attributes As Dictionary(Of String, Object), ByRef html As String) As Boolean

@@ -127,6 +127,12 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub ABackgroundURLOfNothingRevertsToTheDefault()
+        TestApp.Navigate("pg_nobg.html", "Pg_NoBg")
+        Assert.Contains("<body style="";background-image:url('exe://pg_bg.png')"">", Doc())
+    End Sub
+
+    <Fact>
     Public Sub AMissingPageShowsNotFound()
         TestApp.Form()
         TestApp.WebUI.GoToPage("pg_missing.html")
