@@ -45,6 +45,13 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub PageContentForAnotherZoneShowsInThatZoneOnly()
+        TestApp.Navigate("pg_explicit.html", "Pg_Explicit")
+        Assert.Contains("<aside data-content-id=""side""><div data-content-id=""side"">Pg explicit side</div></aside>", Doc())
+        Assert.Single(Regex.Matches(Doc(), "Pg explicit side"))
+    End Sub
+
+    <Fact>
     Public Sub TheLibraryIsInjectedIntoHeadAndBodyAndMacrosAreReplaced()
         TestApp.Navigate("pg_macros.html", "Pg_Macros")
         Dim web = TestApp.WebUI
@@ -91,8 +98,8 @@ Public Class PageTests
         Assert.Contains("<body><eui-modal ipagemodal=""dlg/pg_dlg"" src=""app://html/pg_dlg.html"" esc eui-skip-modal=""1""><p>Pg dialog</p><script src='app://html/pg_dlg.js'></script></eui-modal><eui-modal ipagemodal=""pg_note""", page)
         Assert.Single(Regex.Matches(page, "Pg dialog"))
         Dim modals = TestApp.WebUI._dicPageModals
-        Assert.IsType(Of Pg_Dlg)(modals("pg_dlg").IPageModal)
-        Assert.True(modals("pg_dlg").AllowUserCancelWithESC)
+        Assert.IsType(Of Pg_Dlg)(modals("dlg/pg_dlg").IPageModal)
+        Assert.True(modals("dlg/pg_dlg").AllowUserCancelWithESC)
         Assert.Null(modals("pg_note").IPageModal)
 
         TestApp.Navigate("pg_handler.html", "Pg_Handler")
@@ -117,6 +124,12 @@ Public Class PageTests
             web._customWindowChrome = False
             web.masterPageHandler = master
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ABackgroundURLOfNothingRevertsToTheDefault()
+        TestApp.Navigate("pg_nobg.html", "Pg_NoBg")
+        Assert.Contains("<body style="";background-image:url('exe://pg_bg.png')"">", Doc())
     End Sub
 
     <Fact>
