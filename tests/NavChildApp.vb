@@ -41,8 +41,10 @@ Public Class NavChildApp
                                  Dim item = menu.Items.Cast(Of ToolStripItem)().First(Function(i) CStr(i.Tag) = id)
                                  Return menu.PointToScreen(New Point(item.Bounds.X + 10, item.Bounds.Y + item.Bounds.Height \ 2))
                              End Function)
-        Threading.Thread.Sleep(300)
-        Process.Start("xdotool", $"mousemove {at.X} {at.Y} click 1").WaitForExit()
+        Dim handle = OnUI(webui, Function() menu.Handle)
+        ' xdotool clicks on the display: first the menu is viewable there (5 s at most).
+        TestApp.WaitFor(Function() LocalServersAndFolders.Run("xwininfo", $"-id {handle}").Contains("IsViewable"), 5)
+        LocalServersAndFolders.Run("xdotool", $"mousemove {at.X} {at.Y} click 1")
     End Sub
 
     Private Shared Function OnUI(Of T)(webui As WebUI, code As Func(Of T)) As T

@@ -142,14 +142,13 @@ Public Class NavTests
         Return True
     End Function
 
-    ''' <summary>Asks to leave the page and waits until the leave was refused without asking the page.</summary>
+    ''' <summary>Asks to leave the page; the leave is refused without asking the page (nothing recorded in 2 s).</summary>
     Private Shared Sub Refused(leave As Action)
         TestApp.Clear()
         Dim mark = TestApp.Browser().ExecutedScripts.Count
         leave()
         Assert.True(TestApp.WaitFor(Function() ScriptsSince(mark).Contains("eui-before-leave-page")))
-        Threading.Thread.Sleep(200)
-        Assert.Empty(TestApp.Recorded())
+        Assert.False(TestApp.WaitFor(Function() TestApp.Recorded().Any(), 2), String.Join(" ", TestApp.Recorded()))
     End Sub
 
     <Fact>

@@ -1,65 +1,20 @@
 Imports System.Diagnostics
 Imports System.IO
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Threading.Tasks
 Imports JalsaRix.MiscUtils
 
-''' <summary>Local servers and temporary folders for the tests.</summary>
-Module Ut2
-    ''' <summary>Starts a server and waits until it listens on 127.0.0.1:port.</summary>
-    Function StartServer(program As String, arguments As String, port As Integer) As Process
-        Dim server = Process.Start(New ProcessStartInfo(program, arguments) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
-        server.BeginOutputReadLine()
-        server.BeginErrorReadLine()
-        Assert.True(TestApp.WaitFor(Function() Listens(port)), $"{program} {arguments} did not start")
-        Return server
-    End Function
-
-    Function Listens(port As Integer) As Boolean
-        Try
-            Using client As New TcpClient("127.0.0.1", port)
-            End Using
-            Return True
-        Catch ex As SocketException
-            Return False
-        End Try
-    End Function
-
-    Function FreePort() As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Return port
-    End Function
-
-    Function NewFolder() As String
-        Dim folder = Path.Combine(Path.GetTempPath(), "ut2-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Return folder
-    End Function
-
-    Sub Run(program As String, arguments As String)
-        Dim p = Process.Start(New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        p.StandardOutput.ReadToEndAsync()
-        If Not p.WaitForExit(30000) Then p.Kill()
-        Assert.True(p.HasExited AndAlso p.ExitCode = 0, $"{program} {arguments} failed")
-    End Sub
-End Module
-
-Public Class Ut2NetTests
+Public Class UtilitiesNetTests
     <Fact>
     Public Sub FtpUploadsListsResumesAndDeletesOnALocalServer()
         Dim root = NewFolder(), local = NewFolder()
-        Dim server = StartServer("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p 21 -w -u ut2 -P secret -d ""{root}""", 21)
+        Dim server = StartServer("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p 21 -w -u tester -P secret -d ""{root}""", 21)
         Try
-            Dim ftp As New FTP("127.0.0.1", "ut2", "wrong")
+            Dim ftp As New FTP("127.0.0.1", "tester", "wrong")
             Assert.False(ftp.connect())
             Assert.NotEqual("", ftp.getLastError())
 
-            ftp = New FTP("127.0.0.1", "ut2", "secret")
+            ftp = New FTP("127.0.0.1", "tester", "secret")
             Assert.True(ftp.connect(), ftp.getLastError())
             Assert.True(ftp.createDir("/a/b"), ftp.getLastError())
             Assert.Equal(FTP.FTPFileTypes.type_Folder, ftp.dir("/").Single().type)
@@ -112,7 +67,7 @@ Public Class Ut2NetTests
 End Class
 
 <Collection("app")>
-Public Class Ut2AppTests
+Public Class UtilitiesDesktopTests
     ''' <summary>No sound can play here (NAudio's WaveOut needs winmm): only what runs before it.</summary>
     <Fact>
     Public Sub AudioResolvesNamesInTheBaseFolderAndGivesNoChannelForAMissingSound()
@@ -141,12 +96,12 @@ Public Class Ut2AppTests
         Environment.SetEnvironmentVariable("PATH", bin & ":" & path0)
         Try
             Dim speech As New Speech
-            speech.say("Ut2 one", -2, False, 50)
-            Call New API().say("Ut2 two")
+            speech.say("Spoken one", -2, False, 50)
+            Call New API().say("Spoken two")
         Finally
             Environment.SetEnvironmentVariable("PATH", path0)
         End Try
-        Assert.Equal({"Ut2 one", "Ut2 two"}, File.ReadAllLines(Path.Combine(bin, "text")))
+        Assert.Equal({"Spoken one", "Spoken two"}, File.ReadAllLines(Path.Combine(bin, "text")))
     End Sub
 
     ''' <summary>
@@ -159,15 +114,15 @@ Public Class Ut2AppTests
         Dim folder = NewFolder(), picked = Path.Combine(folder, "pick.txt")
         File.WriteAllText(picked, "x")
         Dim os As New OSUtils
-        Dim answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
-        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
+        Dim answer = Task.Run(Function() os.promptForFile("Pick a file", "Text", "*.txt", folder))
+        Run("xdotool", "search --sync --onlyvisible --name ""Pick a file"" windowfocus --sync")
         Run("xdotool", $"type --delay 20 ""{picked}""")
         Run("xdotool", "key Return")
         Assert.True(answer.Wait(30000), "the file dialog did not answer")
         Assert.Equal(picked, answer.Result)
 
-        answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
-        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
+        answer = Task.Run(Function() os.promptForFile("Pick a file", "Text", "*.txt", folder))
+        Run("xdotool", "search --sync --onlyvisible --name ""Pick a file"" windowfocus --sync")
         Run("xdotool", "key Escape")
         Assert.True(answer.Wait(30000), "the file dialog did not answer")
         Assert.Equal("", answer.Result)
