@@ -150,7 +150,7 @@ Public Class SchemeCLR
                             titlebar_html = titlebar_html.Replace("-32766px;", $"{g_WebUI._targetFixedResolutionWidth}px;")
 
                             Dim backgroundColor As String = "black"
-                            Dim ncContent As String = CType(g_WebUI.ActiveHandler, BasePageHandler).NonClientRender(g_WebUI, ncRect, backgroundColor)
+                            Dim ncContent As String = If(TryCast(g_WebUI.ActiveHandler, BasePageHandler)?.NonClientRender(g_WebUI, ncRect, backgroundColor), "")
                             If ncContent.Length = 0 AndAlso g_WebUI.masterPageHandler IsNot Nothing Then
 
                                 ncContent = CType(g_WebUI.masterPageHandler, BasePageHandler).NonClientRender(g_WebUI, ncRect, backgroundColor)
@@ -177,7 +177,7 @@ Public Class SchemeCLR
 
 
                             Dim backgroundColor As String = "black"
-                            Dim ncContent As String = CType(g_WebUI.ActiveHandler, BasePageHandler).NonClientRender(g_WebUI, ncRect, backgroundColor)
+                            Dim ncContent As String = If(TryCast(g_WebUI.ActiveHandler, BasePageHandler)?.NonClientRender(g_WebUI, ncRect, backgroundColor), "")
                             If ncContent.Length = 0 AndAlso g_WebUI.masterPageHandler IsNot Nothing Then
 
                                 ncContent = CType(g_WebUI.masterPageHandler, BasePageHandler).NonClientRender(g_WebUI, ncRect, backgroundColor)

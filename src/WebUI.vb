@@ -73,7 +73,8 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
     Dim _webViewDefaultDimensions As Boolean
     Dim _webViewOriginalCoords As Rectangle
 
-    Public HEADER_HEIGHT As Integer
+    ' The title bar's height: SchemeCLR builds the title bar's rectangle 40 high.
+    Public HEADER_HEIGHT As Integer = 40
 
     Private Const LAUNCH_SENTINEL_FILE As String = "launched.dat"
     Private Const CLEAR_SETTINGS_SENTINEL_FILE As String = "clear_settings.dat"
@@ -148,7 +149,8 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
     Private ReadOnly _dicUnbindJSObjects As New ConcurrentDictionary(Of String, Boolean)
     Public UIScale As Double
 
-    Friend _customWindowChrome As Boolean
+    ' The form is always borderless, so the engine draws its own title bar.
+    Friend _customWindowChrome As Boolean = True
 
     Friend Readonly _targetFixedResolutionWidth,
                    _targetFixedResolutionHeight As Integer

@@ -102,7 +102,6 @@ Public Class PageTests
     <Fact>
     Public Sub TheTitleBarAndTheBackgroundComeFromThePage()
         Dim web = TestApp.WebUI, master = web.masterPageHandler
-        web._customWindowChrome = True
         Try
             TestApp.Navigate("pg_chrome.html", "Pg_Chrome")
             Assert.Contains($".eui-titlebar {{ width: {web._targetFixedResolutionWidth}px; background: navy; }}", Doc())
@@ -113,8 +112,8 @@ Public Class PageTests
             TestApp.Navigate("pg_generic.html", "Pg_Generic")
             Assert.Contains(".eui-titlebar .eui-nc { display: none }", Doc())
             Assert.Contains($".eui-titlebar .eui-nc {{ max-width: {web._targetFixedResolutionWidth}px !important; }}", Doc())
+            Assert.Contains(".eui-titlebar { height: 40px !important; }", Doc())
         Finally
-            web._customWindowChrome = False
             web.masterPageHandler = master
         End Try
     End Sub
