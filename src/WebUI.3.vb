@@ -486,6 +486,7 @@ Partial Public Class WebUI
             Else
                 _appForm.FormBorderStyle = FormBorderStyle.FixedSingle
             End If
+            If Not _autoScaleUI Then restoreFormPositionNonScaledUI()
 
             If getSetting("force_center_on_screen", 0) = 1 Then
                 CenterForm(_appForm)

@@ -122,8 +122,10 @@ Public Class WinTests
     End Sub
 
     <Fact>
-    Public Sub WithoutAutoScaleTheFormKeepsItsMinimumAndRefitsTheContent()
-        Assert.Equal({"min 1400x800 Sizable", "refit 1 1500x900 True"}, RunChild(NewFolder(), "WinNoScale"))
+    Public Sub WithoutAutoScaleTheFormKeepsItsMinimumRefitsTheContentAndTheNextRunRestoresSizeAndPlace()
+        Dim home = NewFolder()
+        Assert.Equal({"min 1400x800 Sizable", "refit 1 1500x900 True"}, RunChild(home, "WinNoScale", "move"))
+        Assert.Equal({"min 1400x800 FixedDialog", "at 50,60 1500x900"}, RunChild(home, "WinNoScale", "keep"))
     End Sub
 
     <Fact>
@@ -202,11 +204,15 @@ Public Class WinTests
         Dim say = Sub() Console.WriteLine("win:at " & onForm(Function() $"{form.Left},{form.Top} page {browser.Width}x{browser.Height}").ToString())
         If mode = "WinNoScale" Then
             Console.WriteLine("win:min " & onForm(Function() $"{form.MinimumSize.Width}x{form.MinimumSize.Height} {form.FormBorderStyle}").ToString())
-            Dim fits = Function() browser.ExecutedScripts.Where(Function(s) s.Contains("$('.main-content').css('height', htpx)")).Count()
-            Dim before = fits()
-            form.Invoke(New Action(Sub() form.Size = New Size(1500, 900)))
-            TestApp.WaitFor(Function() fits() > before, 5)
-            Console.WriteLine("win:refit " & onForm(Function() $"{fits() - before} {form.Width}x{form.Height} {browser.Size = form.ClientSize}").ToString())
+            If action = "keep" Then
+                Console.WriteLine("win:at " & onForm(Function() $"{form.Left},{form.Top} {form.Width}x{form.Height}").ToString())
+            Else
+                Dim fits = Function() browser.ExecutedScripts.Where(Function(s) s.Contains("$('.main-content').css('height', htpx)")).Count()
+                Dim before = fits()
+                form.Invoke(New Action(Sub() form.Size = New Size(1500, 900)))
+                TestApp.WaitFor(Function() fits() > before, 5)
+                Console.WriteLine("win:refit " & onForm(Function() $"{fits() - before} {form.Width}x{form.Height} {browser.Size = form.ClientSize}").ToString())
+            End If
         Else
             Console.WriteLine("win:list " & String.Join(", ", g_WebUI.GetSupportedUIResolutions().Select(Function(r) $"{r.index}:{r.w}x{r.h}{If(r.maximized, " max", "")}")))
             say()
@@ -216,8 +222,8 @@ Public Class WinTests
             ElseIf action = "clear" Then
                 g_WebUI.clearSettingsAndCacheOnNextRestart()
             End If
-            If action <> "keep" Then form.Invoke(New Action(Sub() form.Location = New Point(50, 60)))
         End If
+        If action <> "keep" Then form.Invoke(New Action(Sub() form.Location = New Point(50, 60)))
         g_API.win("close")
     End Sub
 
