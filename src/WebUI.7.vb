@@ -903,14 +903,16 @@ Partial Public Class WebUI
 
   ''' <summary>Applies args.desiredRezIdx, an entry of the resolution list.</summary>
   Private Sub scaleUI(args As Object)
-    _currentRezIdx = args.desiredRezIdx
+    SetUIResolution(args.desiredRezIdx)
+  End Sub
+
+  ''' <summary>Applies entry idx of GetSupportedUIResolutions(); an index outside the list is skipped.</summary>
+  Public Sub SetUIResolution(idx As Integer)
+    If idx < 0 OrElse idx >= _compatibleResolutions.Count Then Return
+    _currentRezIdx = idx
     ' Applied even when the index is unchanged: the form was resized by hand.
     _prevRezIndex = -99
     updateUIWithCurrentResolution(True, False)
-  End Sub
-
-  Public Sub SetUIResolution(idx As Integer)
-
   End Sub
 
   Public Function GetSupportedUIResolutions() As List(Of AuResolution)

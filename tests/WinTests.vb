@@ -15,27 +15,33 @@ Public Class WinTests
     <Fact>
     Public Sub CtrlPlusMinusAndCtrlWheelStepThroughTheSizes()
         Win("expand")
-        Dim changes As New List(Of String)
-        Dim handler As New WebUI.RezChangedEventHandler(Sub(w, h, zoom, delta) changes.Add($"{w}x{h} {zoom:0.###}"))
-        AddHandler TestApp.WebUI.RezChanged, handler
-        Try
-            Dim before = TestApp.Browser().ExecutedScripts.Count
-            Key(Keys.OemMinus)
-            Assert.Equal(New Rectangle(160, 90, 1600, 900), Bounds())
-            Dim sent = String.Join(vbLf, TestApp.Browser().ExecutedScripts.Skip(before))
-            Assert.Contains("eui_rez_changed", sent)
-            Assert.Contains("toastr['info']('1600 x 900')", sent)
-            Key(Keys.Oemplus)
-            Assert.Equal(New Rectangle(0, 0, 1920, 1080), Bounds())
-            ' Ctrl+wheel (Ctrl is seen by the Chromium window's subclass on Windows) goes two steps.
-            TestApp.WebUI._ctrlKeyDown = True
-            TestApp.WebUI.MouseWheel(0, -1, 1)
-            TestApp.WebUI._ctrlKeyDown = False
-            Assert.Equal(New Size(1366, 768), Bounds().Size)
-            Assert.Equal({"1600x900 0.833", "1920x1080 1", "1366x768 0.711"}, changes)
-        Finally
-            RemoveHandler TestApp.WebUI.RezChanged, handler
-        End Try
+        Dim changes = RezChanges(Sub()
+                                     Dim before = TestApp.Browser().ExecutedScripts.Count
+                                     Key(Keys.OemMinus)
+                                     Assert.Equal(New Rectangle(160, 90, 1600, 900), Bounds())
+                                     Dim sent = String.Join(vbLf, TestApp.Browser().ExecutedScripts.Skip(before))
+                                     Assert.Contains("eui_rez_changed", sent)
+                                     Assert.Contains("toastr['info']('1600 x 900')", sent)
+                                     Key(Keys.Oemplus)
+                                     Assert.Equal(New Rectangle(0, 0, 1920, 1080), Bounds())
+                                     ' Ctrl+wheel (Ctrl is seen by the Chromium window's subclass on Windows) goes two steps.
+                                     TestApp.WebUI._ctrlKeyDown = True
+                                     TestApp.WebUI.MouseWheel(0, -1, 1)
+                                     TestApp.WebUI._ctrlKeyDown = False
+                                     Assert.Equal(New Size(1366, 768), Bounds().Size)
+                                 End Sub)
+        Assert.Equal({"1600x900 0.833", "1920x1080 1", "1366x768 0.711"}, changes)
+    End Sub
+
+    <Fact>
+    Public Sub SetUIResolutionAppliesAnEntryOfTheListAndSkipsAnIndexOutsideIt()
+        Win("expand")
+        Dim changes = RezChanges(Sub()
+                                     TestApp.WebUI.SetUIResolution(2)
+                                     TestApp.WebUI.SetUIResolution(TestApp.WebUI.GetSupportedUIResolutions().Count)
+                                 End Sub)
+        Assert.Equal(New Rectangle(160, 90, 1600, 900), Bounds())
+        Assert.Equal({"1600x900 0.833"}, changes)
     End Sub
 
     <Fact>
@@ -136,6 +142,19 @@ Public Class WinTests
 
 #Region "Helpers"
 
+    ''' <summary>Runs code and returns the RezChanged events it raised, as "WxH zoom".</summary>
+    Private Shared Function RezChanges(code As Action) As List(Of String)
+        Dim changes As New List(Of String)
+        Dim handler As New WebUI.RezChangedEventHandler(Sub(w, h, zoom, delta) changes.Add($"{w}x{h} {zoom:0.###}"))
+        AddHandler TestApp.WebUI.RezChanged, handler
+        Try
+            code()
+        Finally
+            RemoveHandler TestApp.WebUI.RezChanged, handler
+        End Try
+        Return changes
+    End Function
+
     Private Shared Sub OnUI(action As Action)
         TestApp.OnUI(Function()
                          action()
@@ -155,6 +174,7 @@ Public Class WinTests
 
     ''' <summary>A window button, as the page's _api.win(cmd) presses it; returns once it has run.</summary>
     Private Shared Sub Win(cmd As String)
+        TestApp.Form()
         g_API.win(cmd)
         TestApp.OnUI(Function() 0)
     End Sub
