@@ -24,9 +24,11 @@ Public Class WinTests
                                      Assert.Contains("toastr['info']('1600 x 900')", sent)
                                      Key(Keys.Oemplus)
                                      Assert.Equal(New Rectangle(0, 0, 1920, 1080), Bounds())
-                                     ' Ctrl+wheel (Ctrl is seen by the Chromium window's subclass on Windows) goes two steps.
+                                     ' Ctrl+wheel (Ctrl is seen by the Chromium window's subclass on Windows) goes two
+                                     ' steps: eui.js hands a notch down (DOM deltaY 100) on as MouseWheel(0, -1, 100).
+                                     Assert.Contains("window.addEventListener('wheel', e => _webUI.MouseWheel(-Math.sign(e.deltaX), -Math.sign(e.deltaY), Math.abs(e.deltaY || e.deltaX))", TestApp.Browser().Fetch("http://dll/eui.js").Text)
                                      TestApp.WebUI._ctrlKeyDown = True
-                                     TestApp.WebUI.MouseWheel(0, -1, 1)
+                                     TestApp.WebUI.MouseWheel(0, -1, 100)
                                      TestApp.WebUI._ctrlKeyDown = False
                                      Assert.Equal(New Size(1366, 768), Bounds().Size)
                                  End Sub)

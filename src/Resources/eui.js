@@ -133,6 +133,10 @@
     _webUI.SystemWarningStripHidden();
   });
 
+  // The wheel goes to .NET a notch at a time: deltaY 1 up, -1 down (the DOM's sign turned), deltaFactor
+  // the notch's size. With Ctrl held, WebUI.MouseWheel steps the UI size.
+  window.addEventListener('wheel', e => _webUI.MouseWheel(-Math.sign(e.deltaX), -Math.sign(e.deltaY), Math.abs(e.deltaY || e.deltaX)), { passive: true });
+
   // The back key navigates back unless a text field has the focus.
   $(document).on('focusin focusout', 'input, textarea, select, [contenteditable]', e => _api.inputFocus(e.type === 'focusin'));
 
