@@ -15,27 +15,35 @@ Public Class WinTests
     <Fact>
     Public Sub CtrlPlusMinusAndCtrlWheelStepThroughTheSizes()
         Win("expand")
-        Dim changes As New List(Of String)
-        Dim handler As New WebUI.RezChangedEventHandler(Sub(w, h, zoom, delta) changes.Add($"{w}x{h} {zoom:0.###}"))
-        AddHandler TestApp.WebUI.RezChanged, handler
-        Try
-            Dim before = TestApp.Browser().ExecutedScripts.Count
-            Key(Keys.OemMinus)
-            Assert.Equal(New Rectangle(160, 90, 1600, 900), Bounds())
-            Dim sent = String.Join(vbLf, TestApp.Browser().ExecutedScripts.Skip(before))
-            Assert.Contains("eui_rez_changed", sent)
-            Assert.Contains("toastr['info']('1600 x 900')", sent)
-            Key(Keys.Oemplus)
-            Assert.Equal(New Rectangle(0, 0, 1920, 1080), Bounds())
-            ' Ctrl+wheel (Ctrl is seen by the Chromium window's subclass on Windows) goes two steps.
-            TestApp.WebUI._ctrlKeyDown = True
-            TestApp.WebUI.MouseWheel(0, -1, 1)
-            TestApp.WebUI._ctrlKeyDown = False
-            Assert.Equal(New Size(1366, 768), Bounds().Size)
-            Assert.Equal({"1600x900 0.833", "1920x1080 1", "1366x768 0.711"}, changes)
-        Finally
-            RemoveHandler TestApp.WebUI.RezChanged, handler
-        End Try
+        Dim changes = RezChanges(Sub()
+                                     Dim before = TestApp.Browser().ExecutedScripts.Count
+                                     Key(Keys.OemMinus)
+                                     Assert.Equal(New Rectangle(160, 90, 1600, 900), Bounds())
+                                     Dim sent = String.Join(vbLf, TestApp.Browser().ExecutedScripts.Skip(before))
+                                     Assert.Contains("eui_rez_changed", sent)
+                                     Assert.Contains("toastr['info']('1600 x 900')", sent)
+                                     Key(Keys.Oemplus)
+                                     Assert.Equal(New Rectangle(0, 0, 1920, 1080), Bounds())
+                                     ' Ctrl+wheel (Ctrl is seen by the Chromium window's subclass on Windows) goes two
+                                     ' steps: eui.js hands a notch down (DOM deltaY 100) on as MouseWheel(0, -1, 100).
+                                     Assert.Contains("window.addEventListener('wheel', e => _webUI.MouseWheel(-Math.sign(e.deltaX), -Math.sign(e.deltaY), Math.abs(e.deltaY || e.deltaX))", TestApp.Browser().Fetch("http://dll/eui.js").Text)
+                                     TestApp.WebUI._ctrlKeyDown = True
+                                     TestApp.WebUI.MouseWheel(0, -1, 100)
+                                     TestApp.WebUI._ctrlKeyDown = False
+                                     Assert.Equal(New Size(1366, 768), Bounds().Size)
+                                 End Sub)
+        Assert.Equal({"1600x900 0.833", "1920x1080 1", "1366x768 0.711"}, changes)
+    End Sub
+
+    <Fact>
+    Public Sub SetUIResolutionAppliesAnEntryOfTheListAndSkipsAnIndexOutsideIt()
+        Win("expand")
+        Dim changes = RezChanges(Sub()
+                                     TestApp.WebUI.SetUIResolution(2)
+                                     TestApp.WebUI.SetUIResolution(TestApp.WebUI.GetSupportedUIResolutions().Count)
+                                 End Sub)
+        Assert.Equal(New Rectangle(160, 90, 1600, 900), Bounds())
+        Assert.Equal({"1600x900 0.833"}, changes)
     End Sub
 
     <Fact>
@@ -122,8 +130,10 @@ Public Class WinTests
     End Sub
 
     <Fact>
-    Public Sub WithoutAutoScaleTheFormKeepsItsMinimumAndRefitsTheContent()
-        Assert.Equal({"min 1400x800 Sizable", "refit 1 1500x900 True"}, RunChild(NewFolder(), "WinNoScale"))
+    Public Sub WithoutAutoScaleTheFormKeepsItsMinimumRefitsTheContentAndTheNextRunRestoresSizeAndPlace()
+        Dim home = NewFolder()
+        Assert.Equal({"min 1400x800 Sizable", "refit 1 1500x900 True"}, RunChild(home, "WinNoScale", "move"))
+        Assert.Equal({"min 1400x800 FixedDialog", "at 50,60 1500x900"}, RunChild(home, "WinNoScale", "keep"))
     End Sub
 
     <Fact>
@@ -133,6 +143,19 @@ Public Class WinTests
     End Sub
 
 #Region "Helpers"
+
+    ''' <summary>Runs code and returns the RezChanged events it raised, as "WxH zoom".</summary>
+    Private Shared Function RezChanges(code As Action) As List(Of String)
+        Dim changes As New List(Of String)
+        Dim handler As New WebUI.RezChangedEventHandler(Sub(w, h, zoom, delta) changes.Add($"{w}x{h} {zoom:0.###}"))
+        AddHandler TestApp.WebUI.RezChanged, handler
+        Try
+            code()
+        Finally
+            RemoveHandler TestApp.WebUI.RezChanged, handler
+        End Try
+        Return changes
+    End Function
 
     Private Shared Sub OnUI(action As Action)
         TestApp.OnUI(Function()
@@ -153,6 +176,7 @@ Public Class WinTests
 
     ''' <summary>A window button, as the page's _api.win(cmd) presses it; returns once it has run.</summary>
     Private Shared Sub Win(cmd As String)
+        TestApp.Form()
         g_API.win(cmd)
         TestApp.OnUI(Function() 0)
     End Sub
@@ -198,11 +222,15 @@ Public Class WinTests
         Dim say = Sub() Console.WriteLine("win:at " & onForm(Function() $"{form.Left},{form.Top} page {browser.Width}x{browser.Height}").ToString())
         If mode = "WinNoScale" Then
             Console.WriteLine("win:min " & onForm(Function() $"{form.MinimumSize.Width}x{form.MinimumSize.Height} {form.FormBorderStyle}").ToString())
-            Dim fits = Function() browser.ExecutedScripts.Where(Function(s) s.Contains("$('.main-content').css('height', htpx)")).Count()
-            Dim before = fits()
-            form.Invoke(New Action(Sub() form.Size = New Size(1500, 900)))
-            TestApp.WaitFor(Function() fits() > before, 5)
-            Console.WriteLine("win:refit " & onForm(Function() $"{fits() - before} {form.Width}x{form.Height} {browser.Size = form.ClientSize}").ToString())
+            If action = "keep" Then
+                Console.WriteLine("win:at " & onForm(Function() $"{form.Left},{form.Top} {form.Width}x{form.Height}").ToString())
+            Else
+                Dim fits = Function() browser.ExecutedScripts.Where(Function(s) s.Contains("$('.main-content').css('height', htpx)")).Count()
+                Dim before = fits()
+                form.Invoke(New Action(Sub() form.Size = New Size(1500, 900)))
+                TestApp.WaitFor(Function() fits() > before, 5)
+                Console.WriteLine("win:refit " & onForm(Function() $"{fits() - before} {form.Width}x{form.Height} {browser.Size = form.ClientSize}").ToString())
+            End If
         Else
             Console.WriteLine("win:list " & String.Join(", ", g_WebUI.GetSupportedUIResolutions().Select(Function(r) $"{r.index}:{r.w}x{r.h}{If(r.maximized, " max", "")}")))
             say()
@@ -212,8 +240,8 @@ Public Class WinTests
             ElseIf action = "clear" Then
                 g_WebUI.clearSettingsAndCacheOnNextRestart()
             End If
-            If action <> "keep" Then form.Invoke(New Action(Sub() form.Location = New Point(50, 60)))
         End If
+        If action <> "keep" Then form.Invoke(New Action(Sub() form.Location = New Point(50, 60)))
         g_API.win("close")
     End Sub
 
