@@ -575,7 +575,9 @@ Partial Public Class WebUI
                             If currentPosition.X > SystemInformation.VirtualScreen.Width OrElse _mouseDownPoint.IsEmpty Then
                                 Exit Sub
                             End If
+                            ' The form follows the pointer, so the pressed point stays under it.
                             runOnUIThreadSync(Function()
+                                                  _appForm.Location = New Point(_appForm.Left + currentPosition.X - _mouseDownPoint.X, _appForm.Top + currentPosition.Y - _mouseDownPoint.Y)
                                                   Return Nothing
                                               End Function)
                         End If
