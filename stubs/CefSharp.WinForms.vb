@@ -1,10 +1,10 @@
 ' Stand-in for CefSharp.WinForms.ChromiumWebBrowser (the Chromium browser control): a plain Windows
-' Forms control with no HTML layout and no script engine. It navigates one request at a time on its
-' own worker thread (as CEF calls its handlers off the UI thread): it gets each document from the
-' registered scheme handler factories (or from the network for http/https without one), raises the
-' request, load, display, keyboard, find and download callbacks JalsaRix handles, keeps the
-' document's source and the scripts it is sent, and paints the document's text. With a remote
-' debugging port set, http://localhost:<port>/json lists the open browsers as Chromium does.
+' Forms control with no HTML layout and no script engine, and its own IBrowser, host and main frame.
+' It navigates one request at a time on its own worker thread (as CEF calls its handlers off the UI
+' thread): it gets each document from the registered scheme handler factories (or from the network for
+' http/https without one), raises the request, load, keyboard, find and download callbacks JalsaRix
+' handles, keeps the document's source and the scripts it is sent, and paints the document's text.
+' With a remote debugging port set, http://localhost:<port>/json lists the open browsers as Chromium does.
 Imports System.IO
 Imports System.Net
 Imports System.Collections.Concurrent
@@ -17,23 +17,23 @@ Namespace CefSharp.WinForms
 
     Public Class ChromiumWebBrowser
         Inherits Control
-        Implements IWebBrowser
+        Implements IWebBrowser, IBrowser, IBrowserHost, IFrame
 
         ' A script that assigns a quoted URL to window.location.href or location.href navigates there.
         Private Shared ReadOnly NavigationScript As New Regex("(?<![\w.$])(?:window\.)?location\.href\s*=\s*(['""])(?<url>.*?)\1")
+        Private Shared ReadOnly UrlParts As New Regex("^(?<scheme>[^:/?#]+):(//(?<host>[^/?#\\:]*))?")
         ' The open browsers, for the remote debugging server's page list.
         Private Shared ReadOnly OpenBrowsers As New List(Of ChromiumWebBrowser)
-        Private ReadOnly _debugId As String = Guid.NewGuid().ToString("N").ToUpperInvariant()
+        Private ReadOnly _debugId As String = Guid.NewGuid().ToString("N")
 
         Private ReadOnly _lock As New Object
         Private ReadOnly _work As New BlockingCollection(Of Action)
-        Private ReadOnly _browser As StandInBrowser
         Private ReadOnly _repository As New Global.CefSharp.Internals.JavascriptObjectRepository
         Private ReadOnly _initialAddress As String
         Private ReadOnly _backList As New List(Of String)
         Private ReadOnly _executedScripts As New List(Of String)
         Private _address As String
-        Private _loadedAddress As String
+        Private _loadedAddress As String = ""
         Private _document As String = ""
         Private _documentText As String = ""
         Private _documentLoaded As Boolean
@@ -52,15 +52,14 @@ Namespace CefSharp.WinForms
         Public Property DownloadHandler As IDownloadHandler
         Public Property MenuHandler As IContextMenuHandler
         Public Property FindHandler As IFindHandler
-        Public Property BrowserSettings As IBrowserSettings = New BrowserSettings
+        Public Property BrowserSettings As New BrowserSettings
 
         Public Event IsBrowserInitializedChanged As EventHandler
         Public Event LoadingStateChanged As EventHandler(Of LoadingStateChangedEventArgs)
 
-        Public Sub New(Optional address As String = "")
+        Public Sub New(address As String)
             _initialAddress = address
             _address = address
-            _browser = New StandInBrowser(Me)
             SyncLock OpenBrowsers
                 OpenBrowsers.Add(Me)
             End SyncLock
@@ -71,7 +70,7 @@ Namespace CefSharp.WinForms
             worker.Start()
         End Sub
 
-        Public ReadOnly Property Address As String Implements IWebBrowser.Address
+        Public ReadOnly Property Address As String
             Get
                 SyncLock _lock
                     Return _address
@@ -79,13 +78,13 @@ Namespace CefSharp.WinForms
             End Get
         End Property
 
-        Public ReadOnly Property IsBrowserInitialized As Boolean Implements IWebBrowser.IsBrowserInitialized
+        Public ReadOnly Property IsBrowserInitialized As Boolean
             Get
                 Return _initialized
             End Get
         End Property
 
-        Public ReadOnly Property CanExecuteJavascriptInMainFrame As Boolean Implements IWebBrowser.CanExecuteJavascriptInMainFrame
+        Public ReadOnly Property CanExecuteJavascriptInMainFrame As Boolean
             Get
                 Return _documentLoaded
             End Get
@@ -109,13 +108,26 @@ Namespace CefSharp.WinForms
             End Get
         End Property
 
-        Public Function GetBrowser() As IBrowser Implements IWebBrowser.GetBrowser
-            Return _browser
+        Public Function GetBrowser() As IBrowser
+            Return Me
         End Function
 
-        Public Sub Load(url As String) Implements IWebBrowser.Load
+        Public Function GetBrowserHost() As IBrowserHost
+            Return Me
+        End Function
+
+        Public Sub Load(url As String)
             _navigationRequested = True
             Queue(Sub() Navigate(url, True))
+        End Sub
+
+        Public Sub Reload(ignoreCache As Boolean)
+            Dim target As String = If(_loadedAddress = "", Address, _loadedAddress)
+            If Not String.IsNullOrEmpty(target) Then Queue(Sub() Navigate(target, False))
+        End Sub
+
+        ''' <summary>There are no developer tools here.</summary>
+        Public Sub ShowDevTools(windowInfo As IWindowInfo, inspectElementAtX As Integer, inspectElementAtY As Integer)
         End Sub
 
         ''' <summary>
@@ -151,11 +163,8 @@ Namespace CefSharp.WinForms
         End Sub
 
         Private Sub Navigate(url As String, addToBackList As Boolean)
-            Dim frame = _browser.Frame
             Dim request As New StandInRequest(url)
-
-            Dim requestHandler = Me.RequestHandler
-            If requestHandler IsNot Nothing AndAlso requestHandler.OnBeforeBrowse(Me, _browser, frame, request, False, False) Then Return
+            If RequestHandler?.OnBeforeBrowse(Me, Me, Me, request, False, False) Then Return
 
             RaiseLoadingState(True)
 
@@ -163,24 +172,22 @@ Namespace CefSharp.WinForms
 
             If response Is Nothing Then
                 LoadHandler?.OnLoadError(Me, New LoadErrorEventArgs())
-            ElseIf DownloadHandler IsNot Nothing AndAlso IsDownload(response.MimeType) Then
+            ElseIf DownloadHandler IsNot Nothing AndAlso response.MimeType = "text/csv" Then
                 ' A file the browser saves rather than shows: the page stays as it is.
-                Dim item As New DownloadItem With {.MimeType = response.MimeType, .SuggestedFileName = FileNameFromUrl(url)}
-                DownloadHandler.OnBeforeDownload(Me, _browser, item, New BeforeDownloadCallback(Me, item, response.Bytes))
+                Dim download As New BeforeDownloadCallback(Me, response.Bytes)
+                DownloadHandler.OnBeforeDownload(Me, Me, download.Item, download)
             Else
                 SyncLock _lock
-                    If addToBackList AndAlso Not String.IsNullOrEmpty(_loadedAddress) AndAlso _loadedAddress <> url Then _backList.Add(_loadedAddress)
+                    If addToBackList AndAlso _loadedAddress <> "" AndAlso _loadedAddress <> url Then _backList.Add(_loadedAddress)
                     _loadedAddress = url
                     _address = url
                     _document = ShownDocument(response)
                     _documentText = VisibleText(_document)
-                    frame.Url = url
                 End SyncLock
-                DisplayHandler?.OnAddressChanged(Me, New AddressChangedEventArgs())
                 LoadHandler?.OnFrameLoadStart(Me, New FrameLoadStartEventArgs())
                 Repaint()
                 _documentLoaded = True
-                RenderProcessMessageHandler?.OnContextCreated(Me, _browser, frame)
+                RenderProcessMessageHandler?.OnContextCreated(Me, Me, Me)
                 LoadHandler?.OnFrameLoadEnd(Me, New FrameLoadEndEventArgs())
             End If
 
@@ -188,44 +195,26 @@ Namespace CefSharp.WinForms
         End Sub
 
         Private Sub RaiseLoadingState(isLoading As Boolean)
-            Dim args As New LoadingStateChangedEventArgs(_browser, isLoading)
+            Dim args As New LoadingStateChangedEventArgs(Me, isLoading)
             LoadHandler?.OnLoadingStateChange(Me, args)
             RaiseEvent LoadingStateChanged(Me, args)
         End Sub
-
-        Private Shared Function IsDownload(mimeType As String) As Boolean
-            Dim mime As String = If(mimeType, "").ToLowerInvariant()
-            Return mime = "text/csv" OrElse mime = "application/octet-stream"
-        End Function
-
-        Private Shared Function FileNameFromUrl(url As String) As String
-            Dim path As String = url
-            Dim cut As Integer = path.IndexOfAny({"?"c, "#"c})
-            If cut >= 0 Then path = path.Substring(0, cut)
-            Dim name As String = Uri.UnescapeDataString(path.Substring(path.LastIndexOf("/"c) + 1))
-            Return If(name.Length = 0, "download", name)
-        End Function
 
         ''' <summary>
         ''' The response to a request: from the scheme handler factory registered for the URL's scheme
         ''' and host, else from the network for http/https. Nothing when it fails.
         ''' </summary>
         Private Function GetResponse(request As StandInRequest) As FetchResponse
-            Dim scheme As String = "", host As String = ""
-            SplitUrl(request.Url, scheme, host)
+            Dim parts = UrlParts.Match(request.Url)
+            Dim scheme As String = parts.Groups("scheme").Value.ToLowerInvariant()
 
-            If scheme = "about" Then Return New FetchResponse(200, "text/html", New Byte() {})
+            If scheme = "about" Then Return New FetchResponse("text/html", {})
             Dim debugging = DebuggingTargets(request.Url)
             If debugging IsNot Nothing Then Return debugging
 
-            Dim registration = Cef.FindScheme(scheme, host)
-            Dim handler As IResourceHandler = Nothing
-            If registration IsNot Nothing AndAlso registration.SchemeHandlerFactory IsNot Nothing Then
-                handler = registration.SchemeHandlerFactory.Create(_browser, _browser.Frame, scheme, request)
-            End If
-
+            Dim handler = Cef.FindScheme(scheme, parts.Groups("host").Value)?.SchemeHandlerFactory.Create(Me, Me, scheme, request)
             If handler IsNot Nothing Then Return RunHandler(handler, request)
-            If scheme = "http" OrElse scheme = "https" Then Return FetchFromNetwork(request)
+            If scheme = "http" OrElse scheme = "https" Then Return FetchFromNetwork(request.Url)
             Return Nothing
         End Function
 
@@ -234,20 +223,16 @@ Namespace CefSharp.WinForms
         ''' open browser, with its DevTools front end. Nothing for any other URL.
         ''' </summary>
         Private Shared Function DebuggingTargets(url As String) As FetchResponse
-            Dim port As Integer = Cef.RemoteDebuggingPort
-            Dim target As Uri = Nothing
-            If port = 0 OrElse Not Uri.TryCreate(url, UriKind.Absolute, target) OrElse Not target.IsLoopback OrElse
-               target.Port <> port OrElse target.AbsolutePath.TrimEnd("/"c) <> "/json" Then Return Nothing
+            Dim port As Integer = Cef.Settings.RemoteDebuggingPort
+            If url <> $"http://localhost:{port}/json" Then Return Nothing
             Dim entries As New List(Of String)
             SyncLock OpenBrowsers
                 For Each browser In OpenBrowsers
-                    Dim page As String = $"localhost:{port}/devtools/page/{browser._debugId}"
                     Dim address As String = System.Web.HttpUtility.JavaScriptStringEncode(browser.Address, True)
-                    entries.Add($"{{""description"": """", ""devtoolsFrontendUrl"": ""/devtools/inspector.html?ws={page}"", ""id"": ""{browser._debugId}"", " &
-                                $"""title"": {address}, ""type"": ""page"", ""url"": {address}, ""webSocketDebuggerUrl"": ""ws://{page}""}}")
+                    entries.Add($"{{""devtoolsFrontendUrl"": ""/devtools/inspector.html?ws=localhost:{port}/devtools/page/{browser._debugId}"", ""url"": {address}}}")
                 Next
             End SyncLock
-            Return New FetchResponse(200, "application/json", Encoding.UTF8.GetBytes("[" & String.Join(", ", entries) & "]"))
+            Return New FetchResponse("application/json", Encoding.UTF8.GetBytes("[" & String.Join(", ", entries) & "]"))
         End Function
 
         ''' <summary>The document a response makes: Chromium shows plain text and JSON in a pre element.</summary>
@@ -258,77 +243,34 @@ Namespace CefSharp.WinForms
         End Function
 
         Private Shared Function RunHandler(handler As IResourceHandler, request As IRequest) As FetchResponse
-            Try
-                Dim callback As New StandInCallback()
-                Dim result As CefReturnValue = handler.ProcessRequestAsync(request, callback)
-                Dim handled As Boolean
-                Select Case result
-                    Case CefReturnValue.Continue
-                        handled = Not callback.Cancelled
-                    Case CefReturnValue.Cancel
-                        handled = False
-                    Case Else
-                        ' ContinueAsync, or any other value (the handlers return CType(-1, ...) after
-                        ' Continue()): handled once the handler has called Continue().
-                        If Not callback.WaitForAnswer(TimeSpan.FromSeconds(30)) Then Return Nothing
-                        handled = callback.Continued
-                End Select
-
-                If Not handled Then Return Nothing
-
-                Return New FetchResponse(handler.StatusCode, handler.MimeType, ReadAll(handler.Stream))
-            Finally
-                handler.Dispose()
-            End Try
+            Dim callback As New StandInCallback()
+            Dim result As CefReturnValue = handler.ProcessRequestAsync(request, callback)
+            If result = CefReturnValue.Cancel Then Return Nothing
+            ' ContinueAsync, or any other value (the handlers return CType(-1, ...) after Continue()):
+            ' handled once the handler has called Continue().
+            If (result <> CefReturnValue.Continue AndAlso Not callback.Answered.Wait(TimeSpan.FromSeconds(30))) OrElse callback.Cancelled Then Return Nothing
+            Return New FetchResponse(handler.MimeType, ReadAll(handler.Stream))
         End Function
 
         Private Shared Function ReadAll(stream As Stream) As Byte()
-            If stream Is Nothing Then Return New Byte() {}
-            If stream.CanSeek Then stream.Position = 0
+            If stream Is Nothing Then Return {}
             Using memory As New MemoryStream()
                 stream.CopyTo(memory)
                 Return memory.ToArray()
             End Using
         End Function
 
-        Private Shared Function FetchFromNetwork(request As IRequest) As FetchResponse
-            Dim response As HttpWebResponse
+        Private Shared Function FetchFromNetwork(url As String) As FetchResponse
             Try
-                Dim web = CType(WebRequest.Create(request.Url), HttpWebRequest)
-                response = CType(web.GetResponse(), HttpWebResponse)
-            Catch ex As WebException When ex.Response IsNot Nothing
-                response = CType(ex.Response, HttpWebResponse)
+                Using response = WebRequest.Create(url).GetResponse(), body = response.GetResponseStream()
+                    Return New FetchResponse(response.ContentType.Split(";"c)(0).Trim(), ReadAll(body))
+                End Using
             Catch ex As Exception
                 Return Nothing
             End Try
-            Using response
-                Dim mime As String = If(response.ContentType, "").Split(";"c)(0).Trim()
-                Using body = response.GetResponseStream()
-                    Return New FetchResponse(CInt(response.StatusCode), mime, ReadAll(body))
-                End Using
-            End Using
         End Function
 
-        ''' <summary>The URL's scheme and host, lower case ("" when it has none).</summary>
-        Private Shared Sub SplitUrl(url As String, ByRef scheme As String, ByRef host As String)
-            scheme = ""
-            host = ""
-            If url Is Nothing Then Return
-            Dim colon As Integer = url.IndexOf(":"c)
-            If colon <= 0 Then Return
-            scheme = url.Substring(0, colon).ToLowerInvariant()
-            Dim rest As String = url.Substring(colon + 1)
-            If Not rest.StartsWith("//") Then Return
-            rest = rest.Substring(2)
-            Dim [end] As Integer = rest.IndexOfAny({"/"c, "?"c, "#"c, "\"c})
-            If [end] >= 0 Then rest = rest.Substring(0, [end])
-            rest = rest.Substring(rest.LastIndexOf("@"c) + 1)
-            Dim port As Integer = rest.LastIndexOf(":"c)
-            If port >= 0 AndAlso Not rest.EndsWith("]") Then rest = rest.Substring(0, port)
-            host = rest.ToLowerInvariant()
-        End Sub
-
-        Friend ReadOnly Property CanGoBack As Boolean
+        Private ReadOnly Property CanGoBack As Boolean Implements IBrowser.CanGoBack
             Get
                 SyncLock _lock
                     Return _backList.Count > 0
@@ -336,7 +278,7 @@ Namespace CefSharp.WinForms
             End Get
         End Property
 
-        Friend Sub GoBack()
+        Private Sub GoBack() Implements IBrowser.GoBack
             Dim target As String
             SyncLock _lock
                 If _backList.Count = 0 Then Return
@@ -346,44 +288,41 @@ Namespace CefSharp.WinForms
             Queue(Sub() Navigate(target, False))
         End Sub
 
-        Friend Sub ReloadPage()
-            Dim target As String = If(_loadedAddress, Address)
-            If Not String.IsNullOrEmpty(target) Then Queue(Sub() Navigate(target, False))
-        End Sub
-
 #End Region
 
 #Region "Document and script"
 
-        Friend ReadOnly Property Document As String
+        Private ReadOnly Property MainFrame As IFrame Implements IBrowser.MainFrame
             Get
-                SyncLock _lock
-                    Return _document
-                End SyncLock
+                Return Me
             End Get
         End Property
 
-        Friend Sub ExecuteScript(script As String)
+        Private ReadOnly Property Url As String Implements IFrame.Url
+            Get
+                Return _loadedAddress
+            End Get
+        End Property
+
+        Private Function GetSourceAsync() As Task(Of String) Implements IFrame.GetSourceAsync
+            SyncLock _lock
+                Return Task.FromResult(_document)
+            End SyncLock
+        End Function
+
+        Public Sub ExecuteScriptAsync(script As String)
             SyncLock _executedScripts
                 _executedScripts.Add(script)
             End SyncLock
             Dim navigation = NavigationScript.Match(If(script, ""))
-            If navigation.Success Then Load(ResolveUrl(navigation.Groups("url").Value))
+            If navigation.Success Then Load(navigation.Groups("url").Value)
         End Sub
 
-        Friend Function EvaluateScript(script As String) As Task(Of JavascriptResponse)
+        Public Function EvaluateScriptAsync(script As String) As Task(Of JavascriptResponse)
             SyncLock _executedScripts
                 _executedScripts.Add(script)
             End SyncLock
             Return Task.FromResult(New JavascriptResponse With {.Success = False, .Message = "The browser stand-in has no script engine."})
-        End Function
-
-        Private Function ResolveUrl(url As String) As String
-            Dim absolute As Uri = Nothing
-            If Uri.TryCreate(url, UriKind.Absolute, absolute) Then Return url
-            Dim current As Uri = Nothing
-            If Uri.TryCreate(If(_loadedAddress, ""), UriKind.Absolute, current) AndAlso Uri.TryCreate(current, url, absolute) Then Return absolute.ToString()
-            Return url
         End Function
 
         ''' <summary>The document's text as a page shows it: no tags, scripts, styles or blank lines.</summary>
@@ -405,21 +344,11 @@ Namespace CefSharp.WinForms
 
 #Region "Find"
 
-        Friend Sub FindText(identifier As Integer, searchText As String, forward As Boolean, matchCase As Boolean, findNext As Boolean)
+        ''' <summary>Counts the text in the document, case ignored (the find box never asks to match it).</summary>
+        Friend Sub FindText(identifier As Integer, searchText As String, forward As Boolean, findNext As Boolean)
             Queue(Sub()
-                      Dim text As String
-                      SyncLock _lock
-                          text = _documentText
-                      End SyncLock
                       Dim count As Integer = 0
-                      If Not String.IsNullOrEmpty(searchText) Then
-                          Dim comparison = If(matchCase, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)
-                          Dim index As Integer = text.IndexOf(searchText, comparison)
-                          While index >= 0
-                              count += 1
-                              index = text.IndexOf(searchText, index + searchText.Length, comparison)
-                          End While
-                      End If
+                      If Not String.IsNullOrEmpty(searchText) Then count = Regex.Matches(_documentText, Regex.Escape(searchText), RegexOptions.IgnoreCase).Count
 
                       If count = 0 Then
                           _findOrdinal = 0
@@ -430,7 +359,7 @@ Namespace CefSharp.WinForms
                       End If
                       _findText = searchText
 
-                      FindHandler?.OnFindResult(Me, _browser, identifier, count, New Structs.Rect(), _findOrdinal, True)
+                      FindHandler?.OnFindResult(Me, Me, identifier, count, New Structs.Rect(), _findOrdinal, True)
                   End Sub)
         End Sub
 
@@ -445,19 +374,12 @@ Namespace CefSharp.WinForms
 
 #Region "Window"
 
-        Friend ReadOnly Property WindowHandle As IntPtr
-            Get
-                Return _windowHandle
-            End Get
-        End Property
+        Private Function GetWindowHandle() As IntPtr Implements IBrowserHost.GetWindowHandle
+            Return _windowHandle
+        End Function
 
-        Friend Sub FocusFromHost()
-            If Not IsHandleCreated OrElse IsDisposed Then Return
-            If InvokeRequired Then
-                BeginInvoke(New MethodInvoker(Sub() Focus()))
-            Else
-                Focus()
-            End If
+        Private Sub FocusFromHost(focus As Boolean) Implements IBrowserHost.SetFocus
+            If focus AndAlso IsHandleCreated Then BeginInvoke(New MethodInvoker(Sub() Me.Focus()))
         End Sub
 
         Protected Overrides Sub OnHandleCreated(e As EventArgs)
@@ -480,14 +402,8 @@ Namespace CefSharp.WinForms
 
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             e.Graphics.Clear(Color.White)
-            Dim text As String
-            SyncLock _lock
-                text = _documentText
-            End SyncLock
-            If text.Length > 0 Then
-                Dim area As New RectangleF(4, 4, Math.Max(0, ClientSize.Width - 8), Math.Max(0, ClientSize.Height - 8))
-                e.Graphics.DrawString(text, Font, Brushes.Black, area)
-            End If
+            Dim area As New RectangleF(4, 4, Math.Max(0, ClientSize.Width - 8), Math.Max(0, ClientSize.Height - 8))
+            e.Graphics.DrawString(_documentText, Font, Brushes.Black, area)
             MyBase.OnPaint(e)
         End Sub
 
@@ -507,19 +423,15 @@ Namespace CefSharp.WinForms
         End Sub
 
         Private Sub SendKey(type As KeyType, e As KeyEventArgs)
-            Dim windowsKeyCode As Integer = CInt(e.KeyCode)
-            Dim nativeKeyCode As Integer = e.KeyValue
-            Dim isSystemKey As Boolean = e.Alt
             Dim modifiers As CefEventFlags = CefEventFlags.None
             If e.Control Then modifiers = modifiers Or CefEventFlags.ControlDown
             If e.Shift Then modifiers = modifiers Or CefEventFlags.ShiftDown
-            If e.Alt Then modifiers = modifiers Or CefEventFlags.AltDown
             Queue(Sub()
                       Dim handler = KeyboardHandler
                       If handler Is Nothing Then Return
                       Dim isKeyboardShortcut As Boolean = False
-                      If handler.OnPreKeyEvent(Me, _browser, type, windowsKeyCode, nativeKeyCode, modifiers, isSystemKey, isKeyboardShortcut) Then Return
-                      handler.OnKeyEvent(Me, _browser, type, windowsKeyCode, nativeKeyCode, modifiers, isSystemKey)
+                      If handler.OnPreKeyEvent(Me, Me, type, e.KeyCode, e.KeyValue, modifiers, e.Alt, isKeyboardShortcut) Then Return
+                      handler.OnKeyEvent(Me, Me, type, e.KeyCode, e.KeyValue, modifiers, e.Alt)
                   End Sub)
         End Sub
 
@@ -537,12 +449,10 @@ Namespace CefSharp.WinForms
 
     ''' <summary>A response as ChromiumWebBrowser.Fetch returns it.</summary>
     Public Class FetchResponse
-        Public Sub New(statusCode As Integer, mimeType As String, bytes As Byte())
-            Me.StatusCode = statusCode
+        Public Sub New(mimeType As String, bytes As Byte())
             Me.MimeType = mimeType
             Me.Bytes = bytes
         End Sub
-        Public ReadOnly Property StatusCode As Integer
         Public ReadOnly Property MimeType As String
         Public ReadOnly Property Bytes As Byte()
 
@@ -556,118 +466,23 @@ Namespace CefSharp.WinForms
         End Property
     End Class
 
-    Friend Class StandInBrowser
-        Implements IBrowser, IBrowserHost
-
-        Private ReadOnly _owner As ChromiumWebBrowser
-
-        Public Sub New(owner As ChromiumWebBrowser)
-            _owner = owner
-            Frame = New StandInFrame(owner)
-        End Sub
-
-        Public ReadOnly Property Frame As StandInFrame
-
-        Public ReadOnly Property MainFrame As IFrame Implements IBrowser.MainFrame
-            Get
-                Return Frame
-            End Get
-        End Property
-
-        Public ReadOnly Property CanGoBack As Boolean Implements IBrowser.CanGoBack
-            Get
-                Return _owner.CanGoBack
-            End Get
-        End Property
-
-        Public Sub GoBack() Implements IBrowser.GoBack
-            _owner.GoBack()
-        End Sub
-
-        Public Sub Reload(ignoreCache As Boolean) Implements IBrowser.Reload
-            _owner.ReloadPage()
-        End Sub
-
-        Public Function GetHost() As IBrowserHost Implements IBrowser.GetHost
-            Return Me
-        End Function
-
-        Public Function GetWindowHandle() As IntPtr Implements IBrowserHost.GetWindowHandle
-            Return _owner.WindowHandle
-        End Function
-
-        Public Sub SetFocus(focus As Boolean) Implements IBrowserHost.SetFocus
-            If focus Then _owner.FocusFromHost()
-        End Sub
-
-        ''' <summary>There are no developer tools here.</summary>
-        Public Sub ShowDevTools(windowInfo As IWindowInfo, inspectElementAtX As Integer, inspectElementAtY As Integer) Implements IBrowserHost.ShowDevTools
-        End Sub
-
-        Public Sub Find(identifier As Integer, searchText As String, forward As Boolean, matchCase As Boolean, findNext As Boolean) Implements IBrowserHost.Find
-            _owner.FindText(identifier, searchText, forward, matchCase, findNext)
-        End Sub
-
-        Public Sub StopFinding(clearSelection As Boolean) Implements IBrowserHost.StopFinding
-            _owner.StopFinding()
-        End Sub
-    End Class
-
-    Friend Class StandInFrame
-        Implements IFrame
-
-        Private ReadOnly _owner As ChromiumWebBrowser
-        Private _url As String = ""
-
-        Public Sub New(owner As ChromiumWebBrowser)
-            _owner = owner
-        End Sub
-
-        Public Property Url As String Implements IFrame.Url
-            Get
-                Return _url
-            End Get
-            Set(value As String)
-                _url = value
-            End Set
-        End Property
-
-        Public Function GetSourceAsync() As Task(Of String) Implements IFrame.GetSourceAsync
-            Return Task.FromResult(_owner.Document)
-        End Function
-
-        Public Sub ExecuteJavaScriptAsync(code As String) Implements IFrame.ExecuteJavaScriptAsync
-            _owner.ExecuteScript(code)
-        End Sub
-
-        Public Function EvaluateScriptAsync(script As String) As Task(Of JavascriptResponse) Implements IFrame.EvaluateScriptAsync
-            Return _owner.EvaluateScript(script)
-        End Function
-    End Class
-
     ''' <summary>Saves the downloaded bytes where the download handler says, then reports it complete.</summary>
     Friend Class BeforeDownloadCallback
         Implements IBeforeDownloadCallback, IDownloadItemCallback
 
         Private ReadOnly _owner As ChromiumWebBrowser
-        Private ReadOnly _item As DownloadItem
         Private ReadOnly _bytes As Byte()
-        Private _continued As Boolean
+        Public ReadOnly Item As New DownloadItem
 
-        Public Sub New(owner As ChromiumWebBrowser, item As DownloadItem, bytes As Byte())
+        Public Sub New(owner As ChromiumWebBrowser, bytes As Byte())
             _owner = owner
-            _item = item
             _bytes = bytes
         End Sub
 
         Public Sub [Continue](downloadPath As String, showDialog As Boolean) Implements IBeforeDownloadCallback.Continue
-            If _continued Then Return
-            _continued = True
-            Dim path As String = IO.Path.GetFullPath(If(String.IsNullOrEmpty(downloadPath), _item.SuggestedFileName, downloadPath))
-            Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
-            File.WriteAllBytes(path, _bytes)
-            _item.IsComplete = True
-            _owner.DownloadHandler?.OnDownloadUpdated(_owner, _owner.GetBrowser(), _item, Me)
+            File.WriteAllBytes(downloadPath, _bytes)
+            Item.IsComplete = True
+            _owner.DownloadHandler.OnDownloadUpdated(_owner, _owner, Item, Me)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

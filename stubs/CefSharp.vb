@@ -1,8 +1,7 @@
 ' Stand-in for CefSharp (the Chromium browser for .NET): the settings, scheme registration, resource
 ' handler, request, handler interfaces, event arguments and enums that JalsaRix's code uses, written
 ' from its callers. There is no Chromium here; the browser control is in CefSharp.WinForms.vb.
-Imports System.IO
-Imports System.Runtime.CompilerServices
+Imports System.Linq
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports System.Threading
@@ -10,32 +9,16 @@ Imports System.Threading.Tasks
 
 Namespace CefSharp
 
-    Public NotInheritable Class Cef
+    Public Class Cef
 
-        Private Shared ReadOnly _lock As New Object
-        Private Shared _schemes As New List(Of CefCustomScheme)
-        Private Shared _remoteDebuggingPort As Integer
+        ''' <summary>The settings Initialize was given: the browser control routes URLs by their schemes.</summary>
+        Friend Shared Settings As New CefSettings
 
-        Private Sub New()
-        End Sub
-
-        ''' <summary>Keeps the schemes registered on the settings; the browser control routes URLs by them.</summary>
         Public Shared Function Initialize(settings As CefSettings) As Boolean
-            SyncLock _lock
-                _schemes = New List(Of CefCustomScheme)(settings.CefCustomSchemes)
-                _remoteDebuggingPort = settings.RemoteDebuggingPort
-            End SyncLock
+            Cef.Settings = settings
             Return True
         End Function
 
-        ''' <summary>The port of the remote debugging server the settings asked for (0: none).</summary>
-        Friend Shared ReadOnly Property RemoteDebuggingPort As Integer
-            Get
-                Return _remoteDebuggingPort
-            End Get
-        End Property
-
-        ''' <summary>No display scaling is set up here.</summary>
         Public Shared Sub EnableHighDPISupport()
         End Sub
 
@@ -44,29 +27,14 @@ Namespace CefSharp
         End Function
 
         Public Shared Function GetMimeType(extension As String) As String
-            If extension.StartsWith(".") Then extension = extension.Substring(1)
-            If extension.Length = 0 Then Return "application/octet-stream"
-            Dim mime As String = System.Web.MimeMapping.GetMimeMapping("file." & extension)
-            Return If(String.IsNullOrEmpty(mime), "application/octet-stream", mime)
+            Return System.Web.MimeMapping.GetMimeMapping("file." & extension)
         End Function
 
-        ''' <summary>
-        ''' The registration for a URL's scheme and host: one for that domain wins over one for the
-        ''' whole scheme (empty DomainName).
-        ''' </summary>
+        ''' <summary>The registration for a URL's scheme and host: one for that domain wins over one for the whole scheme.</summary>
         Friend Shared Function FindScheme(scheme As String, host As String) As CefCustomScheme
-            Dim anyDomain As CefCustomScheme = Nothing
-            SyncLock _lock
-                For Each registered In _schemes
-                    If Not String.Equals(registered.SchemeName, scheme, StringComparison.OrdinalIgnoreCase) Then Continue For
-                    If String.IsNullOrEmpty(registered.DomainName) Then
-                        If anyDomain Is Nothing Then anyDomain = registered
-                    ElseIf String.Equals(registered.DomainName, host, StringComparison.OrdinalIgnoreCase) Then
-                        Return registered
-                    End If
-                Next
-            End SyncLock
-            Return anyDomain
+            Dim forScheme = Settings.CefCustomSchemes.Where(Function(registered) String.Equals(registered.SchemeName, scheme, StringComparison.OrdinalIgnoreCase))
+            Return If(forScheme.FirstOrDefault(Function(registered) String.Equals(registered.DomainName, host, StringComparison.OrdinalIgnoreCase)),
+                      forScheme.FirstOrDefault(Function(registered) String.IsNullOrEmpty(registered.DomainName)))
         End Function
 
     End Class
@@ -82,7 +50,6 @@ Namespace CefSharp
         Public ReadOnly Property CefCustomSchemes As New List(Of CefCustomScheme)
 
         Public Sub DisableGpuAcceleration()
-            CefCommandLineArgs("disable-gpu") = "1"
         End Sub
 
         Public Sub RegisterScheme(scheme As CefCustomScheme)
@@ -94,7 +61,7 @@ Namespace CefSharp
         Public Property SchemeName As String
         Public Property DomainName As String
         Public Property SchemeHandlerFactory As ISchemeHandlerFactory
-        Public Property IsStandard As Boolean = True
+        Public Property IsStandard As Boolean
         Public Property IsSecure As Boolean
     End Class
 
@@ -104,11 +71,9 @@ Namespace CefSharp
 
     ''' <summary>What the browser asks of a handler: process the request, then hand over the response.</summary>
     Public Interface IResourceHandler
-        Inherits IDisposable
         Function ProcessRequestAsync(request As IRequest, callback As ICallback) As CefReturnValue
         Property Stream As IO.Stream
         Property MimeType As String
-        Property StatusCode As Integer
     End Interface
 
     Public Class ResourceHandler
@@ -116,13 +81,12 @@ Namespace CefSharp
 
         Public Property Stream As IO.Stream Implements IResourceHandler.Stream
         Public Property MimeType As String Implements IResourceHandler.MimeType
-        Public Property StatusCode As Integer Implements IResourceHandler.StatusCode
+        Public Property StatusCode As Integer
         Public Property ResponseLength As Long?
 
         Public Sub New(Optional mimeType As String = "text/html", Optional stream As IO.Stream = Nothing)
             Me.MimeType = mimeType
             Me.Stream = stream
-            Me.StatusCode = 200
         End Sub
 
         ''' <summary>A plain handler answers at once with the stream it holds.</summary>
@@ -130,20 +94,11 @@ Namespace CefSharp
             Return CefReturnValue.Continue
         End Function
 
-        Public Shared Function GetMemoryStream(text As String, encoding As Encoding, Optional includePreamble As Boolean = True) As IO.MemoryStream
-            Dim memory As New IO.MemoryStream()
-            If includePreamble Then
-                Dim preamble As Byte() = encoding.GetPreamble()
-                memory.Write(preamble, 0, preamble.Length)
-            End If
+        Public Shared Function GetMemoryStream(text As String, encoding As Encoding, includePreamble As Boolean) As IO.MemoryStream
             Dim bytes As Byte() = encoding.GetBytes(text)
-            memory.Write(bytes, 0, bytes.Length)
-            memory.Position = 0
-            Return memory
+            If includePreamble Then bytes = encoding.GetPreamble().Concat(bytes).ToArray()
+            Return New IO.MemoryStream(bytes)
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
     End Class
 
     Public Enum CefReturnValue
@@ -172,61 +127,33 @@ Namespace CefSharp
     End Interface
 
     Public Module PostDataExtensions
-        ''' <summary>The element's body as text (Encoding.Default unless a charset is named); Nothing when it is empty.</summary>
-        <Extension>
+        ''' <summary>The element's body as text (Encoding.Default).</summary>
         Public Function GetBody(postDataElement As IPostDataElement, Optional charSet As String = Nothing) As String
-            Dim bytes As Byte() = postDataElement.Bytes
-            If bytes Is Nothing OrElse bytes.Length = 0 Then Return Nothing
-            Dim encoding As Encoding = If(charSet Is Nothing, Encoding.Default, Encoding.GetEncoding(charSet))
-            Return encoding.GetString(bytes)
+            Return Encoding.Default.GetString(postDataElement.Bytes)
         End Function
     End Module
 
-    ' The request and callback the browser stand-in hands to the handlers.
+    ''' <summary>The request the browser stand-in hands to the handlers: its body, if any, is its one post data element.</summary>
     Friend Class StandInRequest
-        Implements IRequest
-
-        Private ReadOnly _url As String
-        Private ReadOnly _postData As IPostData
+        Implements IRequest, IPostData, IPostDataElement
 
         Public Sub New(url As String, Optional body As String = Nothing)
-            _url = url
-            If body IsNot Nothing Then _postData = New StandInPostData(Encoding.UTF8.GetBytes(body))
+            Me.Url = url
+            If body IsNot Nothing Then Bytes = Encoding.UTF8.GetBytes(body)
         End Sub
 
         Public ReadOnly Property Url As String Implements IRequest.Url
-            Get
-                Return _url
-            End Get
-        End Property
+        Public ReadOnly Property Bytes As Byte() Implements IPostDataElement.Bytes
 
         Public ReadOnly Property PostData As IPostData Implements IRequest.PostData
             Get
-                Return _postData
+                Return If(Bytes Is Nothing, Nothing, Me)
             End Get
         End Property
-    End Class
-
-    Friend Class StandInPostData
-        Implements IPostData, IPostDataElement
-
-        Private ReadOnly _bytes As Byte()
-        Private ReadOnly _elements As IList(Of IPostDataElement)
-
-        Public Sub New(bytes As Byte())
-            _bytes = bytes
-            _elements = New List(Of IPostDataElement) From {Me}
-        End Sub
 
         Public ReadOnly Property Elements As IList(Of IPostDataElement) Implements IPostData.Elements
             Get
-                Return _elements
-            End Get
-        End Property
-
-        Public ReadOnly Property Bytes As Byte() Implements IPostDataElement.Bytes
-            Get
-                Return _bytes
+                Return New IPostDataElement() {Me}
             End Get
         End Property
     End Class
@@ -235,96 +162,49 @@ Namespace CefSharp
     Friend Class StandInCallback
         Implements ICallback
 
-        Private ReadOnly _answered As New ManualResetEventSlim(False)
-        Public Property Continued As Boolean
+        Public ReadOnly Answered As New ManualResetEventSlim(False)
         Public Property Cancelled As Boolean
 
         Public Sub [Continue]() Implements ICallback.Continue
-            If Not _answered.IsSet Then Continued = True
-            _answered.Set()
+            Answered.Set()
         End Sub
 
         Public Sub Cancel() Implements ICallback.Cancel
-            If Not _answered.IsSet Then Cancelled = True
-            _answered.Set()
+            Cancelled = True
+            Answered.Set()
         End Sub
-
-        Public Function WaitForAnswer(timeout As TimeSpan) As Boolean
-            Return _answered.Wait(timeout)
-        End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
     Public Interface IWebBrowser
-        ReadOnly Property Address As String
-        ReadOnly Property IsBrowserInitialized As Boolean
-        ReadOnly Property CanExecuteJavascriptInMainFrame As Boolean
-        Sub Load(url As String)
-        Function GetBrowser() As IBrowser
     End Interface
 
     Public Interface IBrowser
         ReadOnly Property MainFrame As IFrame
         ReadOnly Property CanGoBack As Boolean
         Sub GoBack()
-        Sub Reload(ignoreCache As Boolean)
-        Function GetHost() As IBrowserHost
     End Interface
 
     Public Interface IFrame
         ReadOnly Property Url As String
         Function GetSourceAsync() As Task(Of String)
-        Sub ExecuteJavaScriptAsync(code As String)
-        Function EvaluateScriptAsync(script As String) As Task(Of JavascriptResponse)
     End Interface
 
     Public Interface IBrowserHost
         Function GetWindowHandle() As IntPtr
         Sub SetFocus(focus As Boolean)
-        Sub ShowDevTools(windowInfo As IWindowInfo, inspectElementAtX As Integer, inspectElementAtY As Integer)
-        Sub Find(identifier As Integer, searchText As String, forward As Boolean, matchCase As Boolean, findNext As Boolean)
-        Sub StopFinding(clearSelection As Boolean)
     End Interface
 
     Public Module WebBrowserExtensions
-
-        <Extension>
-        Public Function GetBrowserHost(browser As IWebBrowser) As IBrowserHost
-            Return browser.GetBrowser().GetHost()
-        End Function
-
-        <Extension>
-        Public Sub ExecuteScriptAsync(browser As IWebBrowser, script As String)
-            browser.GetBrowser().MainFrame.ExecuteJavaScriptAsync(script)
-        End Sub
-
-        <Extension>
-        Public Function EvaluateScriptAsync(browser As IWebBrowser, script As String) As Task(Of JavascriptResponse)
-            Return browser.GetBrowser().MainFrame.EvaluateScriptAsync(script)
-        End Function
-
-        <Extension>
-        Public Sub Reload(browser As IWebBrowser, Optional ignoreCache As Boolean = False)
-            browser.GetBrowser().Reload(ignoreCache)
-        End Sub
-
-        <Extension>
-        Public Sub ShowDevTools(browser As IWebBrowser, Optional windowInfo As IWindowInfo = Nothing, Optional inspectElementAtX As Integer = 0, Optional inspectElementAtY As Integer = 0)
-            browser.GetBrowserHost().ShowDevTools(windowInfo, inspectElementAtX, inspectElementAtY)
-        End Sub
-
-        <Extension>
         Public Sub Find(browser As IWebBrowser, identifier As Integer, searchText As String, forward As Boolean, matchCase As Boolean, findNext As Boolean)
-            browser.GetBrowserHost().Find(identifier, searchText, forward, matchCase, findNext)
+            CType(browser, WinForms.ChromiumWebBrowser).FindText(identifier, searchText, forward, findNext)
         End Sub
 
-        <Extension>
         Public Sub StopFinding(browser As IWebBrowser, clearSelection As Boolean)
-            browser.GetBrowserHost().StopFinding(clearSelection)
+            CType(browser, WinForms.ChromiumWebBrowser).StopFinding()
         End Sub
-
     End Module
 
     Public Class JavascriptResponse
@@ -337,20 +217,16 @@ Namespace CefSharp
     End Class
 
     Public Class BindingOptions
-        Public Property CamelCaseJavascriptNames As Boolean = True
+        Public Property CamelCaseJavascriptNames As Boolean
     End Class
 
     Public Interface IBrowserSettings
-        Property StandardFontFamily As String
-        Property SerifFontFamily As String
-        Property SansSerifFontFamily As String
     End Interface
 
     Public Class BrowserSettings
-        Implements IBrowserSettings
-        Public Property StandardFontFamily As String Implements IBrowserSettings.StandardFontFamily
-        Public Property SerifFontFamily As String Implements IBrowserSettings.SerifFontFamily
-        Public Property SansSerifFontFamily As String Implements IBrowserSettings.SansSerifFontFamily
+        Public Property StandardFontFamily As String
+        Public Property SerifFontFamily As String
+        Public Property SansSerifFontFamily As String
     End Class
 
 #Region "Handler interfaces"
@@ -521,17 +397,11 @@ Namespace CefSharp
 
     Public Class StatusMessageEventArgs
         Inherits EventArgs
-        Public Sub New(value As String)
-            Me.Value = value
-        End Sub
         Public ReadOnly Property Value As String
     End Class
 
     Public Class ConsoleMessageEventArgs
         Inherits EventArgs
-        Public Sub New(message As String)
-            Me.Message = message
-        End Sub
         Public ReadOnly Property Message As String
     End Class
 
@@ -550,7 +420,6 @@ Namespace CefSharp
         None = 0
         ShiftDown = 2
         ControlDown = 4
-        AltDown = 8
     End Enum
 
     Public Enum LogSeverity
@@ -580,25 +449,11 @@ End Namespace
 Namespace CefSharp.Structs
 
     Public Structure Size
-        Public Sub New(width As Integer, height As Integer)
-            Me.Width = width
-            Me.Height = height
-        End Sub
-        Public ReadOnly Property Width As Integer
-        Public ReadOnly Property Height As Integer
+        Public Width, Height As Integer
     End Structure
 
     Public Structure Rect
-        Public Sub New(x As Integer, y As Integer, width As Integer, height As Integer)
-            Me.X = x
-            Me.Y = y
-            Me.Width = width
-            Me.Height = height
-        End Sub
-        Public ReadOnly Property X As Integer
-        Public ReadOnly Property Y As Integer
-        Public ReadOnly Property Width As Integer
-        Public ReadOnly Property Height As Integer
+        Public X, Y, Width, Height As Integer
     End Structure
 
 End Namespace
@@ -619,7 +474,7 @@ Namespace CefSharp.Internals
             End SyncLock
         End Function
 
-        Public Sub Register(name As String, objectToBind As Object, Optional isAsync As Boolean = False, Optional options As BindingOptions = Nothing)
+        Public Sub Register(name As String, objectToBind As Object, isAsync As Boolean, options As BindingOptions)
             SyncLock _objects
                 If _objects.ContainsKey(name) Then Throw New ArgumentException($"An object named '{name}' is already bound.", NameOf(name))
                 _objects.Add(name, objectToBind)

@@ -7,19 +7,12 @@ Namespace Steamworks
     Public Structure AppId_t
         Public m_AppId As UInteger
 
-        Public Sub New(value As UInteger)
-            m_AppId = value
-        End Sub
-
         Public Shared Narrowing Operator CType(value As UInteger) As AppId_t
-            Return New AppId_t(value)
+            Return New AppId_t With {.m_AppId = value}
         End Operator
     End Structure
 
-    Public NotInheritable Class SteamAPI
-        Private Sub New()
-        End Sub
-
+    Public Class SteamAPI
         ''' <summary>True would mean Steam relaunches the program; no Steam client runs here to do that.</summary>
         Public Shared Function RestartAppIfNecessary(unOwnAppID As AppId_t) As Boolean
             Return False
@@ -30,10 +23,7 @@ Namespace Steamworks
         End Function
     End Class
 
-    Public NotInheritable Class SteamApps
-        Private Sub New()
-        End Sub
-
+    Public Class SteamApps
         ''' <summary>The stand-in's test-facing switch: whether the user owns the app. False unless a test sets it.</summary>
         Public Shared SubscribedForTest As Boolean
 
