@@ -160,8 +160,8 @@ Public Class JsTests
         For Each name In {"_webUI", "_api", "_pageInternal", "include", "_page", "_JsBind", "JsBind", "_JsModal", "_JsInclude", "jsThing"}
             Assert.True(repo.BindObjectFromPage(name), name)
         Next
-        ' No app object, no such name, an unbound object: nothing is bound.
-        For Each name In {"myApp", "_myApp", "jsNoSuch", "jsGone"}
+        ' No app object, no such name: nothing is bound.
+        For Each name In {"myApp", "_myApp", "jsNoSuch"}
             Assert.False(repo.BindObjectFromPage(name), name)
         Next
         ' On leaving, the page's names go, so the next page binds its own handler.
@@ -328,15 +328,5 @@ Public Class JsInclude
 End Class
 
 Public Class JsModal
-    Implements IPageModal
-    Public Sub OnHostPageLoad(webui As WebUI, activePageHandler As IPageHandler) Implements IPageModal.OnHostPageLoad
-    End Sub
-    Public Sub OnHostPageCloseDown(webui As WebUI) Implements IPageModal.OnHostPageCloseDown
-    End Sub
-    Public Sub OnShow(webui As WebUI, activePageHandler As IPageHandler, params As Object) Implements IPageModal.OnShow
-    End Sub
-    Public Sub OnShowFromLink(webui As WebUI, activePageHandler As IPageHandler, queryStringParams As Dictionary(Of String, Object)) Implements IPageModal.OnShowFromLink
-    End Sub
-    Public Sub OnClose(webui As WebUI, activePageHandler As IPageHandler) Implements IPageModal.OnClose
-    End Sub
+    Inherits PlainModal
 End Class

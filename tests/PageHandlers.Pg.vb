@@ -110,16 +110,8 @@ Public Class Pg_Widget
 End Class
 
 Public Class Pg_Dlg
-    Implements IPageModal
-    Public Sub OnHostPageLoad(webui As WebUI, activePageHandler As IPageHandler) Implements IPageModal.OnHostPageLoad
-    End Sub
-    Public Sub OnHostPageCloseDown(webui As WebUI) Implements IPageModal.OnHostPageCloseDown
+    Inherits PlainModal
+    Public Overrides Sub OnHostPageCloseDown(webui As WebUI)
         TestApp.Record("Pg_Dlg.OnHostPageCloseDown")
-    End Sub
-    Public Sub OnShow(webui As WebUI, activePageHandler As IPageHandler, params As Object) Implements IPageModal.OnShow
-    End Sub
-    Public Sub OnShowFromLink(webui As WebUI, activePageHandler As IPageHandler, quueryStringParams As Dictionary(Of String, Object)) Implements IPageModal.OnShowFromLink
-    End Sub
-    Public Sub OnClose(webui As WebUI, activePageHandler As IPageHandler) Implements IPageModal.OnClose
     End Sub
 End Class

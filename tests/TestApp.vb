@@ -102,3 +102,18 @@ End Class
 Public Class Start
     Inherits RecordingPage
 End Class
+
+''' <summary>A page modal that does nothing; the tests' quiet modals inherit it.</summary>
+Public Class PlainModal
+    Implements IPageModal
+    Public Sub OnHostPageLoad(webui As WebUI, activePageHandler As IPageHandler) Implements IPageModal.OnHostPageLoad
+    End Sub
+    Public Overridable Sub OnHostPageCloseDown(webui As WebUI) Implements IPageModal.OnHostPageCloseDown
+    End Sub
+    Public Sub OnShow(webui As WebUI, activePageHandler As IPageHandler, params As Object) Implements IPageModal.OnShow
+    End Sub
+    Public Sub OnShowFromLink(webui As WebUI, activePageHandler As IPageHandler, queryStringParams As Dictionary(Of String, Object)) Implements IPageModal.OnShowFromLink
+    End Sub
+    Public Sub OnClose(webui As WebUI, activePageHandler As IPageHandler) Implements IPageModal.OnClose
+    End Sub
+End Class
