@@ -96,10 +96,7 @@ Namespace CefSharp.WinForms
             End Get
         End Property
 
-        ''' <summary>
-        ''' The stand-in's own record for tests: every script this browser was sent to run or evaluate,
-        ''' in order (a copy).
-        ''' </summary>
+        ''' <summary>The stand-in's own record for tests: a copy of every script sent to run or evaluate, in order.</summary>
         Public ReadOnly Property ExecutedScripts As List(Of String)
             Get
                 SyncLock _executedScripts
@@ -131,10 +128,8 @@ Namespace CefSharp.WinForms
         End Sub
 
         ''' <summary>
-        ''' The stand-in's entry for a request the page's script would make (ajax://, http://page/,
-        ''' dll:// files ...): routes the URL like a navigation's request, with a POST body when one is
-        ''' given, and returns the response without navigating. Nothing when the request fails or is
-        ''' cancelled. Runs on the caller's thread.
+        ''' The stand-in's entry for a request a page's script would make (ajax://, http://page/ ...): the
+        ''' response, without navigating, on the caller's thread; Nothing when it fails or is cancelled.
         ''' </summary>
         Public Function Fetch(url As String, Optional postBody As String = Nothing) As FetchResponse
             Return GetResponse(New StandInRequest(url, postBody))
@@ -200,10 +195,7 @@ Namespace CefSharp.WinForms
             RaiseEvent LoadingStateChanged(Me, args)
         End Sub
 
-        ''' <summary>
-        ''' The response to a request: from the scheme handler factory registered for the URL's scheme
-        ''' and host, else from the network for http/https. Nothing when it fails.
-        ''' </summary>
+        ''' <summary>From the scheme handler registered for the URL's scheme and host, else the network for http/https.</summary>
         Private Function GetResponse(request As StandInRequest) As FetchResponse
             Dim parts = UrlParts.Match(request.Url)
             Dim scheme As String = parts.Groups("scheme").Value.ToLowerInvariant()
@@ -218,10 +210,7 @@ Namespace CefSharp.WinForms
             Return Nothing
         End Function
 
-        ''' <summary>
-        ''' What the remote debugging server answers at http://localhost:{port}/json: one entry per
-        ''' open browser, with its DevTools front end. Nothing for any other URL.
-        ''' </summary>
+        ''' <summary>The remote debugging server's answer at http://localhost:{port}/json: each open browser's DevTools front end.</summary>
         Private Shared Function DebuggingTargets(url As String) As FetchResponse
             Dim port As Integer = Cef.Settings.RemoteDebuggingPort
             If url <> $"http://localhost:{port}/json" Then Return Nothing

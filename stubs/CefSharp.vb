@@ -89,7 +89,6 @@ Namespace CefSharp
             Me.Stream = stream
         End Sub
 
-        ''' <summary>A plain handler answers at once with the stream it holds.</summary>
         Public Overridable Function ProcessRequestAsync(request As IRequest, callback As ICallback) As CefReturnValue Implements IResourceHandler.ProcessRequestAsync
             Return CefReturnValue.Continue
         End Function
@@ -488,9 +487,8 @@ Namespace CefSharp.Internals
         End Function
 
         ''' <summary>
-        ''' The stand-in's entry for what a page's CefSharp.BindObjectAsync(name) call does (there is no
-        ''' script engine to make that call): asks ResolveObject for the name when it is not bound yet.
-        ''' Returns whether the name is bound afterwards.
+        ''' The stand-in's entry for a page's CefSharp.BindObjectAsync(name) (no script engine makes it):
+        ''' asks ResolveObject for a name not bound yet; whether it is bound afterwards.
         ''' </summary>
         Public Function BindObjectFromPage(name As String) As Boolean
             If Not IsBound(name) Then RaiseEvent ResolveObject(Me, New CefSharp.Event.JavascriptBindingEventArgs(Me, name))

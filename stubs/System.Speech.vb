@@ -12,14 +12,12 @@ Namespace System.Speech.Synthesis
         ''' <summary>Volume, 0 to 100.</summary>
         Public Property Volume As Integer = 100
 
-        ''' <summary>Speaks the text and returns when it is done.</summary>
         Public Sub Speak(textToSpeak As String)
             Using espeak As Process = Start(textToSpeak)
                 espeak.WaitForExit()
             End Using
         End Sub
 
-        ''' <summary>Starts speaking the text and returns at once.</summary>
         Public Sub SpeakAsync(textToSpeak As String)
             Start(textToSpeak)
         End Sub

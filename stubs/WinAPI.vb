@@ -14,7 +14,6 @@ Public Module WinAPI
         Next
     End Sub
 
-    ''' <summary>Writes the window's class name and returns its length.</summary>
     Public Function GetClassName(hWnd As IntPtr, lpClassName As System.Text.StringBuilder, nMaxCount As Integer) As Integer
         Dim name As String = Control.FromHandle(hWnd).GetType().Name
         lpClassName.Append(name)
