@@ -95,6 +95,8 @@ Partial Public Class WebUI
     Friend _arrivedViaBackButton As Boolean = False
     Private _arrivedViaF5Refresh As Boolean = False
     Private _addToHistory As Boolean = True
+    ''' <summary>GoToPage's preserveHistory, taken by the navigation it starts.</summary>
+    Private _preserveHistory As Boolean = True
     Private _disableUIOnLoad As Boolean = True
 
     Friend _setScrollPosOnLoadEnd As Integer = 0

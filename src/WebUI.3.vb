@@ -720,6 +720,7 @@ Partial Public Class WebUI
         NAVDisabled = False
         _uiDisabled = False
         _addToHistory = preserveHistory
+        _preserveHistory = preserveHistory
         _addToHistory_State = pageState
 
         If Not uri.StartsWith("http://clr/html/") AndAlso Not uri.StartsWith("clr://") Then
@@ -733,6 +734,7 @@ Partial Public Class WebUI
         NAVDisabled = False
         _uiDisabled = False
         _addToHistory = preserveHistory
+        _preserveHistory = preserveHistory
 
         If Not uri.StartsWith("http://clr/html/") AndAlso Not uri.StartsWith("clr://") Then
             If uri.StartsWith("html/") Then

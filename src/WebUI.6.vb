@@ -855,12 +855,14 @@ Partial Public Class WebUI
             _uiDisabled = False
         End If
 
-        ' History defaults to on when the key is absent or empty.
+        ' History defaults to on when the key is absent or empty; GoToPage's flag holds for this
+        ' navigation only.
         If _q?("history")?.Length > 0 Then
-            _addToHistory = Val(_q("history")) = 1
+            _addToHistory = _preserveHistory AndAlso Val(_q("history")) = 1
         Else
-            _addToHistory = True
+            _addToHistory = _preserveHistory
         End If
+        _preserveHistory = True
 
         If _q?("disable_ui")?.Length > 0 Then
             _disableUIOnLoad = Val(_q("disable_ui")) = 1

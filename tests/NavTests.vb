@@ -226,6 +226,18 @@ Public Class NavTests
     End Sub
 
     <Fact>
+    Public Sub GoToPageWithoutHistoryPushesNothingForThatNavigationOnly()
+        TestApp.Navigate("navone.html", "NavOne")
+        W.clearHistory()
+        TestApp.Clear()
+        W.GoToPage("navtwo.html", False)
+        Assert.True(TestApp.WaitFor(Function() Has("NavTwo.OnLoadEnd")))
+        Assert.Equal(0, W.History.Count)
+        TestApp.Navigate("navone.html", "NavOne")
+        Assert.Equal("http://clr/html/navtwo.html", W.History.Peek().url)
+    End Sub
+
+    <Fact>
     Public Sub BackRestoresThePreviousPageAndStateSurvives()
         TestApp.Navigate("navone.html", "NavOne")
         W.clearHistory()
