@@ -259,9 +259,9 @@ Partial Public Class WebUI
   End Sub
 
   ''' <summary>
-  ''' Blocks until the code has run. Only the cross-thread path returns the delegate's result; the
-  ''' inline path returns Nothing, so callers that need a value capture a local, as ActivateTimer
-  ''' does with fRet. Any exception is shown in a message box and Nothing is returned.
+  ''' Blocks until the code has run and returns the delegate's result, whether it runs across
+  ''' threads or inline on the UI thread. Any exception is shown in a message box and Nothing is
+  ''' returned.
   ''' </summary>
   Public Function runOnUIThreadSync(code As invokeUIThreadSync) As Object
     Try
@@ -271,7 +271,7 @@ Partial Public Class WebUI
         If _appForm.InvokeRequired AndAlso Not _appForm.IsDisposed Then
           Return _appForm.Invoke(code)
         Else
-          code.Invoke()
+          Return code.Invoke()
         End If
       End If
     Catch ex As Exception

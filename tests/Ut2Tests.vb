@@ -150,27 +150,36 @@ Public Class Ut2AppTests
         Assert.Equal({"Ut2 one", "Ut2 two"}, File.ReadAllLines(Path.Combine(bin, "text")))
     End Sub
 
-    ''' <summary>
-    ''' Called from a worker thread, as a page's bound calls come: runOnUIThreadSync hands the
-    ''' dialog's answer back only across threads. xdotool types into the dialog on the display.
-    ''' </summary>
+    ''' <summary>Asks for a file on a worker, types the keys into the dialog with xdotool and returns the answer.</summary>
+    Private Shared Function Answer(ask As Func(Of String), ParamArray keys As String()) As String
+        Dim asked = Task.Run(ask)
+        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
+        For Each k In keys
+            Run("xdotool", k)
+        Next
+        Assert.True(asked.Wait(30000), "the file dialog did not answer")
+        Return asked.Result
+    End Function
+
+    ''' <summary>The window's up and a new folder holds pick.txt: its path.</summary>
+    Private Shared Function PickFile(folder As String) As String
+        TestApp.Form()
+        File.WriteAllText(Path.Combine(folder, "pick.txt"), "x")
+        Return Path.Combine(folder, "pick.txt")
+    End Function
+
+    ''' <summary>Called from a worker thread, as a page's bound calls come. xdotool types into the dialog on the display.</summary>
     <Fact>
     Public Sub PromptForFileAnswersTheTypedPathOrEmptyWhenCancelled()
-        TestApp.Form()
-        Dim folder = NewFolder(), picked = Path.Combine(folder, "pick.txt")
-        File.WriteAllText(picked, "x")
-        Dim os As New OSUtils
-        Dim answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
-        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
-        Run("xdotool", $"type --delay 20 ""{picked}""")
-        Run("xdotool", "key Return")
-        Assert.True(answer.Wait(30000), "the file dialog did not answer")
-        Assert.Equal(picked, answer.Result)
+        Dim folder = NewFolder(), picked = PickFile(folder), os As New OSUtils
+        Assert.Equal(picked, Answer(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder), $"type --delay 20 ""{picked}""", "key Return"))
+        Assert.Equal("", Answer(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder), "key Escape"))
+    End Sub
 
-        answer = Task.Run(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder))
-        Run("xdotool", "search --sync --onlyvisible --name ""Ut2 pick"" windowfocus --sync")
-        Run("xdotool", "key Escape")
-        Assert.True(answer.Wait(30000), "the file dialog did not answer")
-        Assert.Equal("", answer.Result)
+    ''' <summary>Called on the UI thread, as from a handler's OnLoadEnd or a timer tick.</summary>
+    <Fact>
+    Public Sub PromptForFileOnTheUIThreadAnswersTheTypedPath()
+        Dim folder = NewFolder(), picked = PickFile(folder), os As New OSUtils
+        Assert.Equal(picked, Answer(Function() TestApp.OnUI(Function() os.promptForFile("Ut2 pick", "Text", "*.txt", folder)), $"type --delay 20 ""{picked}""", "key Return"))
     End Sub
 End Class
