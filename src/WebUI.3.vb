@@ -153,6 +153,7 @@ Partial Public Class WebUI
                             End If
                             _lastPageWasExternal = True
                             executeJavaScript($"var b = document.getElementsByTagName('body')[0];b.insertAdjacentHTML('beforebegin', ""<div style='opacity:.25;height:30px;background-color:black;color:white;width:100%'>External Website:&nbsp;{_browser.Address}</div>"");")
+                            showBrowser()
                         End If
                     Else
                         executeJavaScript("if (typeof _e !== 'undefined') {_e.usingDefaultPageHandler = false}")

@@ -466,7 +466,6 @@ Partial Public Class WebUI
         _pendingConsoleMessages.Clear()
 
         _loadingBrandNewPage = True
-        doAboutToLeavePage()
 
         ' This check runs before parseQueryStringOnBeforeBrowse, so it sees the history and
         ' back/refresh flags left by the previous navigation, and the page state is persisted
@@ -523,6 +522,8 @@ Partial Public Class WebUI
                 ' history stay as they are.
                 Return True
             Else
+                ' The wait page goes up only once the page has agreed to close.
+                doAboutToLeavePage()
                 If Not _showWaitPage Then
                     executeJavaScript("_e.fadeOutPage()")
                 End If
@@ -633,6 +634,7 @@ Partial Public Class WebUI
 
             End If
         Else
+            doAboutToLeavePage()
             Return False
         End If
 

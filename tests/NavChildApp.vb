@@ -8,10 +8,11 @@ Imports CefSharp
 Public Class NavChildApp
     Inherits EuiApp
     Private ReadOnly _step As String
+    Private ReadOnly _args As String()
     Private _vetoed As Boolean
 
     Public Shared Sub Setup(settings As EUIAppSettings, args As String())
-        Dim app As New NavChildApp(args(0))
+        Dim app As New NavChildApp(args)
         settings.myApp = app
         Dim t As New Threading.Thread(Sub() app.Run()) With {.IsBackground = True}
         t.Start()
@@ -19,8 +20,9 @@ Public Class NavChildApp
         settings.showWaitSpinnerOnPageTransition = True
     End Sub
 
-    Private Sub New([step] As String)
-        _step = [step]
+    Private Sub New(args As String())
+        _step = args(0)
+        _args = args
     End Sub
 
     Public Overrides Sub ContextMenuClick(webui As WebUI, id As String)
@@ -53,6 +55,7 @@ Public Class NavChildApp
         TestApp.WaitFor(Function() g_WebUI IsNot Nothing AndAlso g_WebUI.PageLoadComplete)
         Dim webui = g_WebUI
         Dim form = webui.HostForm
+        Dim front = Function() OnUI(webui, Function() If(form.Controls.GetChildIndex(webui._browserWait) < form.Controls.GetChildIndex(webui.Browser), "wait", "page"))
         Select Case _step
             Case "save"
                 webui.saveSetting("nav_flag", True)
@@ -64,8 +67,19 @@ Public Class NavChildApp
                 Console.WriteLine($"flag={flag.GetType().Name}:{flag}")
                 Console.WriteLine("count=" & webui.getSetting("Nav_Count", 0).ToString())
                 Console.WriteLine("gone=" & webui.getSetting("nav_gone", "none").ToString())
+            Case "refuse" ' args: an external http page
+                TestApp.WaitFor(Function() front() = "page")
+                webui.GoToPage("navone.html")
+                TestApp.WaitFor(Function() TestApp.Recorded().Contains("NavOne.OnLoadEnd") AndAlso front() = "page")
+                NavPage.Veto = True
+                webui.GoToPage("navtwo.html")
+                TestApp.WaitFor(Function() TestApp.Recorded().Contains("NavOne.QueryUnload"))
+                Console.WriteLine("refused=" & front())
+                NavPage.Veto = False
+                webui.Nav(_args(1))
+                TestApp.WaitFor(Function() webui.Browser.Address = _args(1) AndAlso webui.PageLoadComplete AndAlso front() = "page", 10)
+                Console.WriteLine("external=" & front())
             Case "ui"
-                Dim front = Function() OnUI(webui, Function() If(form.Controls.GetChildIndex(webui._browserWait) < form.Controls.GetChildIndex(webui.Browser), "wait", "page"))
                 g_API.showPleaseWait()
                 TestApp.WaitFor(Function() front() = "wait", 5)
                 Console.WriteLine("shown=" & front())

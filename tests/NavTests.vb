@@ -385,6 +385,15 @@ Public Class NavTests
     End Sub
 
     <Fact>
+    Public Sub WaitPageLeavesARefusedNavigationAndAnExternalHttpPageShown()
+        Using server As New ScrServer
+            Dim output = ChildApp.Output("Nav", "refuse", server.Url & "page.html")
+            Assert.Contains("refused=page", output)
+            Assert.Contains("external=page", output)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PleaseWaitContextMenuAndTheCloseVeto()
         Dim output = ChildApp.Output("Nav", "ui")
         For Each expected In {"shown=wait", "hidden=page", "menu=NAV_ITEM", "devtools DEV_TOOLS=True", "devtools F12=True", "items=0", "open after veto=True"}
