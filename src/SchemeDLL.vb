@@ -94,6 +94,11 @@ Public Class SchemeDLL
 
 				End If
 
+				' The wait background goes into both wait pages, and is left out when none is set.
+				If request.Url.ToLower.Contains("://dll/wait.html") OrElse request.Url.ToLower.Contains("://dll/wait_noscale.html") Then
+					memoryStream = Utils.convertStringToStream(Utils.convertStreamToString(memoryStream).Replace("/*RUNTIME_BG_IMAGE*/", If(g_WaitBGImageURL = "", "", $"background-image: url('{g_WaitBGImageURL}'); background-size: cover;")))
+				End If
+
 				If request.Url.ToLower.Contains("http://dll/eui.js") OrElse request.Url.ToLower.Contains("https://dll/eui.js") Then
 					Dim thisPageEUIScript As String = Utils.convertStreamToString(memoryStream)
 

@@ -18,6 +18,7 @@ Public Class NavChildApp
         t.Start()
         settings.allowDevTools = True
         settings.showWaitSpinnerOnPageTransition = True
+        If app._step = "waitbg" Then settings.waitBGImageURL = "exe://nav_bg.png"
     End Sub
 
     Private Sub New(args As String())
@@ -79,6 +80,9 @@ Public Class NavChildApp
                 webui.Nav(_args(1))
                 TestApp.WaitFor(Function() webui.Browser.Address = _args(1) AndAlso webui.PageLoadComplete AndAlso front() = "page", 10)
                 Console.WriteLine("external=" & front())
+            Case "waitbg"
+                Dim bg = "background-image: url('exe://nav_bg.png')"
+                Console.WriteLine($"bg={webui._browserWait.GetBrowser().MainFrame.GetSourceAsync().Result.Contains(bg)} {webui._browserWait.Fetch("http://dll/wait_noscale.html").Text.Contains(bg)}")
             Case "ui"
                 g_API.showPleaseWait()
                 TestApp.WaitFor(Function() front() = "wait", 5)

@@ -394,6 +394,12 @@ Public Class NavTests
     End Sub
 
     <Fact>
+    Public Sub WaitPagesShowTheAppsBackgroundImageOrNone()
+        Assert.Contains("bg=True True", ChildApp.Output("Nav", "waitbg"))
+        Assert.DoesNotContain("background-image", TestApp.Browser().Fetch("http://dll/wait.html").Text)
+    End Sub
+
+    <Fact>
     Public Sub PleaseWaitContextMenuAndTheCloseVeto()
         Dim output = ChildApp.Output("Nav", "ui")
         For Each expected In {"shown=wait", "hidden=page", "menu=NAV_ITEM", "devtools DEV_TOOLS=True", "devtools F12=True", "items=0", "open after veto=True"}
