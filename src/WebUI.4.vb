@@ -103,7 +103,7 @@ Partial Public Class WebUI
 #Region "Loading Screen"
 
     Public Sub updateLoadingMessage(msg As String)
-        Me.html(".eui-loading-msg", msg, False)
+        executeJavaScriptWaitBrowser(setHTMLBatchInternal(".eui-loading-msg", msg))
     End Sub
 
 #End Region

@@ -80,6 +80,12 @@ Public Class NavChildApp
                 webui.Nav(_args(1))
                 TestApp.WaitFor(Function() webui.Browser.Address = _args(1) AndAlso webui.PageLoadComplete AndAlso front() = "page", 10)
                 Console.WriteLine("external=" & front())
+            Case "loading"
+                Dim wait = webui._browserWait
+                TestApp.WaitFor(Function() wait.CanExecuteJavascriptInMainFrame)
+                webui.updateLoadingMessage("Nav loading")
+                Console.WriteLine("element=" & wait.GetBrowser().MainFrame.GetSourceAsync().Result.Contains("<div class=""eui-loading-msg"">"))
+                Console.WriteLine("sent=" & wait.ExecutedScripts.Contains("jQuery("".eui-loading-msg"").html(""Nav loading"");"))
             Case "waitbg"
                 Dim bg = "background-image: url('exe://nav_bg.png')"
                 Console.WriteLine($"bg={webui._browserWait.GetBrowser().MainFrame.GetSourceAsync().Result.Contains(bg)} {webui._browserWait.Fetch("http://dll/wait_noscale.html").Text.Contains(bg)}")

@@ -326,12 +326,11 @@ Public Class NavTests
         W.enableModal()
         W.showGlobalDimmer("red", 0.5)
         W.hideGlobalDimmer()
-        W.updateLoadingMessage("Loading nav")
         Dim scripts = ScriptsSince(mark)
         For Each expected In {"$('a').not('.disabled').addClass('disabled disabled-by-eui')", "$('a.disabled-by-eui.disabled').removeClass('disabled disabled-by-eui')",
                               "addClass('disabled nav-disabled')", "$('a.nav-disabled').removeClass('disabled nav-disabled');",
                               "$('.show-modal').hide();", "$('.show-modal').show();",
-                              "_e.showGlobalDimmer('red', 0.5);", "_e.hideGlobalDimmer();", "Loading nav"}
+                              "_e.showGlobalDimmer('red', 0.5);", "_e.hideGlobalDimmer();"}
             Assert.Contains(expected, scripts)
         Next
     End Sub
@@ -391,6 +390,13 @@ Public Class NavTests
             Assert.Contains("refused=page", output)
             Assert.Contains("external=page", output)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoadingMessageGoesToTheWaitPagesElement()
+        Dim output = ChildApp.Output("Nav", "loading")
+        Assert.Contains("element=True", output)
+        Assert.Contains("sent=True", output)
     End Sub
 
     <Fact>
