@@ -466,7 +466,6 @@ Partial Public Class WebUI
         _pendingConsoleMessages.Clear()
 
         _loadingBrandNewPage = True
-        doAboutToLeavePage()
 
         ' This check runs before parseQueryStringOnBeforeBrowse, so it sees the history and
         ' back/refresh flags left by the previous navigation, and the page state is persisted
@@ -523,6 +522,8 @@ Partial Public Class WebUI
                 ' history stay as they are.
                 Return True
             Else
+                ' The wait page goes up only once the page has agreed to close.
+                doAboutToLeavePage()
                 If Not _showWaitPage Then
                     executeJavaScript("_e.fadeOutPage()")
                 End If
@@ -633,6 +634,7 @@ Partial Public Class WebUI
 
             End If
         Else
+            doAboutToLeavePage()
             Return False
         End If
 
@@ -855,12 +857,14 @@ Partial Public Class WebUI
             _uiDisabled = False
         End If
 
-        ' History defaults to on when the key is absent or empty.
+        ' History defaults to on when the key is absent or empty; GoToPage's flag holds for this
+        ' navigation only.
         If _q?("history")?.Length > 0 Then
-            _addToHistory = Val(_q("history")) = 1
+            _addToHistory = _preserveHistory AndAlso Val(_q("history")) = 1
         Else
-            _addToHistory = True
+            _addToHistory = _preserveHistory
         End If
+        _preserveHistory = True
 
         If _q?("disable_ui")?.Length > 0 Then
             _disableUIOnLoad = Val(_q("disable_ui")) = 1

@@ -8,19 +8,22 @@ Imports CefSharp
 Public Class NavChildApp
     Inherits EuiApp
     Private ReadOnly _step As String
+    Private ReadOnly _args As String()
     Private _vetoed As Boolean
 
     Public Shared Sub Setup(settings As EUIAppSettings, args As String())
-        Dim app As New NavChildApp(args(0))
+        Dim app As New NavChildApp(args)
         settings.myApp = app
         Dim t As New Threading.Thread(Sub() app.Run()) With {.IsBackground = True}
         t.Start()
         settings.allowDevTools = True
         settings.showWaitSpinnerOnPageTransition = True
+        If app._step = "waitbg" Then settings.waitBGImageURL = "exe://nav_bg.png"
     End Sub
 
-    Private Sub New([step] As String)
-        _step = [step]
+    Private Sub New(args As String())
+        _step = args(0)
+        _args = args
     End Sub
 
     Public Overrides Sub ContextMenuClick(webui As WebUI, id As String)
@@ -55,6 +58,7 @@ Public Class NavChildApp
         TestApp.WaitFor(Function() g_WebUI IsNot Nothing AndAlso g_WebUI.PageLoadComplete)
         Dim webui = g_WebUI
         Dim form = webui.HostForm
+        Dim front = Function() OnUI(webui, Function() If(form.Controls.GetChildIndex(webui._browserWait) < form.Controls.GetChildIndex(webui.Browser), "wait", "page"))
         Select Case _step
             Case "save"
                 webui.saveSetting("nav_flag", True)
@@ -66,8 +70,28 @@ Public Class NavChildApp
                 Console.WriteLine($"flag={flag.GetType().Name}:{flag}")
                 Console.WriteLine("count=" & webui.getSetting("Nav_Count", 0).ToString())
                 Console.WriteLine("gone=" & webui.getSetting("nav_gone", "none").ToString())
+            Case "refuse" ' args: an external http page
+                TestApp.WaitFor(Function() front() = "page")
+                webui.GoToPage("navone.html")
+                TestApp.WaitFor(Function() TestApp.Recorded().Contains("NavOne.OnLoadEnd") AndAlso front() = "page")
+                NavPage.Veto = True
+                webui.GoToPage("navtwo.html")
+                TestApp.WaitFor(Function() TestApp.Recorded().Contains("NavOne.QueryUnload"))
+                Console.WriteLine("refused=" & front())
+                NavPage.Veto = False
+                webui.Nav(_args(1))
+                TestApp.WaitFor(Function() webui.Browser.Address = _args(1) AndAlso webui.PageLoadComplete AndAlso front() = "page", 10)
+                Console.WriteLine("external=" & front())
+            Case "loading"
+                Dim wait = webui._browserWait
+                TestApp.WaitFor(Function() wait.CanExecuteJavascriptInMainFrame)
+                webui.updateLoadingMessage("Nav loading")
+                Console.WriteLine("element=" & wait.GetBrowser().MainFrame.GetSourceAsync().Result.Contains("<div class=""eui-loading-msg"">"))
+                Console.WriteLine("sent=" & wait.ExecutedScripts.Contains("jQuery("".eui-loading-msg"").html(""Nav loading"");"))
+            Case "waitbg"
+                Dim bg = "background-image: url('exe://nav_bg.png')"
+                Console.WriteLine($"bg={webui._browserWait.GetBrowser().MainFrame.GetSourceAsync().Result.Contains(bg)} {webui._browserWait.Fetch("http://dll/wait_noscale.html").Text.Contains(bg)}")
             Case "ui"
-                Dim front = Function() OnUI(webui, Function() If(form.Controls.GetChildIndex(webui._browserWait) < form.Controls.GetChildIndex(webui.Browser), "wait", "page"))
                 g_API.showPleaseWait()
                 TestApp.WaitFor(Function() front() = "wait", 5)
                 Console.WriteLine("shown=" & front())

@@ -229,6 +229,18 @@ Public Class NavTests
     End Sub
 
     <Fact>
+    Public Sub GoToPageWithoutHistoryPushesNothingForThatNavigationOnly()
+        TestApp.Navigate("navone.html", "NavOne")
+        W.clearHistory()
+        TestApp.Clear()
+        W.GoToPage("navtwo.html", False)
+        Assert.True(TestApp.WaitFor(Function() Has("NavTwo.OnLoadEnd")))
+        Assert.Equal(0, W.History.Count)
+        TestApp.Navigate("navone.html", "NavOne")
+        Assert.Equal("http://clr/html/navtwo.html", W.History.Peek().url)
+    End Sub
+
+    <Fact>
     Public Sub BackRestoresThePreviousPageAndStateSurvives()
         TestApp.Navigate("navone.html", "NavOne")
         W.clearHistory()
@@ -348,12 +360,11 @@ Public Class NavTests
         W.enableModal()
         W.showGlobalDimmer("red", 0.5)
         W.hideGlobalDimmer()
-        W.updateLoadingMessage("Loading nav")
         Dim scripts = ScriptsSince(mark)
         For Each expected In {"$('a').not('.disabled').addClass('disabled disabled-by-eui')", "$('a.disabled-by-eui.disabled').removeClass('disabled disabled-by-eui')",
                               "addClass('disabled nav-disabled')", "$('a.nav-disabled').removeClass('disabled nav-disabled');",
                               "$('.show-modal').hide();", "$('.show-modal').show();",
-                              "_e.showGlobalDimmer('red', 0.5);", "_e.hideGlobalDimmer();", "Loading nav"}
+                              "_e.showGlobalDimmer('red', 0.5);", "_e.hideGlobalDimmer();"}
             Assert.Contains(expected, scripts)
         Next
     End Sub
@@ -404,6 +415,28 @@ Public Class NavTests
         Assert.Contains("flag=Boolean:True", output)
         Assert.Contains("count=5", output)
         Assert.Contains("gone=none", output)
+    End Sub
+
+    <Fact>
+    Public Sub WaitPageLeavesARefusedNavigationAndAnExternalHttpPageShown()
+        Using server As New ScrServer
+            Dim output = ChildApp.Output("Nav", "refuse", server.Url & "page.html")
+            Assert.Contains("refused=page", output)
+            Assert.Contains("external=page", output)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoadingMessageGoesToTheWaitPagesElement()
+        Dim output = ChildApp.Output("Nav", "loading")
+        Assert.Contains("element=True", output)
+        Assert.Contains("sent=True", output)
+    End Sub
+
+    <Fact>
+    Public Sub WaitPagesShowTheAppsBackgroundImageOrNone()
+        Assert.Contains("bg=True True", ChildApp.Output("Nav", "waitbg"))
+        Assert.DoesNotContain("background-image", TestApp.Browser().Fetch("http://dll/wait.html").Text)
     End Sub
 
     <Fact>
