@@ -592,6 +592,9 @@ Partial Public Class WebUI
       If _appForm.InvokeRequired Then
         g_WebUI.runOnUIThread(Sub()
                                 _browser.BringToFront()
+                                ' Marked shown before SetFocus pumps messages: a wait page raised
+                                ' meanwhile marks it hidden again, so that the next show runs.
+                                _browserVisible = True
 
                                 If _autoScaleUI AndAlso _showWaitPage Then
                                   _browserWait.Visible = False
@@ -616,12 +619,12 @@ Partial Public Class WebUI
                                 End If
 
                                 _initialLoad = False
-                                _browserVisible = True
 
                               End Sub)
       Else
 
         _browser.BringToFront()
+        _browserVisible = True
 
         If _autoScaleUI AndAlso _showWaitPage Then
           _browserWait.Visible = False
@@ -642,7 +645,6 @@ Partial Public Class WebUI
         End If
 
         _initialLoad = False
-        _browserVisible = True
       End If
     End If
 

@@ -92,6 +92,8 @@ Public Class NavChildApp
                 Dim bg = "background-image: url('exe://nav_bg.png')"
                 Console.WriteLine($"bg={webui._browserWait.GetBrowser().MainFrame.GetSourceAsync().Result.Contains(bg)} {webui._browserWait.Fetch("http://dll/wait_noscale.html").Text.Contains(bg)}")
             Case "ui"
+                ' The start page's own show comes first: it would otherwise cover the wait page.
+                TestApp.WaitFor(Function() front() = "page")
                 g_API.showPleaseWait()
                 TestApp.WaitFor(Function() front() = "wait", 5)
                 Console.WriteLine("shown=" & front())

@@ -67,11 +67,16 @@ Public NotInheritable Class TestApp
         Return CType(Form().Invoke(code), T)
     End Function
 
-    ''' <summary>Goes to a page and waits until its handler's OnLoadEnd has been recorded.</summary>
+    ''' <summary>
+    ''' Goes to a page and waits until its handler's OnLoadEnd has been recorded and the page was told
+    ''' it shows (eui_on_show, sent a moment after OnLoadEnd).
+    ''' </summary>
     Public Shared Sub Navigate(page As String, handlerName As String)
         Clear()
+        Dim sent = Browser().ExecutedScripts.Count
         WebUI.GoToPage(page)
         Assert.True(WaitFor(Function() Recorded().Contains(handlerName & ".OnLoadEnd")), $"{page} did not load")
+        WaitFor(Function() Browser().ExecutedScripts.Skip(sent).Contains("$(document).trigger('eui_on_show', 'true');"), 5)
     End Sub
 
     Public Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 20) As Boolean

@@ -138,7 +138,7 @@ Public Class WinTests
 
     <Fact>
     Public Sub ATargetTheScreenCannotHoldEndsTheApp()
-        Dim lines = RunChild(NewFolder(), "WinTiny", Nothing, "xvfb-run", "-a -s ""-screen 0 1024x768x24"" mono")
+        Dim lines = RunChild(NewFolder(), "WinTiny", Nothing, "xvfb-run", "-a -s ""-screen 0 1024x768x24 -noreset"" mono")
         Assert.Equal({"box Resolution 1920 x 1080 (1080p) is not supported on this PC"}, lines)
     End Sub
 
