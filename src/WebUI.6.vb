@@ -466,6 +466,8 @@ Partial Public Class WebUI
         _pendingConsoleMessages.Clear()
 
         _loadingBrandNewPage = True
+        ' With no page to ask, the wait page goes up at once, before the splash loads over it.
+        If Me._activeHandler Is Nothing Then doAboutToLeavePage()
 
         ' This check runs before parseQueryStringOnBeforeBrowse, so it sees the history and
         ' back/refresh flags left by the previous navigation, and the page state is persisted
@@ -634,7 +636,6 @@ Partial Public Class WebUI
 
             End If
         Else
-            doAboutToLeavePage()
             Return False
         End If
 

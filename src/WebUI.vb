@@ -149,7 +149,7 @@ Partial Public Class WebUI : Implements IRenderProcessMessageHandler, IKeyboardH
     Private ReadOnly _dicUnbindJSObjects As New ConcurrentDictionary(Of String, Boolean)
     Public UIScale As Double
 
-    ' The form is always borderless, so the engine draws its own title bar.
+    ' The engine draws its own title bar.
     Friend _customWindowChrome As Boolean = True
 
     Friend Readonly _targetFixedResolutionWidth,

@@ -2,7 +2,7 @@ Imports CefSharp
 
 ''' <summary>
 ''' The app of the "Nav" child (ChildApp): settings saved in one run and read in the next, the
-''' please-wait overlay, the form's context menu, F12, and the close that EuiApp.QueryUnload vetoes
+''' please-wait overlay, the splash, the form's context menu, F12, and the close that EuiApp.QueryUnload vetoes
 ''' once. It prints what it sees, one "name=value" a line.
 ''' </summary>
 Public Class NavChildApp
@@ -19,6 +19,7 @@ Public Class NavChildApp
         settings.allowDevTools = True
         settings.showWaitSpinnerOnPageTransition = True
         If app._step = "waitbg" Then settings.waitBGImageURL = "exe://nav_bg.png"
+        If app._step = "splash" Then settings.supressAUStartUpLogo = False
     End Sub
 
     Private Sub New(args As String())
@@ -91,6 +92,15 @@ Public Class NavChildApp
             Case "waitbg"
                 Dim bg = "background-image: url('exe://nav_bg.png')"
                 Console.WriteLine($"bg={webui._browserWait.GetBrowser().MainFrame.GetSourceAsync().Result.Contains(bg)} {webui._browserWait.Fetch("http://dll/wait_noscale.html").Text.Contains(bg)}")
+            Case "splash" ' the splash stays 4.5 s unless a key on it lets the page show
+                Dim splash = webui._browserSplash
+                TestApp.WaitFor(Function() splash.ExecutedScripts.Contains("intro(false)"))
+                Dim loaded = Diagnostics.Stopwatch.StartNew()
+                TestApp.WaitFor(Function() OnUI(webui, Function() form.Controls.GetChildIndex(splash) = 0), 2)
+                Console.WriteLine("in front=" & OnUI(webui, Function() form.Controls(0) Is splash))
+                LocalServersAndFolders.Run("xdotool", "mousemove 600 600 click 1 key space")
+                TestApp.WaitFor(Function() front() = "page" AndAlso Not OnUI(webui, Function() splash.Visible), 3)
+                Console.WriteLine($"key shows={front()} {Not OnUI(webui, Function() splash.Visible)} {loaded.ElapsedMilliseconds < 4000}")
             Case "ui"
                 ' The start page's own show comes first: it would otherwise cover the wait page.
                 TestApp.WaitFor(Function() front() = "page")

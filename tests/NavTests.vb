@@ -42,10 +42,6 @@ Public Class NavModal
     Inherits NavPage
 End Class
 
-Public Class NavPathModal
-    Inherits NavPage
-End Class
-
 ''' <summary>A handler that is an IPageHandler only, not a BasePageHandler.</summary>
 Public Class NavPlain
     Implements IPageHandler
@@ -291,14 +287,18 @@ Public Class NavTests
     Public Sub PageModalsShowCloseAndFollowTheirHostPage()
         TestApp.Navigate("navmodal.html", "NavModal")
         Assert.True(TestApp.WaitFor(Function() Has("NavDialog.OnHostPageLoad NavModal")))
-        W.showPageModal("NavDialog", "7")
+        ' The modal is declared with a path, and shown and closed by it.
+        Dim mark = TestApp.Browser().ExecutedScripts.Count
+        W.showPageModal("dialogs/NavDialog", "7")
         Assert.True(Has("NavDialog.OnShow 7"))
         Refused(Sub() W.GoToPage("navone.html"))
-        W.closePageModal("NavDialog")
+        W.closePageModal("dialogs/NavDialog")
         Assert.True(Has("NavDialog.OnClose"))
+        Assert.Contains("$(""eui-modal[IPageModal='dialogs/navdialog']"").show();", ScriptsSince(mark))
+        Assert.Contains("$(""eui-modal[IPageModal='dialogs/navdialog']"").hide();", ScriptsSince(mark))
 
         TestApp.Clear()
-        W.showPageModal("pagemodal://NavDialog?k=v")
+        W.showPageModal("pagemodal://dialogs/NavDialog?k=v", Nothing, False) ' as eui.js's link handler calls it
         Assert.True(Has("NavDialog.OnShowFromLink v"))
         Key(Keys.Escape)
         Assert.True(Has("NavDialog.OnClose"))
@@ -310,30 +310,11 @@ Public Class NavTests
     End Sub
 
     <Fact>
-    Public Sub APageModalDeclaredWithAPathOpensAndClosesByThatPath()
-        TestApp.Navigate("navpathmodal.html", "NavPathModal")
-        Assert.Contains("<eui-modal ipagemodal=""dialogs/navdialog""", TestApp.Browser().GetBrowser().MainFrame.GetSourceAsync().Result)
-        Dim mark = TestApp.Browser().ExecutedScripts.Count
-        W.showPageModal("dialogs/NavDialog", "8")
-        Assert.True(Has("NavDialog.OnShow 8"))
-        W.closePageModal("dialogs/NavDialog")
-        Assert.True(Has("NavDialog.OnClose"))
-        Assert.Contains("$(""eui-modal[IPageModal='dialogs/navdialog']"").show();", ScriptsSince(mark))
-        Assert.Contains("$(""eui-modal[IPageModal='dialogs/navdialog']"").hide();", ScriptsSince(mark))
-
-        TestApp.Clear()
-        W.showPageModal("pagemodal://dialogs/NavDialog?k=w", Nothing, False) ' as eui.js's link handler calls it
-        Assert.True(Has("NavDialog.OnShowFromLink w"))
-        Key(Keys.Escape)
-        Assert.True(Has("NavDialog.OnClose"))
-    End Sub
-
-    <Fact>
     Public Sub ClosingAPageModalFromCodeHidesTheDimmerItsShowShowed()
         TestApp.Navigate("navmodal.html", "NavModal")
         Dim mark = TestApp.Browser().ExecutedScripts.Count
-        W.showPageModal("NavDialog")
-        W.closePageModal("NavDialog")
+        W.showPageModal("dialogs/NavDialog")
+        W.closePageModal("dialogs/NavDialog")
         Assert.Matches("(?s)_e\.showGlobalDimmer\('black', 0\.65\);.*_e\.hideGlobalDimmer\(\);", ScriptsSince(mark))
         ' eui.js shows and hides #eui-global-dimmer, which the page holds.
         Assert.Contains("hideGlobalDimmer: () => $('#eui-global-dimmer').hide()", TestApp.Browser().Fetch("http://dll/eui.js").Text)
@@ -424,6 +405,13 @@ Public Class NavTests
             Assert.Contains("refused=page", output)
             Assert.Contains("external=page", output)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheSplashLoadsInFrontOfTheWaitPageAndAKeyOnItShowsTheStartPage()
+        Dim output = ChildApp.Output("Nav", "splash")
+        Assert.Contains("in front=True", output)
+        Assert.Contains("key shows=page True True", output)
     End Sub
 
     <Fact>

@@ -1,6 +1,4 @@
-Imports System.Diagnostics
 Imports System.IO
-Imports System.Net
 Imports System.Threading.Tasks
 Imports JalsaRix.MiscUtils
 
