@@ -2,8 +2,8 @@ Imports CefSharp
 
 ''' <summary>
 ''' The app of the "Nav" child (ChildApp): settings saved in one run and read in the next, the
-''' please-wait overlay, the splash, the form's context menu, F12, and the close that EuiApp.QueryUnload vetoes
-''' once. It prints what it sees, one "name=value" a line.
+''' please-wait overlay, the splash, the form's context menu, F12, and the close that
+''' EuiApp.QueryUnload vetoes once. It prints what it sees, one "name=value" a line.
 ''' </summary>
 Public Class NavChildApp
     Inherits EuiApp
