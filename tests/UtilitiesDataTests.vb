@@ -52,9 +52,20 @@ Public Class UtilitiesDataTests
     End Sub
 
     <Fact>
-    Public Sub SqlServerPassesOnAConnectionThatFails()
+    Public Sub SqlServerPassesOnAConnectionThatFailsAndRunsAPassedTransactionOnItsConnection()
         ' Port 1 of this machine: nothing listens there.
         Dim db As New SQLServer("Server=127.0.0.1,1;User Id=u;Password=p;Connect Timeout=3")
         Assert.Throws(Of SqlException)(Function() db.Query("select 1"))
+        ' With no SQL Server here, an SQLite transaction is the caller's open transaction.
+        Using lite As New SQLite()
+            lite.executeSQL("create table t (v text)")
+            Using tx = lite.Connection().BeginTransaction()
+                db.Execute("insert into t values (@v)", New With {.v = "a"}, tx)
+                Assert.Equal("a", db.QuerySingle(Of String)("select v from t", Nothing, tx))
+                Assert.Null(db.QuerySingle(Of String)("select v from t where v = 'b'", Nothing, tx))
+                Assert.Throws(Of InvalidOperationException)(Function() db.QuerySingle("select v from t where v = @v", {New With {.v = "a"}}, tx))
+            End Using
+            Assert.Equal(0L, lite.QuerySingle(Of Long)("select count(*) from t"))
+        End Using
     End Sub
 End Class
