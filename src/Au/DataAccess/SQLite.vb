@@ -301,12 +301,14 @@ Namespace Au.DataAccess
             Try
                 Dim conn = getConn(Nothing)
 
-                Dim cmd = New SQLiteCommand("Set net_write_timeout=99999; Set net_read_timeout=99999", conn)
+                ' Disposed while its reader is open, the command is released when the reader closes.
+                Using cmd As New SQLiteCommand("Set net_write_timeout=99999; Set net_read_timeout=99999", conn)
 
 
-                cmd.CommandText = sql
-                cmd.CommandTimeout = 32000
-                dr = cmd.ExecuteReader()
+                    cmd.CommandText = sql
+                    cmd.CommandTimeout = 32000
+                    dr = cmd.ExecuteReader()
+                End Using
 
             Catch ex As SQLiteException
                 Throw ex
