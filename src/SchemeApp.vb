@@ -17,8 +17,8 @@ Public Class SchemeApp
 
     ''' <summary>
     ''' This should basically call the callback / continue when the operation completes
-    ''' except if the operation completes synchronously, then return true from this function
-    ''' to say we will handle the call back / continue or false to cancel
+    ''' except if the operation completes synchronously, then return Continue from this function
+    ''' to say we will handle the call back / continue or Cancel to cancel
     ''' </summary>
     ''' <param name="request"></param>
     ''' <param name="callback"></param>
@@ -117,11 +117,11 @@ Public Class SchemeApp
                 MyBase.StatusCode = 200
                 MyBase.Stream = resourceStream
                 callback.Continue()
-                Return True
+                Return CefReturnValue.Continue
             End If
 
             callback.Cancel()
-            Return False
+            Return CefReturnValue.Cancel
         End Using
     End Function
     Private Function getFSDiskPath(url As String) As String

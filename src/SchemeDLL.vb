@@ -111,7 +111,7 @@ Public Class SchemeDLL
 				[Stream] = memoryStream
 				[Stream].Position = 0
 				callback.Continue()
-				Return CType(-1, CefSharp.CefReturnValue)
+				Return CefSharp.CefReturnValue.Continue
 			End If
 
 			callback.Cancel()

@@ -75,7 +75,7 @@ Public Class SchemeDYN
 				[Stream] = result
 				callback.Continue()
 
-				Return CType(-1, CefSharp.CefReturnValue)
+				Return CefSharp.CefReturnValue.Continue
 
 			End If
 

@@ -40,7 +40,7 @@ Public Class SchemeEXE
 				StatusCode = 200
 				[Stream] = memoryStream
 				callback.Continue()
-				Return CType(-1, CefSharp.CefReturnValue)
+				Return CefSharp.CefReturnValue.Continue
 			End If
 			callback.Cancel()
 			Return CefSharp.CefReturnValue.Cancel

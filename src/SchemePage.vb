@@ -66,7 +66,7 @@ Public Class SchemePage
                 Me.StatusCode = 200
                 Me.Stream = responseStream
                 callback.Continue()
-                Return CType(-1, CefReturnValue)
+                Return CefReturnValue.Continue
             End If
 
             callback.Cancel()

@@ -82,7 +82,7 @@ Public Class SchemeXHR
 				StatusCode = 200
 				[Stream] = result
 				callback.Continue()
-				Return CType(-1, CefSharp.CefReturnValue)
+				Return CefSharp.CefReturnValue.Continue
 
 			End If
 			callback.Cancel()

@@ -234,9 +234,9 @@ Namespace CefSharp.WinForms
         Private Shared Function RunHandler(handler As IResourceHandler, request As IRequest) As FetchResponse
             Dim callback As New StandInCallback()
             Dim result As CefReturnValue = handler.ProcessRequestAsync(request, callback)
-            If result = CefReturnValue.Cancel Then Return Nothing
-            ' ContinueAsync, or any other value (the handlers return CType(-1, ...) after Continue()):
-            ' handled once the handler has called Continue().
+            ' As CefSharp's ResourceHandler: any value but Continue or ContinueAsync cancels.
+            If result <> CefReturnValue.Continue AndAlso result <> CefReturnValue.ContinueAsync Then Return Nothing
+            ' ContinueAsync: handled once the handler has called Continue().
             If (result <> CefReturnValue.Continue AndAlso Not callback.Answered.Wait(TimeSpan.FromSeconds(30))) OrElse callback.Cancelled Then Return Nothing
             Return New FetchResponse(handler.MimeType, ReadAll(handler.Stream))
         End Function
