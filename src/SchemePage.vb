@@ -38,6 +38,7 @@ Public Class SchemePage
                 requestArgs = JsonConvert.DeserializeObject(Of CallPageArgs)(CefSharp.PostDataExtensions.GetBody(request.PostData.Elements(0)))
 
             End If
+            If requestArgs Is Nothing Then requestArgs = New CallPageArgs ' a request without a body names no method
 
             Dim result As Object = Nothing
 

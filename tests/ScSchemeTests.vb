@@ -161,6 +161,7 @@ Public Class ScSchemeTests
         TestApp.Navigate("sc_calls.html", "Sc_calls")
         Assert.Equal("5", Fetch("http://page/", "{""method"":""ScSum"",""json"":""{\""a\"":2,\""b\"":3}""}").Text)
         Assert.Equal("{}", Fetch("http://page/", "{""method"":""ScNone"",""json"":""""}").Text)
+        Assert.Equal("{}", Fetch("http://page/").Text)
 
         Dim repository = TestApp.Browser().JavascriptObjectRepository
         Assert.True(repository.BindObjectFromPage("_pageInternal") AndAlso repository.BindObjectFromPage("include"))
