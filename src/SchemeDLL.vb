@@ -3,8 +3,8 @@ Public Class SchemeDLL
 
 	''' <summary>
 	''' Shared by every handler instance and keyed by the full request URL, so URLs differing only
-	''' in query text get separate entries. Binary entries keep the stream object itself, so a cache
-	''' hit rewinds it and hands the same stream out again.
+	''' in query text get separate entries. Binary entries keep the stream object itself, and each
+	''' response gets its own copy of it.
 	''' </summary>
 	Shared _resourceCache As New Dictionary(Of String, IO.Stream)()
 	''' <summary>
@@ -41,8 +41,7 @@ Public Class SchemeDLL
 			'If the resource stream is in the cache, read from the cache instead of from file
 
 			If _resourceCache.ContainsKey(request.Url) Then
-				memoryStream = _resourceCache(request.Url)
-				memoryStream?.Seek(0, IO.SeekOrigin.Begin) ' Nothing for a file the library lacks
+				memoryStream = _resourceCache(request.Url) ' Nothing for a file the library lacks
 			ElseIf _resourceCacheString.ContainsKey(request.Url) Then
 				memoryStream = Utils.convertStringToStream(_resourceCacheString(request.Url))
 			Else
@@ -68,6 +67,16 @@ Public Class SchemeDLL
 					End If
 				End If
 
+			End If
+
+			' A copy, so overlapping requests for one URL don't move each other's read position.
+			If memoryStream IsNot Nothing AndAlso _resourceCache.ContainsKey(request.Url) Then
+				Dim cached As IO.Stream = memoryStream
+				SyncLock cached
+					cached.Seek(0, IO.SeekOrigin.Begin)
+					memoryStream = New IO.MemoryStream()
+					cached.CopyTo(memoryStream)
+				End SyncLock
 			End If
 
 			' These per-file replacements run after the cache step, on every response, so cached

@@ -63,6 +63,22 @@ Public Class Sc_inc
     End Function
 End Class
 
+''' <summary>A request and its callback as the browser hands them to a scheme handler.</summary>
+Public Class ScRequest
+    Implements CefSharp.IRequest, CefSharp.ICallback
+    Public Sub New(url As String)
+        Me.Url = url
+    End Sub
+    Public ReadOnly Property Url As String Implements CefSharp.IRequest.Url
+    Public ReadOnly Property PostData As CefSharp.IPostData Implements CefSharp.IRequest.PostData
+    Public Sub [Continue]() Implements CefSharp.ICallback.Continue
+    End Sub
+    Public Sub Cancel() Implements CefSharp.ICallback.Cancel
+    End Sub
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
+End Class
+
 <Collection("app")>
 Public Class ScSchemeTests
 
@@ -129,6 +145,15 @@ Public Class ScSchemeTests
         Dim db = Fetch("aus://meta.db").Bytes
         Assert.Equal("SQLite format 3", Encoding.ASCII.GetString(db, 0, 15))
         Assert.Equal(db, Fetch("aus://meta.db").Bytes)
+        ' Two requests for the cached file, both answered before either response is read.
+        Dim first As New SchemeDLL(), second As New SchemeDLL()
+        Assert.Equal(CefSharp.CefReturnValue.Continue, first.ProcessRequestAsync(New ScRequest("aus://meta.db"), New ScRequest("")))
+        second.ProcessRequestAsync(New ScRequest("aus://meta.db"), New ScRequest(""))
+        For Each handler In {first, second}
+            Dim read As New MemoryStream()
+            handler.Stream.CopyTo(read)
+            Assert.Equal(db, read.ToArray())
+        Next
         Assert.Null(Fetch("dll://sc_nosuch.png"))
         Assert.Null(Fetch("dll://sc_nosuch.png"))
     End Sub
