@@ -422,7 +422,7 @@ Public Class SchemeCLR
                     Dim esc As String = webComponentNode.GetAttributeValue("esc", "false")
                     Dim allowEsc As Boolean = esc.Length = 0 OrElse CBool(esc)
 
-                    If Not Me._webUI._dicPageModals.ContainsKey(moduleTypeName) Then
+                    If Not Me._webUI._dicPageModals.ContainsKey(moduleName) Then
 
                         If Me._factory.classExistsInAssembly(moduleTypeName) Then
 
@@ -730,7 +730,7 @@ Public Class SchemeCLR
 
         Dim html_doc As New HtmlDocument()
         html_doc.LoadHtml(html)
-        Dim pageBody As HtmlNode = html_doc.DocumentNode.SelectSingleNode("//body")
+        Dim pageBody As HtmlNode = If(html_doc.DocumentNode.SelectSingleNode("//body"), html_doc.DocumentNode) ' a page without a body gets them at its top
         pageBody.InnerHtml = $"{modalsMarkup}{pageBody.InnerHtml}"
 
         'now we have to mark all the modals as being injected via PRE-PRocessing.

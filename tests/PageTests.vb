@@ -104,6 +104,8 @@ Public Class PageTests
 
         TestApp.Navigate("pg_handler.html", "Pg_Handler")
         Assert.Contains("Pg_Dlg.OnHostPageCloseDown", TestApp.Recorded())
+        TestApp.Navigate("pg_nobody.html?handler=Pg_Bare", "Pg_Bare") ' no master, no body: the modal goes to the top
+        Assert.StartsWith("<eui-modal ipagemodal=""pg_note"" eui-skip-modal=""1""><p>Pg bodiless note</p>", Doc())
     End Sub
 
     <Fact>
