@@ -541,7 +541,8 @@ Public Class Utils
             properName = resName
         End If
         Dim names() As String = asm.GetManifestResourceNames()
-        Dim theName As String = properName
+        ' The corrected name has lost its prefix: the manifest name is the one that ends with it.
+        Dim theName As String = If(useAbsoluteNamePassedIn, properName, If(names.FirstOrDefault(Function(n) n.EndsWith($".{properName}")), ""))
         '
         Try
             If theName.Length > 0 Then
@@ -1237,7 +1238,7 @@ Public Class Utils
                         Next
                         Dim queryStringAsJson As String = Newtonsoft.Json.JsonConvert.SerializeObject(args)
 
-                        prefix = String.Format("let _args = JSON.parse('{0}');", queryStringAsJson)
+                        prefix = String.Format("let _args = JSON.parse('{0}');", queryStringAsJson.Replace("\", "\\").Replace("'", "\'"))
                         '
                     Else
                         ' Keys without a query still get an empty _args object, so the include
@@ -1251,7 +1252,7 @@ Public Class Utils
                     If Not (isVBOrCS) Then
                         ' _thisInclude holds the key, not the file name, so scripts of two copies
                         ' of the same file with different keys can tell each other apart.
-                        includeScript = String.Format("{0} let _thisInclude = '{1}';{2}", prefix, key, includeScript)
+                        includeScript = String.Format("{0} let _thisInclude = '{1}';{2}", prefix, key.Replace("\", "\\").Replace("'", "\'"), includeScript)
                         includeScript = headerScript.Replace("//USER_CODE", includeScript)
                     Else
                         ' VB and C# includes use the bare script tag, without the wrapper or the

@@ -153,5 +153,8 @@ Public Class PageTests
         Dim entry = GetType(PageTests).Assembly, library = GetType(WebUI).Assembly
         Assert.Equal(entry.GetManifestResourceStream("JalsaRix.Tests.pg_frag.html").Length, Utils.GetResourceAsByteArray("pg_frag.html").Length)
         Assert.Equal(library.GetManifestResourceStream("JalsaRix.empty.js").Length, Utils.readResourceAsBytesLocal("empty.js").Length)
+        Dim text = Task.Run(Function() Utils.readTextResourceSimple(entry, "pg_frag.html"))
+        Assert.True(text.Wait(10000)) ' a failed read waits on a message box
+        Assert.Contains("Pg fragment body", text.Result)
     End Sub
 End Class
