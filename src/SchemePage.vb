@@ -38,6 +38,7 @@ Public Class SchemePage
                 requestArgs = JsonConvert.DeserializeObject(Of CallPageArgs)(CefSharp.PostDataExtensions.GetBody(request.PostData.Elements(0)))
 
             End If
+            If requestArgs Is Nothing Then requestArgs = New CallPageArgs ' a request without a body names no method
 
             Dim result As Object = Nothing
 
@@ -66,7 +67,7 @@ Public Class SchemePage
                 Me.StatusCode = 200
                 Me.Stream = responseStream
                 callback.Continue()
-                Return CType(-1, CefReturnValue)
+                Return CefReturnValue.Continue
             End If
 
             callback.Cancel()
