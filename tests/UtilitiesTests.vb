@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
+Imports System.Threading.Tasks
 Imports JalsaRix.Au.DataAccess
 Imports JalsaRix.GameUtils
 Imports JalsaRix.MiscUtils
@@ -18,6 +19,9 @@ Public Class UtilitiesTests
             table.addWeightedResultsFromDatabase(db, "loot", "w", "item,qty", RandomGen.ReturnTypeFromDB.rt_string, "qty > 0")
             Dim gold = Enumerable.Range(0, 4000).Count(Function(i) table.roll() = "gold,5")
             Assert.InRange(gold, 2800, 3200)
+            Dim empty As New RandomGen(42)
+            empty.addWeightedResultsFromDatabase(db, "loot", "w", "item", RandomGen.ReturnTypeFromDB.rt_string, "qty > 99")
+            Assert.Null(empty.roll())
         End Using
 
         Dim a As New RandomGen(7), b As RandomGen = a.GetNewInstance(7)
@@ -28,6 +32,12 @@ Public Class UtilitiesTests
         Assert.Equal({1, 2, 3}, Enumerable.Range(0, 200).Select(Function(i) a.randomRange(1, 3)).Distinct().OrderBy(Function(n) n))
         Assert.InRange(a.RandomStdDevMean(50, 10, 45, 55), 45.0, 55.0)
         Assert.Equal(55.0, a.RandomStdDevMean(50, 10, 45, 55, 20))
+        Dim c As New RandomGen(3), c2 As New RandomGen(3)
+        Assert.Equal({c.RandomStdDevMean(50, 10), c.RandomStdDevMean(50, 10)}, {c2.RandomStdDevMean(50, 10), c2.RandomStdDevMean(50, 10)})
+        ' A range that few samples fall in is drawn into, not waited on forever.
+        Dim narrow = Task.Run(Function() c.RandomStdDevMean(50, 10, 50, 50.001))
+        Assert.True(narrow.Wait(10000), "no sample in range")
+        Assert.InRange(narrow.Result, 50.0, 50.001)
 
         Dim names As New List(Of String) From {"a", "b", "c", "d", "e"}
         Dim picked = a.extractFromList(names, 3)

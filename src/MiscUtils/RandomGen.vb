@@ -165,6 +165,8 @@ Public Class RandomGen
             buildHashTable()
             _hashTableBuilt = True
         End If
+        ' An empty table, or one whose weights are all 0, has no slot to pick.
+        If _totalOptions = 0 Then Return Nothing
         ' now spin the wheel
         Dim rollOption As Integer = _rnd.Next(1, _totalOptions + 1)
         ' Slot 0 is never filled, so picks start at 1.
@@ -206,15 +208,14 @@ Public Class RandomGen
     End Sub
 
     ''' <summary>
-    ''' Picks from 100 normal samples generated per call; min = max = 0 means unbounded, otherwise
+    ''' Draws normal samples from the seeded generator; min = max = 0 means unbounded, otherwise
     ''' samples are redrawn until in range, then adj is added and clamped. Example: sample 14.5, adj
     ''' 1, max 15 returns 15.
     ''' </summary>
     Public Function RandomStdDevMean(mean As Double, stdDev As Double, Optional min As Double = 0, Optional max As Double = 0, Optional adj As Double = 0) As Double
-        Dim lstRandomData() As Double = MathNet.Numerics.Generate.Normal(100, mean, stdDev)
         Dim dValue As Double = 0
         Do
-            dValue = lstRandomData(_rnd.Next(0, 100))
+            dValue = MathNet.Numerics.Distributions.Normal.Sample(_rnd, mean, stdDev)
             If min = 0 AndAlso max = 0 Then
                 Exit Do
             End If
