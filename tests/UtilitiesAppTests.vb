@@ -53,6 +53,12 @@ Public Class UtilitiesAppTests
         Assert.True(web.Compression.extractEmbeddedZipResource("database.zip", Path.GetDirectoryName(dbFile), Nothing, True, False))
         Assert.Equal("data_static unpacked at start-up", File.ReadAllText(staticFile))
         Assert.Equal("changed", File.ReadAllText(dbFile))
+
+        ' A folder where the zip's file goes stops the unpacking: that is reported, and the zip stays.
+        Dim blocked = NewFolder()
+        Directory.CreateDirectory(Path.Combine(blocked, "ut.txt"))
+        Assert.False(web.Compression.extractEmbeddedZipResource("data_static.zip", blocked, Nothing, True, True))
+        Assert.True(File.Exists(Path.Combine(blocked, "data_static.zip")))
     End Sub
 
     <Fact>

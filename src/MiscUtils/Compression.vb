@@ -174,7 +174,13 @@ Public Class Compression
             ms.Position = 0
 
             Using zs As System.IO.Compression.GZipStream = New System.IO.Compression.GZipStream(ms, System.IO.Compression.CompressionMode.Decompress)
-                zs.Read(buffer, 0, buffer.Length)
+                ' One Read may return fewer bytes than asked, so it is repeated until the buffer is
+                ' full or the stream ends.
+                Dim total As Integer = 0, n As Integer = 0
+                Do
+                    n = zs.Read(buffer, total, buffer.Length - total)
+                    total += n
+                Loop While n > 0 AndAlso total < buffer.Length
             End Using
 
             Return System.Text.Encoding.Unicode.GetString(buffer, 0, buffer.Length)
@@ -183,7 +189,8 @@ Public Class Compression
 
     ''' <summary>
     ''' Copies the embedded zip into targetPath, unzips it there and optionally deletes it; returns
-    ''' False only if an exception reaches this method, and a failed delete is ignored.
+    ''' False when the zip can't be copied or unpacked, and then leaves it in place; a failed delete
+    ''' is ignored.
     ''' </summary>
     Public Function extractEmbeddedZipResource(zipName As String, targetPath As String,
                                                Optional progressCallback As delegateProgress = Nothing,
@@ -197,12 +204,12 @@ Public Class Compression
             ' extract the zip file to our target path
             Utils.extractBinaryResource(JalsaRix.Utils.ResourceAssembly.ra_Entry, zipName, zip, True)
             Dim compressor As New Compression
-            compressor.extractZipFile(zip, targetPath, Sub(pct As Integer)
-                                                           ' Runs on every progress step so pending UI messages
-                                                           ' are processed during the blocking extraction.
-                                                           g_WebUI.messagePumpAll(1)
-                                                           If progressCallback IsNot Nothing Then progressCallback.Invoke(pct)
-                                                       End Sub, overwriteFiles)
+            If Not compressor.extractZipFile(zip, targetPath, Sub(pct As Integer)
+                                                                  ' Runs on every progress step so pending UI messages
+                                                                  ' are processed during the blocking extraction.
+                                                                  g_WebUI.messagePumpAll(1)
+                                                                  If progressCallback IsNot Nothing Then progressCallback.Invoke(pct)
+                                                              End Sub, overwriteFiles) Then Return False
         Catch ex As Exception
             Return False
         End Try
