@@ -7,7 +7,8 @@ Namespace MiscUtils
 ''' </summary>
 Public Class RegistryUtils
     Public Function readSetting(name As String, Optional defaultValue As Object = Nothing) As Object
-        Return My.Computer.Registry.GetValue(getHiveLocation(), name, defaultValue)
+        ' GetValue answers Nothing, not defaultValue, while the app's key does not exist yet.
+        Return If(My.Computer.Registry.GetValue(getHiveLocation(), name, defaultValue), defaultValue)
     End Function
 
     Public Sub writeSetting(name As String, value As Object)
