@@ -80,6 +80,16 @@ Public Class UtilitiesDesktopTests
         Assert.False(sound.AudioFileIsOnDisk("none"))
         Assert.Equal(0, TestApp.OnUI(Function() sound.play("none")))
         Assert.False(sound.isPlaying("none"))
+        ' A base folder relative to the working folder is put in front once.
+        Dim relative = "ut-sounds-" & Guid.NewGuid().ToString("N")
+        Directory.CreateDirectory(relative)
+        Try
+            File.WriteAllBytes(Path.Combine(relative, "rel.mp3"), {0})
+            sound.setBaseAudioDir(relative)
+            Assert.True(sound.AudioFileIsOnDisk("rel"))
+        Finally
+            Directory.Delete(relative, True)
+        End Try
     End Sub
 
     <Fact>

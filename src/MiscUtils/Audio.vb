@@ -427,10 +427,9 @@ Public Class Audio
         If _baseDir.Length > 0 Then s1 = Path.Combine(_baseDir, s1)
 
         If My.Computer.FileSystem.FileExists(s1) = False Then
-            ' Re-combining with the base folder does not double it, because Path.Combine returns
-            ' the second argument unchanged when it is already rooted. For example, with base
-            ' folder C:\snd and name hit, the checks are C:\snd\hit and then C:\snd\hit.wav.
-            s1 = Path.Combine(_baseDir, String.Format("{0}.wav", s1))
+            ' s1 already holds the base folder. For example, with base folder C:\snd and name hit,
+            ' the checks are C:\snd\hit and then C:\snd\hit.wav.
+            s1 = String.Format("{0}.wav", s1)
         Else
             Return True
         End If
@@ -462,7 +461,7 @@ Public Class Audio
                                   If _baseDir.Length > 0 Then filename = Path.Combine(_baseDir, filename)
 
                                   If My.Computer.FileSystem.FileExists(filename) = False Then
-                                      filename = Path.Combine(_baseDir, String.Format("{0}.wav", filename))
+                                      filename = String.Format("{0}.wav", filename)
                                   End If
 
                                   If My.Computer.FileSystem.FileExists(filename) = False Then
