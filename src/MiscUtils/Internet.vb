@@ -7,8 +7,9 @@ Public Class Internet
     ''' </summary>
     Public Function downloadFileURL(url As String, target As String) As Boolean
         Try
-            Dim client As New WebClient
-            client.DownloadFile(url, target)
+            Using client As New WebClient
+                client.DownloadFile(url, target)
+            End Using
             Return True
         Catch ex As Exception
             Return False
@@ -33,7 +34,9 @@ Public Class Internet
     Public Function GetPublicInternetIP(Optional serviceUrl As String = "https://ipinfo.io/ip") As IPAddress  ' <-- change to the service of your choice
         Dim s As String
         Try
-            s = New WebClient().DownloadString(serviceUrl)
+            Using client As New WebClient()
+                s = client.DownloadString(serviceUrl)
+            End Using
             ' The trailing line feed is removed before parsing; failure or unparsable text returns
             ' Nothing.
             Return IPAddress.Parse(s.Replace(vbLf, ""))

@@ -338,6 +338,7 @@ Namespace MiscUtils
                 ' Disconnect errors are discarded; only the state before the call decides whether
                 ' it is attempted.
                 If _FTPClient IsNot Nothing AndAlso _connected Then
+                    _connected = False
                     _FTPClient.Disconnect()
                 End If
             Catch ex As Exception
