@@ -1578,9 +1578,9 @@ Public Class Utils
                 ' unzip it into our desired directory - overwriting
                 Dim cc As New MiscUtils.Compression()
                 ' The archive is unpacked over targetPath with overwriting. The progress callback
-                ' is ignored.
-                cc.extractZipFile(zipPath, targetPath, Sub(pct As Integer)
-                                                       End Sub, True)
+                ' is ignored; a failed unpacking returns False and keeps the zip.
+                If Not cc.extractZipFile(zipPath, targetPath, Sub(pct As Integer)
+                                                              End Sub, True) Then Return False
             End If
 
 
