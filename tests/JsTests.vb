@@ -59,15 +59,22 @@ Public Class JsTests
         Assert.DoesNotContain(scripts, Function(s) s.Contains("#h") OrElse s.Contains("scrollTop(0)"))
     End Sub
 
+    ''' <summary>The text of the string literal passed to method in script, read as JSON (a JavaScript string literal's form).</summary>
+    Private Shared Function Literal(script As String, method As String) As String
+        Dim m = Regex.Match(script, $"\.{method}\((""(?:[^""\\\n]|\\.)*"")\);")
+        Assert.True(m.Success, script)
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of String)(m.Groups(1).Value)
+    End Function
+
     <Fact>
     Public Sub SetHtmlBatchesToastsAndWindowRegionsSendTheirScript()
         Dim w = TestApp.WebUI
         Dim direct As String = Nothing
         Dim scripts = Sent(Sub()
-                               direct = w.setHTML("#t", "<a href=""x"">it's</a>")
+                               direct = w.setHTML("#t", "<a href=""x"">it's \</a>" & vbLf & "next")
                                w.html_StartBatch()
                                w.html("#t", "one")
-                               w.html("#t", "<b class=""c"">two</b>", append:=True)
+                               w.html("#t", "<b class=""c"">two \</b>", append:=True)
                                w.html("#u", "three")
                                w.html_EndBatch()
                                w.html_StartBatch()
@@ -80,10 +87,13 @@ Public Class JsTests
                                w.setCenterWindowRegion("C")
                                w.setRightWindowRegion("R")
                            End Sub)
-        Assert.Equal("jQuery(""#t"").html(""<a href='x'>it's</a>"");", direct)
+        ' Quotes, backslashes and line feeds reach the page as they were given.
+        Assert.StartsWith("jQuery(""#t"").html(", direct)
+        Assert.Equal("<a href=""x"">it's \</a>" & vbLf & "next", Literal(direct, "html"))
         Assert.Contains(direct, scripts)
         Dim batch = Assert.Single(scripts, Function(s) s.Contains("jQuery(""#t"").html(""one"");"))
-        Assert.Matches("html\(""one""\);.*append\(""<b class='c'>two</b>""\);.*\n.*jQuery\(""#u""\).html\(""three""\);", batch)
+        Assert.Matches("html\(""one""\);.*append\(.*\);.*\n.*jQuery\(""#u""\).html\(""three""\);", batch)
+        Assert.Equal("<b class=""c"">two \</b>", Literal(batch, "append"))
         Assert.DoesNotContain(scripts, Function(s) s.Contains("#dropped"))
         Assert.Contains("jQuery(""#v"").html(""after"");", scripts)
         Dim toast = Assert.Single(scripts, Function(s) s.Contains("message: 'it\'s \""done\""'"))
