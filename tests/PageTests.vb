@@ -64,9 +64,12 @@ Public Class PageTests
 
     <Fact>
     Public Sub TemplateAttributesPreComposeAndDynamicTagsAndThePageScriptAreApplied()
+        Dim sent = TestApp.Browser().ExecutedScripts.Count
         TestApp.Navigate("pg_attrs.html", "Pg_Attrs")
         Dim web = TestApp.WebUI
         Assert.True(web.page_attribute_fullscreen AndAlso Not web.page_attribute_add_to_history AndAlso web.page_attribute_disable_nav AndAlso web._noUIFramework)
+        ' The full-screen page sets its content's top to 0 (not a read of the top).
+        Assert.True(TestApp.WaitFor(Function() TestApp.Browser().ExecutedScripts.Skip(sent).Contains("$('.eui-main-content').each((i, e) => e.style.setProperty('top', '0', 'important'));")))
         Dim page = Doc()
         Assert.Contains("<link rel='stylesheet' type='text/css' href='http://dll/empty.css'>", page)
         Assert.Contains("<script type='module' src='app://html/pg_attrs.js'></script></head>", page)
