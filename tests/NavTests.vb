@@ -186,6 +186,14 @@ Public Class NavTests
         TestApp.Clear()
         W.GoToPage("navplain.html")
         Assert.True(TestApp.WaitFor(Function() Has("NavPlain.OnLoadEnd")))
+        ' The owned timer ticks on it without an error (it has no TimerTick to call).
+        Assert.True(W.ActivateTimer(20))
+        Threading.Thread.Sleep(300)
+        TestApp.OnUI(Function()
+                         W.DisableTimer()
+                         Return True
+                     End Function)
+        Assert.DoesNotContain("Application Error", TestApp.OnUI(Function() Application.OpenForms.Cast(Of Form)().Select(Function(f) f.Text).ToList()))
         TestApp.Navigate("navtwo.html", "NavTwo")
         Assert.True(Has("NavPlain.CloseDown"))
         Assert.Equal("http://clr/html/navplain.html", W.History.Peek().url)
