@@ -36,8 +36,8 @@ Partial Public Class WebUI
                     Dim doc As HtmlDocument = New HtmlDocument()
                     doc.LoadHtml(source)
                     ' The browser wraps the returned JSON in a pre element, so the array is read
-                    ' from that node's inner HTML.
-                    Dim values As jsonDebuggerEntry() = JsonConvert.DeserializeObject(Of jsonDebuggerEntry())(doc.DocumentNode.SelectSingleNode("//pre").InnerHtml)
+                    ' from that node's inner HTML, its entities decoded.
+                    Dim values As jsonDebuggerEntry() = JsonConvert.DeserializeObject(Of jsonDebuggerEntry())(HtmlEntity.DeEntitize(doc.DocumentNode.SelectSingleNode("//pre").InnerHtml))
 
                     For Each value In values
                         If value.url.Contains("http://eui/") _
@@ -51,7 +51,7 @@ Partial Public Class WebUI
                                 ' A separate user-data-dir gives the DevTools window its own
                                 ' Chrome profile. Each matching entry starts a process, and only
                                 ' the last one is kept in _debuggerProcess.
-                                _debuggerProcess = Process.Start("chrome.exe", $"--app=http://localhost:{_debuggingPort}{value.devtoolsFrontendUrl}  --user-data-dir={chromeDebuggerCacheDir}")
+                                _debuggerProcess = Process.Start("chrome.exe", $"--app=http://localhost:{_debuggingPort}{value.devtoolsFrontendUrl}  --user-data-dir=""{chromeDebuggerCacheDir}""")
                             End If
                         End If
                     Next

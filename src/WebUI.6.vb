@@ -138,6 +138,7 @@ Partial Public Class WebUI
             If _btnBackSelector.Length > 0 OrElse forceEnabled Then
                 If _history.Count > 0 OrElse forceEnabled Then
                     removeClass(_btnBackSelector, "disabled")
+                    removeClass(_btnBackSelectorUser, "disabled")
                     If Not forceEnabled Then
                         _btnBackEnabled = True
                     End If
@@ -951,7 +952,8 @@ Partial Public Class WebUI
     End Sub
 
     Public Function OnQuotaRequest(chromiumWebBrowser As IWebBrowser, browser As IBrowser, originUrl As String, newSize As Long, callback As IRequestCallback) As Boolean Implements IRequestHandler.OnQuotaRequest
-        Return True
+        ' False cancels the request at once; nothing here calls the callback to grant it later.
+        Return False
 
     End Function
 
