@@ -20,15 +20,12 @@ Partial Public Class WebUI
 #Region "HTML"
     Public Function setHTML(selector As String, content As String, Optional append As Boolean = False) As String
 
-        If content.Contains("""") Then
-            ' As in the batch path: double quotes become single quotes inside the double-quoted
-            ' script string.
-            content = content.Replace("""", "'")
-        End If
-
         If content.Contains(vbCrLf) Then
             content = content.Replace(vbCrLf, "")
         End If
+        ' The content is escaped for the double-quoted script string, so its quotes, backslashes
+        ' and line feeds arrive as given.
+        content = HttpUtility.JavaScriptStringEncode(content)
 
         Dim js As String
         If append = False Then
@@ -45,16 +42,12 @@ Partial Public Class WebUI
         Return js
     End Function
     Private Function setHTMLBatchInternal(selector As String, content As String, Optional append As Boolean = False) As String
-        If content.Contains("""") Then
-            ' Double quotes become single quotes because the content is placed inside a
-            ' double-quoted JavaScript string. Line breaks become spaces here, whereas setHTML
-            ' removes them.
-            content = content.Replace("""", "'")
-        End If
-
+        ' Line breaks become spaces here, whereas setHTML removes them.
         If content.Contains(vbCrLf) Then
             content = content.Replace(vbCrLf, " ")
         End If
+        ' The content is escaped for the double-quoted script string, as in setHTML.
+        content = HttpUtility.JavaScriptStringEncode(content)
 
         Dim js As String
         If append = False Then
@@ -145,6 +138,7 @@ Partial Public Class WebUI
             If _btnBackSelector.Length > 0 OrElse forceEnabled Then
                 If _history.Count > 0 OrElse forceEnabled Then
                     removeClass(_btnBackSelector, "disabled")
+                    removeClass(_btnBackSelectorUser, "disabled")
                     If Not forceEnabled Then
                         _btnBackEnabled = True
                     End If
@@ -424,7 +418,7 @@ Partial Public Class WebUI
     Private Sub applyPageAttributes()
         If page_attribute_fullscreen Then
             hideElement("#mnuMainContainer", True)
-            executeJavaScript("$('.eui-main-content').css('top: 0 !important');")
+            executeJavaScript("$('.eui-main-content').each((i, e) => e.style.setProperty('top', '0', 'important'));")
         End If
 
         If page_attribute_disable_nav Then
@@ -958,7 +952,8 @@ Partial Public Class WebUI
     End Sub
 
     Public Function OnQuotaRequest(chromiumWebBrowser As IWebBrowser, browser As IBrowser, originUrl As String, newSize As Long, callback As IRequestCallback) As Boolean Implements IRequestHandler.OnQuotaRequest
-        Return True
+        ' False cancels the request at once; nothing here calls the callback to grant it later.
+        Return False
 
     End Function
 
