@@ -245,14 +245,13 @@ Partial Public Class WebUI
             If Not _GPUAcceleration Then usersettings.DisableGpuAcceleration()
             If _commandLineScaleFactor <> -1 Then .Add("force-device-scale-factor", FormatNumber(_commandLineScaleFactor, 3).Replace(CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator, "."))
             .Add("allow-http-screen-capture", 1) 'Used to allow Chrome to use desktopCapture.chooseDesktopMedia API
-            .Add("no-sandbox", 1)
             .Add("enable-devtools-experiments", 1)
             .Add("enable-experimental-web-platform-features", 1)
+            ' The pages' own calls to ajax:// and http://page/ cross origins, and their handlers
+            ' send no CORS headers.
             .Add("disable-web-security", 1)
             .Add("unlimited-storage", 1)
-            .Add("allow-file-access-from-files", 1)
             .Add("disable-user-media-security", 1)
-            .Add("disable-xss-auditor", 1)
             .Add("javascript-harmony", 1)
 
         End With
