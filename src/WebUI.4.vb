@@ -340,23 +340,23 @@ Partial Public Class WebUI
         fireJSEvent("eui_rez_changed", myData)
         RaiseEvent RezChanged(_compatibleResolutions(_currentRezIdx).w, _compatibleResolutions(_currentRezIdx).h, _compatibleResolutions(_currentRezIdx).zoom, delta)
 
-        css("body", "zoom", delta, True)
+        css("body", "zoom", delta.ToString(CultureInfo.InvariantCulture), True)
 
         'Below is for the wait page
         If _showWaitPage Then
-            _browserWait.ExecuteScriptAsync($"$('body').css('zoom', {delta})")
+            _browserWait.ExecuteScriptAsync($"$('body').css('zoom', {delta.ToString(CultureInfo.InvariantCulture)})")
         End If
 
         'Below is for the Splash Screen
         If debuggerAttached() = False Then
             If _browserSplash IsNot Nothing Then
                 If Not _browserSplashShown Then
-                    _browserSplash.ExecuteScriptAsync($"$('body').css('zoom', {delta})")
+                    _browserSplash.ExecuteScriptAsync($"$('body').css('zoom', {delta.ToString(CultureInfo.InvariantCulture)})")
                 End If
             End If
         End If
 
-        executeJavaScript($"if (typeof _e !== 'undefined') {{_e.UIScale = {_commandLineScaleFactor}; _e.zoomDelta = {delta}; }}")
+        executeJavaScript($"if (typeof _e !== 'undefined') {{_e.UIScale = {_commandLineScaleFactor.ToString(CultureInfo.InvariantCulture)}; _e.zoomDelta = {delta.ToString(CultureInfo.InvariantCulture)}; }}")
         positionControls()
     End Sub
 
@@ -388,7 +388,7 @@ Partial Public Class WebUI
         'Below is for the Splash Screen
         If _browserSplash IsNot Nothing Then
             If _autoScaleUI Then
-                _browserSplash.ExecuteScriptAsync($"$('body').css('zoom', {delta})")
+                _browserSplash.ExecuteScriptAsync($"$('body').css('zoom', {delta.ToString(CultureInfo.InvariantCulture)})")
             End If
         End If
     End Sub

@@ -17,10 +17,19 @@ Public Class WinTests
         Win("expand")
         Dim changes = RezChanges(Sub()
                                      Dim before = TestApp.Browser().ExecutedScripts.Count
-                                     Key(Keys.OemMinus)
+                                     ' Where the decimal separator is a comma, the scripts still get numbers.
+                                     Dim culture = Thread.CurrentThread.CurrentCulture
+                                     Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                                     Try
+                                         Key(Keys.OemMinus)
+                                     Finally
+                                         Thread.CurrentThread.CurrentCulture = culture
+                                     End Try
                                      Assert.Equal(New Rectangle(160, 90, 1600, 900), Bounds())
                                      Dim sent = String.Join(vbLf, TestApp.Browser().ExecutedScripts.Skip(before))
                                      Assert.Contains("eui_rez_changed", sent)
+                                     Assert.Contains("jQuery(""body"").css(""zoom"",""0.8333", sent)
+                                     Assert.Contains("_e.UIScale = 1; _e.zoomDelta = 0.8333", sent)
                                      Assert.Contains("toastr['info']('1600 x 900')", sent)
                                      Key(Keys.Oemplus)
                                      Assert.Equal(New Rectangle(0, 0, 1920, 1080), Bounds())
@@ -147,7 +156,7 @@ Public Class WinTests
     ''' <summary>Runs code and returns the RezChanged events it raised, as "WxH zoom".</summary>
     Private Shared Function RezChanges(code As Action) As List(Of String)
         Dim changes As New List(Of String)
-        Dim handler As New WebUI.RezChangedEventHandler(Sub(w, h, zoom, delta) changes.Add($"{w}x{h} {zoom:0.###}"))
+        Dim handler As New WebUI.RezChangedEventHandler(Sub(w, h, zoom, delta) changes.Add($"{w}x{h} {zoom.ToString("0.###", Globalization.CultureInfo.InvariantCulture)}"))
         AddHandler TestApp.WebUI.RezChanged, handler
         Try
             code()
