@@ -397,7 +397,7 @@ Partial Public Class WebUI
         Dim s As String = JsonConvert.SerializeObject(args)
         ' The JSON goes in as a single-quoted string, so listeners get a string to parse. With no
         ' args they get an empty object instead.
-        Me.executeJavaScript(String.Format("$(document).trigger('{0}', '{1}');", eventName, s))
+        Me.executeJavaScript(String.Format("$(document).trigger('{0}', '{1}');", eventName, s.Replace("\", "\\").Replace("'", "\'")))
       End If
       broadcastJSEvent(eventName, args)
     End If

@@ -120,13 +120,13 @@ Public Class JsTests
         Dim scripts As List(Of String)
         Try
             scripts = Sent(Sub()
-                               TestApp.WebUI.fireJSEvent("Js_Saved", New With {.id = 7})
+                               TestApp.WebUI.fireJSEvent("Js_Saved", New With {.id = 7, .name = "it's"})
                                TestApp.WebUI.fireJSEvent("Js_Plain")
                            End Sub)
         Finally
             g_myApp = Nothing
         End Try
-        Assert.Equal({"$(document).trigger('js_saved', '{""id"":7}');", "$(document).trigger('js_plain', {});"}, scripts)
+        Assert.Equal({"$(document).trigger('js_saved', '{""id"":7,""name"":""it\'s""}');", "$(document).trigger('js_plain', {});"}, scripts)
         Assert.Equal({"JsPage.HandleCustomEvent js_saved", "JsApp.HandleCustomEvent js_saved", "JsPage.HandleCustomEvent js_plain", "JsApp.HandleCustomEvent js_plain"},
                      TestApp.Recorded().Where(Function(c) c.Contains("HandleCustomEvent js_")))
     End Sub
