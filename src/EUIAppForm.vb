@@ -141,7 +141,6 @@ Public Class EUIAppForm
                                 settings.transitionSoundResourceName, _
                                 settings.rootDir)
             'add any initialization after the InitializeComponent() call.
-            RaiseEvent WebUI_Initialized(g_WebUI)
         Catch ex As Exception
             ' This shortens the trace by dropping the VB runtime prefix and the ".vb" file
             ' extensions.
@@ -151,8 +150,9 @@ Public Class EUIAppForm
     End Sub
 
     Public Sub Run()
-        ' A duplicate start was told so in the constructor and has nothing to show.
-        If components Is Nothing Then Return
+        ' A duplicate start, or one whose web UI could not be created, was told so in the
+        ' constructor and has nothing to show.
+        If components Is Nothing OrElse g_WebUI Is Nothing Then Return
         Try
             ' ShowDialog blocks until the form closes, so the Try also covers errors raised while
             ' the form is shown.
@@ -207,6 +207,8 @@ Public Class EUIAppForm
     End Sub
 
     Private Sub EUIAppForm_Load(sender As Object, e As EventArgs) Handles Me.Load
+        ' Raised here, not in the constructor, so a handler added after New receives it.
+        RaiseEvent WebUI_Initialized(g_WebUI)
         Dim resizable As Boolean = False
         ' An auto-scaled UI is always resizable but stays borderless. Resizing then relies on the
         ' hit-test subclass.

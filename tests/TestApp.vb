@@ -36,6 +36,7 @@ Public NotInheritable Class TestApp
             If _form Is Nothing Then
                 Dim ui As New Thread(Sub()
                                          _form = New EUIAppForm(New EUIAppSettings With {.appName = AppName, .startPage = "start.html", .supressAUStartUpLogo = True, .enableWebScrapingEngine = True, .ajaxResponder = New ScAjax, .allowF5Refresh = True, .allowBackSpaceKey = True})
+                                         AddHandler _form.WebUI_Initialized, Sub(w) Record("WebUI_Initialized " & (w Is _form.WebUI).ToString())
                                          _started.Set()
                                          _form.Run()
                                      End Sub)
