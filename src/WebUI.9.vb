@@ -229,15 +229,14 @@ Partial Public Class WebUI
 #Region "IDownloadHandler Events"
 
     ''' <summary>
-    ''' The download continues only when the handler returns True. Otherwise Continue is never
-    ''' called and nothing is saved. A non-Nothing active handler must be a BasePageHandler, or the
-    ''' cast throws.
+    ''' The download continues only when the handler, a BasePageHandler, returns True. Otherwise
+    ''' Continue is never called and nothing is saved.
     ''' </summary>
     Public Sub OnBeforeDownload(chromiumWebBrowser As IWebBrowser, browser As IBrowser, downloadItem As DownloadItem, callback As IBeforeDownloadCallback) Implements IDownloadHandler.OnBeforeDownload
         Dim suggestedFileName As String = ""
 
 
-        If (Not _activeHandler Is Nothing) Then
+        If (TypeOf _activeHandler Is BasePageHandler) Then
             ' The file name passed to Continue is whatever suggestedFileName holds after this
             ' call. It starts out empty.
             If (CType(_activeHandler, BasePageHandler).OnBeforeDownload(Me, suggestedFileName)) Then
@@ -259,7 +258,7 @@ Partial Public Class WebUI
     ''' </summary>
     Public Sub OnDownloadUpdated(chromiumWebBrowser As IWebBrowser, browser As IBrowser, downloadItem As DownloadItem, callback As IDownloadItemCallback) Implements IDownloadHandler.OnDownloadUpdated
         If (downloadItem.IsComplete) Then
-            If (Not _activeHandler Is Nothing) Then
+            If (TypeOf _activeHandler Is BasePageHandler) Then
                 CType(_activeHandler, BasePageHandler).OnDownloadComplete(Me, downloadItem.SuggestedFileName)
             End If
         End If
@@ -382,9 +381,8 @@ Partial Public Class WebUI
                                          End Sub))
 
         If (Not _browserSplashShown) Then
-            If (Not _activeHandler Is Nothing) Then
-                ' Unlike initializeUIRemoveSplash, any handler here is cast to BasePageHandler, so
-                ' a handler of another type throws.
+            ' As in initializeUIRemoveSplash, only a BasePageHandler can stop the show.
+            If (TypeOf _activeHandler Is BasePageHandler) Then
                 If (CType(_activeHandler, BasePageHandler).AutoShowPageOnLoad) Then
                     showBrowser()
                 End If

@@ -615,16 +615,15 @@ Partial Public Class WebUI
                 ' active.
                 If wParam = New IntPtr(0) AndAlso lParam = New IntPtr(3221225487L) Then
                     If _activeHandler IsNot Nothing Then
-                        ' _activeHandler must derive from BasePageHandler here or DirectCast
-                        ' throws InvalidCastException.
-                        DirectCast(_activeHandler, BasePageHandler).OnDeActivate(Me)
+                        ' A plain IPageHandler has no OnDeActivate or OnActivate.
+                        TryCast(_activeHandler, BasePageHandler)?.OnDeActivate(Me)
                         If g_myApp IsNot Nothing Then
                             g_myApp.OnDeActivate(Me)
                         End If
                     End If
                 ElseIf wParam = New IntPtr(1) AndAlso lParam = New IntPtr(3221225487L) Then
                     If _activeHandler IsNot Nothing Then
-                        DirectCast(_activeHandler, BasePageHandler).OnActivate(Me, _q)
+                        TryCast(_activeHandler, BasePageHandler)?.OnActivate(Me, _q)
                         If g_myApp IsNot Nothing Then
                             g_myApp.OnActivate(Me, _q)
                         End If

@@ -19,7 +19,8 @@ Public Class NavChildApp
         settings.allowDevTools = True
         settings.showWaitSpinnerOnPageTransition = True
         If app._step = "waitbg" Then settings.waitBGImageURL = "exe://nav_bg.png"
-        If app._step = "splash" Then settings.supressAUStartUpLogo = False
+        If app._step = "splash" OrElse app._step = "plain" Then settings.supressAUStartUpLogo = False
+        If app._step = "plain" Then settings.startPage = "navplain.html"
     End Sub
 
     Private Sub New(args As String())
@@ -101,6 +102,10 @@ Public Class NavChildApp
                 LocalServersAndFolders.Run("xdotool", "mousemove 600 600 click 1 key space")
                 TestApp.WaitFor(Function() front() = "page" AndAlso Not OnUI(webui, Function() splash.Visible), 3)
                 Console.WriteLine($"key shows={front()} {Not OnUI(webui, Function() splash.Visible)} {loaded.ElapsedMilliseconds < 4000}")
+            Case "plain" ' a start page with a plain IPageHandler shows once the splash has had its time
+                Dim splash = webui._browserSplash
+                TestApp.WaitFor(Function() front() = "page" AndAlso Not OnUI(webui, Function() splash.Visible), 10)
+                Console.WriteLine($"plain shows={front()} {Not OnUI(webui, Function() splash.Visible)}")
             Case "ui"
                 ' The start page's own show comes first: it would otherwise cover the wait page.
                 TestApp.WaitFor(Function() front() = "page")

@@ -412,6 +412,8 @@ Public Class NavTests
         Dim output = ChildApp.Output("Nav", "splash")
         Assert.Contains("in front=True", output)
         Assert.Contains("key shows=page True True", output)
+        ' With no key, the splash goes by itself, also in front of a plain IPageHandler start page.
+        Assert.Contains("plain shows=page True", ChildApp.Output("Nav", "plain"))
     End Sub
 
     <Fact>
