@@ -102,7 +102,7 @@ Partial Public Class WebUI
 
                                              ' A minimized window is checked again when it is restored.
                                              If state = FormWindowState.Minimized Then Exit Sub
-                                             While g_WebUI._deferPending <> 0
+                                             While g_WebUI.deferPending()
                                                  Threading.Thread.Sleep(50)
                                                  Threading.Thread.Yield()
                                              End While
@@ -184,6 +184,8 @@ Partial Public Class WebUI
         End If
     End Sub
     Public Sub decreaseRez(Optional steps As Integer = 1)
+        ' As in increaseRez, with no current entry nothing happens.
+        If _currentRezIdx = -1 Then Exit Sub
         Dim currentRezIndex As Integer = _currentRezIdx
         saveLastFormPosition()
         ' A multi-step move past the last index falls back to single steps, e.g. with last index
@@ -672,7 +674,7 @@ Partial Public Class WebUI
         ' "/" yields a Double and CInt rounds halves to even, e.g. a 1920 working width and a 1285
         ' wide form give 317.5, placed at 318.
         Dim newFormX = screenLeft + (s.WorkingArea.Width - frm.Width) / 2
-        Dim newFormY = (s.WorkingArea.Height - frm.Height) / 2
+        Dim newFormY = s.Bounds.Y + (s.WorkingArea.Height - frm.Height) / 2
 
         frm.Location = New Point(CInt(newFormX), CInt(newFormY))
 
@@ -685,7 +687,7 @@ Partial Public Class WebUI
         ' Here the screen comes from the given point, not from the form's position.
         Dim screenLeft = s.Bounds.X
         Dim newFormX = screenLeft + (s.WorkingArea.Width - frm.Width) / 2
-        Dim newFormY = (s.WorkingArea.Height - frm.Height) / 2
+        Dim newFormY = s.Bounds.Y + (s.WorkingArea.Height - frm.Height) / 2
 
         frm.Location = New Point(CInt(newFormX), CInt(newFormY))
 
