@@ -411,7 +411,9 @@ Partial Public Class WebUI
             If Utils.debuggerAttached() AndAlso showDevToolsOnStartUp Then
                 If _debuggerProcess IsNot Nothing Then
                     Dim prefsPath As String = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "debugger_cache\Default\Preferences")
-                    My.Computer.FileSystem.ReadAllText(prefsPath).Replace("""exit_type"": ""Crashed""", """exit_type"": ""Normal""")
+                    If My.Computer.FileSystem.FileExists(prefsPath) Then
+                        System.IO.File.WriteAllText(prefsPath, My.Computer.FileSystem.ReadAllText(prefsPath).Replace("""exit_type"": ""Crashed""", """exit_type"": ""Normal"""))
+                    End If
                 End If
             Else
                 showDevToolsOnStartUp = False
