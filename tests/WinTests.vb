@@ -96,7 +96,9 @@ Public Class WinTests
         Assert.Equal({"loop30 33", "raf 1000"}, TestApp.Recorded().Where(Function(c) c.StartsWith("loop30") OrElse c.StartsWith("raf")))
         Assert.Contains("_e.gameLoop30Update(33);", TestApp.Browser().ExecutedScripts)
 
-        ' Each tick of Timer1 reaches TimerTick once, with the time since the previous one.
+        ' Each tick of Timer1 reaches TimerTick once, with the time since the previous one, also
+        ' when the timer is activated again for a new interval.
+        Assert.True(TestApp.WebUI.ActivateTimer(200))
         Assert.True(TestApp.WebUI.ActivateTimer(50))
         Assert.True(TestApp.WaitFor(Function() WinLoop.Ticks.Count >= 5))
         OnUI(Sub() TestApp.WebUI.DisableTimer())
