@@ -124,6 +124,11 @@ Public Class WinTests
         Assert.Equal({"list 0:1920x1080 max, 1:1920x1080, 2:1600x900, 3:1366x768, 4:1280x720", "at 0,0 page 1920x1080", "at 160,90 page 1600x900"},
                      RunChild(home, "WinPlace", "move"))
         Assert.Equal("at 50,60 page 1600x900", RunChild(home, "WinPlace", "keep")(1))
+        ' On a screen that holds only the smallest size, a restore with no size saved stays on it,
+        ' and the next run starts on it.
+        Dim small = NewFolder(), smallScreen = "-a -s ""-screen 0 1280x720x24 -noreset"" mono"
+        Assert.Equal({"list 0:1280x720 max, 1:1280x720", "at 0,0 page 1280x720", "at 0,0 page 1280x720"}, RunChild(small, "WinPlace", "move", "xvfb-run", smallScreen))
+        Assert.Equal("at 50,60 page 1280x720", RunChild(small, "WinPlace", "keep", "xvfb-run", smallScreen)(1))
     End Sub
 
     <Fact>
