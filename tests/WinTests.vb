@@ -17,10 +17,19 @@ Public Class WinTests
         Win("expand")
         Dim changes = RezChanges(Sub()
                                      Dim before = TestApp.Browser().ExecutedScripts.Count
-                                     Key(Keys.OemMinus)
+                                     ' Where the decimal separator is a comma, the scripts still get numbers.
+                                     Dim culture = Thread.CurrentThread.CurrentCulture
+                                     Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                                     Try
+                                         Key(Keys.OemMinus)
+                                     Finally
+                                         Thread.CurrentThread.CurrentCulture = culture
+                                     End Try
                                      Assert.Equal(New Rectangle(160, 90, 1600, 900), Bounds())
                                      Dim sent = String.Join(vbLf, TestApp.Browser().ExecutedScripts.Skip(before))
                                      Assert.Contains("eui_rez_changed", sent)
+                                     Assert.Contains("jQuery(""body"").css(""zoom"",""0.8333", sent)
+                                     Assert.Contains("_e.UIScale = 1; _e.zoomDelta = 0.8333", sent)
                                      Assert.Contains("toastr['info']('1600 x 900')", sent)
                                      Key(Keys.Oemplus)
                                      Assert.Equal(New Rectangle(0, 0, 1920, 1080), Bounds())
@@ -87,7 +96,9 @@ Public Class WinTests
         Assert.Equal({"loop30 33", "raf 1000"}, TestApp.Recorded().Where(Function(c) c.StartsWith("loop30") OrElse c.StartsWith("raf")))
         Assert.Contains("_e.gameLoop30Update(33);", TestApp.Browser().ExecutedScripts)
 
-        ' Each tick of Timer1 reaches TimerTick once, with the time since the previous one.
+        ' Each tick of Timer1 reaches TimerTick once, with the time since the previous one, also
+        ' when the timer is activated again for a new interval.
+        Assert.True(TestApp.WebUI.ActivateTimer(200))
         Assert.True(TestApp.WebUI.ActivateTimer(50))
         Assert.True(TestApp.WaitFor(Function() WinLoop.Ticks.Count >= 5))
         OnUI(Sub() TestApp.WebUI.DisableTimer())
@@ -113,6 +124,11 @@ Public Class WinTests
         Assert.Equal({"list 0:1920x1080 max, 1:1920x1080, 2:1600x900, 3:1366x768, 4:1280x720", "at 0,0 page 1920x1080", "at 160,90 page 1600x900"},
                      RunChild(home, "WinPlace", "move"))
         Assert.Equal("at 50,60 page 1600x900", RunChild(home, "WinPlace", "keep")(1))
+        ' On a screen that holds only the smallest size, a restore with no size saved stays on it,
+        ' and the next run starts on it.
+        Dim small = NewFolder(), smallScreen = "-a -s ""-screen 0 1280x720x24 -noreset"" mono"
+        Assert.Equal({"list 0:1280x720 max, 1:1280x720", "at 0,0 page 1280x720", "at 0,0 page 1280x720"}, RunChild(small, "WinPlace", "move", "xvfb-run", smallScreen))
+        Assert.Equal("at 50,60 page 1280x720", RunChild(small, "WinPlace", "keep", "xvfb-run", smallScreen)(1))
     End Sub
 
     <Fact>
@@ -147,7 +163,7 @@ Public Class WinTests
     ''' <summary>Runs code and returns the RezChanged events it raised, as "WxH zoom".</summary>
     Private Shared Function RezChanges(code As Action) As List(Of String)
         Dim changes As New List(Of String)
-        Dim handler As New WebUI.RezChangedEventHandler(Sub(w, h, zoom, delta) changes.Add($"{w}x{h} {zoom:0.###}"))
+        Dim handler As New WebUI.RezChangedEventHandler(Sub(w, h, zoom, delta) changes.Add($"{w}x{h} {zoom.ToString("0.###", Globalization.CultureInfo.InvariantCulture)}"))
         AddHandler TestApp.WebUI.RezChanged, handler
         Try
             code()
