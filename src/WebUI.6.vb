@@ -20,11 +20,16 @@ Partial Public Class WebUI
 #Region "HTML"
     Public Function setHTML(selector As String, content As String, Optional append As Boolean = False) As String
 
+        If content.Contains("""") Then
+            ' As in the batch path: double quotes become single quotes inside the double-quoted
+            ' script string.
+            content = content.Replace("""", "'")
+        End If
+
         If content.Contains(vbCrLf) Then
             content = content.Replace(vbCrLf, "")
         End If
-        ' The content is escaped for the double-quoted script string, so its quotes, backslashes
-        ' and line feeds arrive as given.
+        ' The rest is escaped for the script string, so backslashes and line feeds arrive as given.
         content = HttpUtility.JavaScriptStringEncode(content)
 
         Dim js As String
@@ -42,11 +47,17 @@ Partial Public Class WebUI
         Return js
     End Function
     Private Function setHTMLBatchInternal(selector As String, content As String, Optional append As Boolean = False) As String
-        ' Line breaks become spaces here, whereas setHTML removes them.
+        If content.Contains("""") Then
+            ' Double quotes become single quotes because the content is placed inside a
+            ' double-quoted JavaScript string. Line breaks become spaces here, whereas setHTML
+            ' removes them.
+            content = content.Replace("""", "'")
+        End If
+
         If content.Contains(vbCrLf) Then
             content = content.Replace(vbCrLf, " ")
         End If
-        ' The content is escaped for the double-quoted script string, as in setHTML.
+        ' The rest is escaped for the script string, as in setHTML.
         content = HttpUtility.JavaScriptStringEncode(content)
 
         Dim js As String

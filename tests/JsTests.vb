@@ -32,7 +32,7 @@ Public Class JsTests
                                returned.AddRange({w.addClass("#t", "on"), w.removeClass("#t", "off"), w.setAttr("#t", "title", "x"),
                                                   w.attr("#t", "lang", "en"), w.showElement("#t"), w.css("#t", "color", "red"),
                                                   w.cssSetNumericProp("#t", "left", 5), w.cssNot(".a", ".b", "color", "red"),
-                                                  w.setInputText("#i", "say ""hi""")})
+                                                  w.setInputText("#i", "say ""hi"" \")})
                                w.clickElement("#b")
                                w.setActiveTab(".menu .item", "two")
                                w.removeElement("#r")
@@ -46,7 +46,7 @@ Public Class JsTests
                                hidden = w.hideElement("#h", exec:=False)
                            End Sub)
         Assert.All(returned, Sub(s) Assert.Contains(s, scripts))
-        Assert.Equal("jQuery(""#i"").val(""say 'hi'"");", returned.Last())
+        Assert.Equal("say 'hi' \", Literal(returned.Last(), "val"))
         For Each expected In {"jQuery(""#t"").addClass(""on"");", "jQuery("".a"").not("".b"").css(""color"",""red"");",
                               "jQuery(""#t"").css(""left"",5);", "jQuery(""#b"").trigger('click');",
                               "_e.setActiveTab('.menu .item', 'two')", "$('#r').remove();", "jQuery(""#v"").css(""display"",""none"");",
@@ -87,13 +87,13 @@ Public Class JsTests
                                w.setCenterWindowRegion("C")
                                w.setRightWindowRegion("R")
                            End Sub)
-        ' Quotes, backslashes and line feeds reach the page as they were given.
+        ' Double quotes become single ones; backslashes and line feeds reach the page as given.
         Assert.StartsWith("jQuery(""#t"").html(", direct)
-        Assert.Equal("<a href=""x"">it's \</a>" & vbLf & "next", Literal(direct, "html"))
+        Assert.Equal("<a href='x'>it's \</a>" & vbLf & "next", Literal(direct, "html"))
         Assert.Contains(direct, scripts)
         Dim batch = Assert.Single(scripts, Function(s) s.Contains("jQuery(""#t"").html(""one"");"))
         Assert.Matches("html\(""one""\);.*append\(.*\);.*\n.*jQuery\(""#u""\).html\(""three""\);", batch)
-        Assert.Equal("<b class=""c"">two \</b>", Literal(batch, "append"))
+        Assert.Equal("<b class='c'>two \</b>", Literal(batch, "append"))
         Assert.DoesNotContain(scripts, Function(s) s.Contains("#dropped"))
         Assert.Contains("jQuery(""#v"").html(""after"");", scripts)
         Dim toast = Assert.Single(scripts, Function(s) s.Contains("message: 'it\'s \""done\""'"))
