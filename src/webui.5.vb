@@ -839,6 +839,8 @@ Partial Public Class WebUI
     End Sub
     Public Function css(selector As String, attr As String, value As String, Optional exec As Boolean = True) As String
         Dim s As String = $"jQuery(""{selector}"").css(""{attr}"",""{value}"");"
+        ' jQuery's css drops a value marked !important, so such a value is set with its priority.
+        If value.EndsWith("!important") Then s = $"jQuery(""{selector}"").each((i, e) => e.style.setProperty(""{attr}"", ""{value.Replace("!important", "").Trim()}"", ""important""));"
         ' Without an initialized browser the script is only built and returned.
         If exec AndAlso _browserInitialized Then
             executeJavaScript(s)
@@ -883,13 +885,14 @@ Partial Public Class WebUI
     End Sub
     Public Function setInputText(selector As String, content As String, Optional exec As Boolean = True) As String
         ' Double quotes become single quotes and CRLF a space so the text fits the double-quoted
-        ' script; other line breaks and backslashes pass through, and content must not be Nothing.
+        ' script; the rest is escaped for it, and content must not be Nothing.
         If content.Contains(Chr(34)) Then
             content = content.Replace(Chr(34), "'")
         End If
         If content.Contains(vbCrLf) Then
             content = content.Replace(vbCrLf, " ")
         End If
+        content = HttpUtility.JavaScriptStringEncode(content)
 
         Dim s As String = $"jQuery(""{selector}"").val(""{content}"");"
         If exec Then
