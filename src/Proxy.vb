@@ -157,12 +157,11 @@ Public Class API
     End Sub
 
     ''' <summary>
-    ''' Both handlers are cast to BasePageHandler. A handler of any other type throws
-    ''' InvalidCastException.
+    ''' Both handlers must be BasePageHandlers; a plain IPageHandler keeps no page state.
     ''' </summary>
     Sub RestorePageState()
-        If g_WebUI.ActiveHandler Is Nothing Then Return
-        If g_WebUI._restoreThisHandler Is Nothing Then Return
+        If Not TypeOf g_WebUI.ActiveHandler Is BasePageHandler Then Return
+        If Not TypeOf g_WebUI._restoreThisHandler Is BasePageHandler Then Return
         CType(g_WebUI.ActiveHandler, BasePageHandler).PreviousPageState(CType(g_WebUI._restoreThisHandler, BasePageHandler))
 
     End Sub
