@@ -1580,7 +1580,7 @@ Public Class Utils
                 ' The archive is unpacked over targetPath with overwriting. The progress callback
                 ' is ignored; a failed unpacking returns False and keeps the zip.
                 If Not cc.extractZipFile(zipPath, targetPath, Sub(pct As Integer)
-                                                              End Sub, True) Then Return False
+                                                       End Sub, True) Then Return False
             End If
 
 

@@ -429,7 +429,7 @@ Partial Public Class WebUI
     Private Sub applyPageAttributes()
         If page_attribute_fullscreen Then
             hideElement("#mnuMainContainer", True)
-            executeJavaScript("$('.eui-main-content').each((i, e) => e.style.setProperty('top', '0', 'important'));")
+            css(".eui-main-content", "top", "0 !important")
         End If
 
         If page_attribute_disable_nav Then

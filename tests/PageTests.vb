@@ -69,7 +69,7 @@ Public Class PageTests
         Dim web = TestApp.WebUI
         Assert.True(web.page_attribute_fullscreen AndAlso Not web.page_attribute_add_to_history AndAlso web.page_attribute_disable_nav AndAlso web._noUIFramework)
         ' The full-screen page sets its content's top to 0 (not a read of the top).
-        Assert.True(TestApp.WaitFor(Function() TestApp.Browser().ExecutedScripts.Skip(sent).Contains("$('.eui-main-content').each((i, e) => e.style.setProperty('top', '0', 'important'));")))
+        Assert.True(TestApp.WaitFor(Function() TestApp.Browser().ExecutedScripts.Skip(sent).Contains("jQuery("".eui-main-content"").each((i, e) => e.style.setProperty(""top"", ""0"", ""important""));")))
         Assert.True(TestApp.WaitFor(Function() TestApp.Browser().ExecutedScripts.Skip(sent).Any(Function(s) s.Contains(".each((i, e) => e.style.setProperty(""top"", ""0px"", ""important""));"))))
         Dim page = Doc()
         Assert.Contains("<link rel='stylesheet' type='text/css' href='http://dll/empty.css'>", page)

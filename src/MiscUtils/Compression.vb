@@ -205,11 +205,11 @@ Public Class Compression
             Utils.extractBinaryResource(JalsaRix.Utils.ResourceAssembly.ra_Entry, zipName, zip, True)
             Dim compressor As New Compression
             If Not compressor.extractZipFile(zip, targetPath, Sub(pct As Integer)
-                                                                  ' Runs on every progress step so pending UI messages
-                                                                  ' are processed during the blocking extraction.
-                                                                  g_WebUI.messagePumpAll(1)
-                                                                  If progressCallback IsNot Nothing Then progressCallback.Invoke(pct)
-                                                              End Sub, overwriteFiles) Then Return False
+                                                           ' Runs on every progress step so pending UI messages
+                                                           ' are processed during the blocking extraction.
+                                                           g_WebUI.messagePumpAll(1)
+                                                           If progressCallback IsNot Nothing Then progressCallback.Invoke(pct)
+                                                       End Sub, overwriteFiles) Then Return False
         Catch ex As Exception
             Return False
         End Try
