@@ -66,9 +66,6 @@ Public Class deferExecParams
     Public code As String
 End Class
 
-Public Interface IRepo
-End Interface
-
 ''' <summary>The level of a message written to the page's developer console.</summary>
 Public Enum ConsoleMsg
     eui_Log

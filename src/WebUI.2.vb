@@ -63,7 +63,7 @@ Partial Public Class WebUI
     Friend _restoreThisHandler As BasePageHandler
     Private _browserCompatMode As Boolean
 
-    Private _repository As IRepo
+    Private _repository As CefSharp.Internals.JavascriptObjectRepository
 
     Private _appName As String = ""
     Private _api As New API
