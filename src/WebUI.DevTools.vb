@@ -12,7 +12,6 @@ Imports NAudio.CoreAudioApi
 Imports System.Runtime.InteropServices
 Imports System.IO
 
-Imports JalsaRix.ModuleIPC
 Imports Microsoft.VisualBasic.FileIO
 Imports Newtonsoft.Json.Linq
 Imports System.Web

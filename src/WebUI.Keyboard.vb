@@ -6,7 +6,6 @@ Imports System.Runtime.InteropServices
 Imports System.Security.Cryptography
 Imports System.Text
 Imports JalsaRix.Au.DataAccess
-Imports JalsaRix.Au.Util
 Imports CefSharp
 Imports CefSharp.Internals
 Imports CefSharp.WinForms

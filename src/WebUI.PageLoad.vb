@@ -8,7 +8,6 @@ Imports CefSharp.Enums
 Imports CefSharp.ModelBinding
 Imports CefSharp.WinForms
 Imports Dapper
-Imports JalsaRix.PageHandlers.clr_event
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports Formatting = Newtonsoft.Json.Formatting
