@@ -311,9 +311,9 @@ Partial Public Class WebUI
 
             _fomanticUIVersion = fomanticUIVersion
             _customSemantic = (_fomanticUIVersion = FomanticUIVersions.fui_Custom_theme)
-            ' Only theme values below 8 that are not the custom theme unpack a bundled archive
-            ' into AppData\semantic. The custom theme and higher values skip extraction.
-            If _customSemantic = False AndAlso _fomanticUIVersion < 8 Then
+            ' Only theme values below fui_v285_Default_Theme that are not the custom theme unpack a
+            ' bundled archive into AppData\semantic. The custom theme and higher values skip extraction.
+            If _customSemantic = False AndAlso _fomanticUIVersion < FomanticUIVersions.fui_v285_Default_Theme Then
 
                 Dim zip As String = ""
                 Select Case _fomanticUIVersion

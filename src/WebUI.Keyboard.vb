@@ -579,7 +579,7 @@ Partial Public Class WebUI
                     End If
                 End If
             Case Else
-                If bHasModifierKey OrElse (windowsKeyCode >= 112 AndAlso windowsKeyCode <= 123) Then
+                If bHasModifierKey OrElse (windowsKeyCode >= Keys.F1 AndAlso windowsKeyCode <= Keys.F12) Then
                     If _uiDisabled Then Return bResults
                     If _activeHandler IsNot Nothing Then
                         If TypeOf _activeHandler Is IHotKeyHandler Then

@@ -598,11 +598,11 @@ Partial Public Class WebUI
             Case &H100 'WM_KEYDOWN
                 ' Ctrl state follows only these exact wParam and lParam pairs, so a key-up with a
                 ' different lParam leaves _ctrlKeyDown set and any deferred toast waiting.
-                If wParam = New IntPtr(17) AndAlso lParam = New IntPtr(1900545) Then
+                If wParam = New IntPtr(Keys.ControlKey) AndAlso lParam = New IntPtr(1900545) Then
                     _ctrlKeyDown = True
                 End If
             Case &H101 'WM_KEYUP
-                If wParam = New IntPtr(17) Then
+                If wParam = New IntPtr(Keys.ControlKey) Then
                     If lParam = New IntPtr(3223126017L) Then
                         _ctrlKeyDown = False
                         If _rezChanged Then
