@@ -440,7 +440,7 @@ Partial Public Class WebUI
             InMemoryTempDB = New JalsaRix.Au.DataAccess.SQLite
 
             ' MemDB is the same object as InMemoryTempDB, typed as SQLite.
-            MemDB = CType(InMemoryTempDB, JalsaRix.Au.DataAccess.SQLite)
+            MemDB = InMemoryTempDB
 
             Me.useDefaultMasterPage = useDefaultMasterPage
 

@@ -134,7 +134,7 @@ Partial Public Class WebUI
         T.Wait()
         Dim response As JavascriptResponse = T.Result
 
-        Return If(response.Success, CObj(response.Result), Nothing)
+        Return If(response.Success, response.Result, Nothing)
 
     End Function
     Private Sub updateBackButton(Optional forceEnabled As Boolean = False)
