@@ -96,8 +96,7 @@ Partial Public Class WebUI
 
     Private Async Sub setGlobalJSVars()
         If _cutsceneCompleteURL.Length > 0 Then
-            Dim _js_strReloadURL = $"_e.post_cutscene_page = '{_cutsceneCompleteURL}';"
-            Await evaluateJavaScript(_js_strReloadURL)
+            Await evaluateJavaScript($"_e.post_cutscene_page = '{_cutsceneCompleteURL}';")
         End If
 
         Dim windowedStatus As FormWindowState = FormWindowState.Normal

@@ -430,18 +430,18 @@ Partial Public Class WebUI
         Dim bHasModifierKey As Boolean = (modifiers And CefEventFlags.ControlDown) > 0
         Dim bHasShiftKey As Boolean = (modifiers And CefEventFlags.ShiftDown) > 0
 
-        Dim vbHotKeyIntercceptHit = False
+        Dim hotKeyHandled = False
 
         Select Case windowsKeyCode
             Case Keys.Enter
                 If _uiDisabled Then Return bResults
                 If _activeHandler IsNot Nothing Then
                     If TypeOf _activeHandler Is IHotKeyHandler Then
-                        vbHotKeyIntercceptHit = DirectCast(_activeHandler, IHotKeyHandler).HandleHotKey(Me, windowsKeyCode)
+                        hotKeyHandled = DirectCast(_activeHandler, IHotKeyHandler).HandleHotKey(Me, windowsKeyCode)
                     End If
                 End If
 
-                If vbHotKeyIntercceptHit = False Then
+                If hotKeyHandled = False Then
                     g_myApp?.HandleHotKey(Me, windowsKeyCode)
                 End If
             Case Keys.Escape
@@ -470,11 +470,11 @@ Partial Public Class WebUI
 
                     If _activeHandler IsNot Nothing Then
                         If TypeOf _activeHandler Is IHotKeyHandler Then
-                            vbHotKeyIntercceptHit = DirectCast(_activeHandler, IHotKeyHandler).HandleHotKey(Me, windowsKeyCode)
+                            hotKeyHandled = DirectCast(_activeHandler, IHotKeyHandler).HandleHotKey(Me, windowsKeyCode)
                         End If
                     End If
 
-                    If vbHotKeyIntercceptHit = False Then
+                    If hotKeyHandled = False Then
                         g_myApp?.HandleHotKey(Me, Keys.Escape)
                     End If
 
@@ -498,12 +498,9 @@ Partial Public Class WebUI
                     End If
                 End If
             Case Keys.D0
-                Dim vbResolution As AuResolution = Nothing
-                Dim vbIndex As Integer = -1
-                Dim tmpTup = getResolutionTargetExactFit()
-                vbResolution = tmpTup.Item1
-                If bHasModifierKey = True AndAlso vbResolution IsNot Nothing Then
-                    _currentRezIdx = vbResolution.index
+                Dim resolution As AuResolution = getResolutionTargetExactFit().r
+                If bHasModifierKey = True AndAlso resolution IsNot Nothing Then
+                    _currentRezIdx = resolution.index
                     updateUIWithCurrentResolution(True, True)
                 End If
             Case Keys.Back
@@ -583,11 +580,11 @@ Partial Public Class WebUI
                     If _uiDisabled Then Return bResults
                     If _activeHandler IsNot Nothing Then
                         If TypeOf _activeHandler Is IHotKeyHandler Then
-                            vbHotKeyIntercceptHit = DirectCast(_activeHandler, IHotKeyHandler).HandleHotKey(Me, windowsKeyCode)
+                            hotKeyHandled = DirectCast(_activeHandler, IHotKeyHandler).HandleHotKey(Me, windowsKeyCode)
                         End If
                     End If
 
-                    If vbHotKeyIntercceptHit = False Then
+                    If hotKeyHandled = False Then
                         g_myApp?.HandleHotKey(Me, windowsKeyCode)
                     End If
                 End If

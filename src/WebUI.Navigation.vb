@@ -238,20 +238,20 @@ Partial Public Class WebUI
     ''' When no entry qualifies it falls back to the first entry.
     ''' </summary>
     Private Function getSmallestAutoScaleRez() As AuResolution
-        Dim TrueI As Integer = 0
-        Dim T As Integer = 0
+        Dim smallestIdx As Integer = 0
+        Dim idx As Integer = 0
         For Each rez In _compatibleResolutions
             If rez.use Then
                 If Not rez.maximized Then
-                    TrueI = T
+                    smallestIdx = idx
                 End If
             End If
 
-            T += 1
+            idx += 1
         Next
 
 
-        Return _compatibleResolutions(TrueI)
+        Return _compatibleResolutions(smallestIdx)
 
     End Function
     Private Function canMaximize() As Boolean
@@ -913,13 +913,13 @@ Partial Public Class WebUI
                         _cutsceneStopAudioOnClose = nCutScene.GetAttributeValue("stop-audio-on-close", True)
                         _fullPageMode = False
                     Else
-                        Dim _n As HtmlAgilityPack.HtmlNode = body.SelectSingleNode("/template")
-                        If Not _n Is Nothing Then
-                            _cutsceneMode = _n.GetAttributeValue("cutscene", "false")
+                        Dim templateNode As HtmlAgilityPack.HtmlNode = body.SelectSingleNode("/template")
+                        If Not templateNode Is Nothing Then
+                            _cutsceneMode = templateNode.GetAttributeValue("cutscene", "false")
                             If _cutsceneMode Then
-                                _cutsceneCompleteURL = _n.GetAttributeValue("post-cutscene-page", "")
-                                _cutsceneSound = _n.GetAttributeValue("play-audio-file", "")
-                                _cutsceneStopAudioOnClose = _n.GetAttributeValue("stop-audio-on-close", "true")
+                                _cutsceneCompleteURL = templateNode.GetAttributeValue("post-cutscene-page", "")
+                                _cutsceneSound = templateNode.GetAttributeValue("play-audio-file", "")
+                                _cutsceneStopAudioOnClose = templateNode.GetAttributeValue("stop-audio-on-close", "true")
                                 _fullPageMode = False
                             Else
                                 _cutsceneCompleteURL = ""
