@@ -282,7 +282,7 @@ Partial Public Class WebUI
     ''' <summary>
     ''' This is 16 / 9, the widescreen aspect ratio.
     ''' </summary>
-    Private Const ASPECT_RATIO_REQUIREDASPECT_RATIO_REQUIRED As Decimal = 1.7777777777777777777777777778D
+    Private Const ASPECT_RATIO_REQUIRED As Decimal = 1.7777777777777777777777777778D
 
 #End Region
 
