@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Runtime.InteropServices.ComTypes
 Imports CefSharp
-Imports CefSharp.Handler
 Imports CefSharp.ResourceHandler
 Imports CefSharp.Structs
 Imports Newtonsoft.Json
