@@ -249,8 +249,8 @@ Public Class SchemeCLR
                 If TypeOf Me._thisHandler Is ICustomPageBackground OrElse (TypeOf Me._thisHandler Is BasePageHandler AndAlso CType(Me._thisHandler, BasePageHandler).GetBackgroundURL.Length > 0) Then
 
                     'mod page scoped third
-                    Dim bg_htmlDoc1 As New HtmlDocument()
-                    bg_htmlDoc1.LoadHtml(newHTML)
+                    Dim handlerBgDoc As New HtmlDocument()
+                    handlerBgDoc.LoadHtml(newHTML)
                     Dim bg_url As String = ""
 
                     If TypeOf Me._thisHandler Is ICustomPageBackground Then
@@ -268,7 +268,7 @@ Public Class SchemeCLR
                         'do nothing
                     Else
                         If bg_url.Length > 0 Then
-                            Dim bodyNode As HtmlNode = bg_htmlDoc1.DocumentNode.SelectSingleNode("//body")
+                            Dim bodyNode As HtmlNode = handlerBgDoc.DocumentNode.SelectSingleNode("//body")
                             Dim styleNode As String = bodyNode.GetAttributeValue("style", "")
 
                             styleNode = $"{styleNode};background-image:url('{bg_url}')"
@@ -277,7 +277,7 @@ Public Class SchemeCLR
                         End If
 
 
-                        newHTML = bg_htmlDoc1.DocumentNode.OuterHtml
+                        newHTML = handlerBgDoc.DocumentNode.OuterHtml
                     End If
 
                 End If
@@ -288,17 +288,17 @@ Public Class SchemeCLR
 
             If pageAttributeBackgroundImage.Length > 0 Then
                 'last -- mod page attribute (lowest)
-                Dim bg_htmlDoc2 As New HtmlDocument()
-                bg_htmlDoc2.LoadHtml(newHTML)
+                Dim attributeBgDoc As New HtmlDocument()
+                attributeBgDoc.LoadHtml(newHTML)
 
-                Dim bodyNode As HtmlNode = bg_htmlDoc2.DocumentNode.SelectSingleNode($"//body")
+                Dim bodyNode As HtmlNode = attributeBgDoc.DocumentNode.SelectSingleNode($"//body")
                 Dim styleNode As String = bodyNode.GetAttributeValue("style", "")
 
                 styleNode = $"{styleNode};background-image:url('{pageAttributeBackgroundImage}')"
 
                 bodyNode.SetAttributeValue("style", styleNode)
 
-                newHTML = bg_htmlDoc2.DocumentNode.OuterHtml
+                newHTML = attributeBgDoc.DocumentNode.OuterHtml
 
             End If
 
@@ -567,10 +567,10 @@ Public Class SchemeCLR
 
         ret = handleIncludeTags(ret)
 
-        Dim modalMarkup1 As String = getAllModalMarkup(ret, url)
+        Dim mergedModalMarkup As String = getAllModalMarkup(ret, url)
         ret = deleteModalNodesFromIncludes(ret)
 
-        If modalMarkup1.Length > 0 Then ret = injectModalInTopOfPage(ret, modalMarkup1)
+        If mergedModalMarkup.Length > 0 Then ret = injectModalInTopOfPage(ret, mergedModalMarkup)
 
         ret = handleDefaultScriptTag(url, ret)
 
@@ -717,8 +717,8 @@ Public Class SchemeCLR
 
         End If
 
-        For Each webComponentNode2 As HtmlNode In deleteTheseNodes
-            webComponentNode2.Remove()  'remove this node (permanently
+        For Each webComponentNode As HtmlNode In deleteTheseNodes
+            webComponentNode.Remove()  'remove this node (permanently
         Next
 
         Return html_doc.DocumentNode.OuterHtml
@@ -904,10 +904,10 @@ Public Class SchemeCLR
 
                 'add eui-master-page-element class to all outermost nodes 
 
-                Dim html_doc3 As New HtmlDocument()
-                html_doc3.LoadHtml(dynamicMasterPage)
+                Dim masterDoc As New HtmlDocument()
+                masterDoc.LoadHtml(dynamicMasterPage)
 
-                Dim allNodes As HtmlNodeCollection = html_doc3.DocumentNode.SelectNodes("//*")
+                Dim allNodes As HtmlNodeCollection = masterDoc.DocumentNode.SelectNodes("//*")
 
                 For Each node As HtmlNode In allNodes
 
@@ -930,7 +930,7 @@ Public Class SchemeCLR
 
                 Next
 
-                dynamicMasterPage = html_doc3.DocumentNode.OuterHtml
+                dynamicMasterPage = masterDoc.DocumentNode.OuterHtml
             End If
 
         End If
@@ -962,17 +962,17 @@ Public Class SchemeCLR
                     'the master handler starts with each page that has the master; the query is the page's.
                     g_WebUI.masterPageHandler?.OnLoadStart(g_WebUI, _queryString)
 
-                    Dim html_doc2 As New HtmlDocument()
-                    html_doc2.LoadHtml(dynamicMasterPage)
-                    Dim headNode As HtmlNode = html_doc2.DocumentNode.SelectSingleNode("//head")
+                    Dim masterDoc As New HtmlDocument()
+                    masterDoc.LoadHtml(dynamicMasterPage)
+                    Dim headNode As HtmlNode = masterDoc.DocumentNode.SelectSingleNode("//head")
 
                     If headNode Is Nothing Then
 
-                        Dim rootNode As HtmlNode = html_doc2.DocumentNode.SelectSingleNode("//html")
-                        If rootNode Is Nothing Then rootNode = html_doc2.DocumentNode
-                        rootNode.PrependChild(html_doc2.CreateElement("head"))
+                        Dim rootNode As HtmlNode = masterDoc.DocumentNode.SelectSingleNode("//html")
+                        If rootNode Is Nothing Then rootNode = masterDoc.DocumentNode
+                        rootNode.PrependChild(masterDoc.CreateElement("head"))
 
-                        headNode = html_doc2.DocumentNode.SelectSingleNode("//head")
+                        headNode = masterDoc.DocumentNode.SelectSingleNode("//head")
 
                     End If
 
@@ -1133,7 +1133,7 @@ Public Class SchemeCLR
                             End If
                         End If
 
-                        Dim bodyNode As HtmlNode = html_doc2.DocumentNode.SelectSingleNode("//body")
+                        Dim bodyNode As HtmlNode = masterDoc.DocumentNode.SelectSingleNode("//body")
 
                         Dim inject_body As String = ""
 
@@ -1153,7 +1153,7 @@ Public Class SchemeCLR
 
                     End If
 
-                    Return html_doc2.DocumentNode.OuterHtml
+                    Return masterDoc.DocumentNode.OuterHtml
 
                 End If  ' End Injectable head area
             End If 'end Master page not found.
