@@ -599,8 +599,7 @@ Public Class SchemeCLR
             Dim existingLibraries As String = head_tg.InnerHtml
             Dim injectLibraries As String = readLocalTextResource("inject_head.html", False)
 
-            Dim tempSchem As New SchemeCLR(Nothing, g_WebUI)
-            injectLibraries = tempSchem.doHeadPostProcessing(injectLibraries)
+            injectLibraries = New SchemeCLR(Nothing, g_WebUI).doHeadPostProcessing(injectLibraries)
 
             head_tg.InnerHtml = $"{existingLibraries} {injectLibraries}"
 
