@@ -989,7 +989,7 @@ Public Class SchemeCLR
 
                         injectHead = readLocalTextResource(head_file)
                         Dim js_node As String = ""
-                        Dim conc_jquery_semantic_ui_js As String = ""
+                        Dim css_node As String = ""
                         Dim jalsarixmasterjs As String = ""
 
 
@@ -1073,61 +1073,61 @@ Public Class SchemeCLR
                         If textResourceExists("semantic_overrides.css") Then
 
                             If debuggerAttached() Then
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/semantic_overrides.css", _webUI.AppDir, ""))
+                                css_node = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/semantic_overrides.css", _webUI.AppDir, ""))
                             Else
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResource("semantic_overrides.css"))
+                                css_node = String.Format("<style>{0}</style>", readTextResource("semantic_overrides.css"))
                             End If
 
-                            headNode.InnerHtml += conc_jquery_semantic_ui_js
+                            headNode.InnerHtml += css_node
 
                         Else
                             If g_WebUI.useDefaultMasterPage Then
 
-                                conc_jquery_semantic_ui_js = $"<style>{readLocalTextResource("semantic_overrides.css")}</style>"
-                                headNode.InnerHtml += conc_jquery_semantic_ui_js
+                                css_node = $"<style>{readLocalTextResource("semantic_overrides.css")}</style>"
+                                headNode.InnerHtml += css_node
 
                             End If
                         End If
 
                         If textResourceExists("app.css") = True Then
                             If debuggerAttached() Then
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/app.css", _webUI.AppDir, ""))
+                                css_node = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/app.css", _webUI.AppDir, ""))
                             Else
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResource("app.css"))
+                                css_node = String.Format("<style>{0}</style>", readTextResource("app.css"))
                             End If
 
-                            headNode.InnerHtml += conc_jquery_semantic_ui_js
+                            headNode.InnerHtml += css_node
 
                         Else
 
                             If g_WebUI.useDefaultMasterPage Then
                                 If g_WebUI._useEmbeddedLibrariesAndCSS Then
-                                    conc_jquery_semantic_ui_js = $"<style>{readLocalTextResource("app.css")}</style>"
+                                    css_node = $"<style>{readLocalTextResource("app.css")}</style>"
                                 Else
-                                    conc_jquery_semantic_ui_js = $"<style>{readLocalTextResource("app_clean.css")}</style>"
+                                    css_node = $"<style>{readLocalTextResource("app_clean.css")}</style>"
                                 End If
 
 
-                                headNode.InnerHtml += conc_jquery_semantic_ui_js
+                                headNode.InnerHtml += css_node
 
                             End If
                         End If
 
                         If textResourceExists("default_theme.css") Then
                             If debuggerAttached() Then
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/default_theme.css", _webUI.AppDir, ""))
+                                css_node = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/default_theme.css", _webUI.AppDir, ""))
                             Else
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResource("default_theme.css"))
+                                css_node = String.Format("<style>{0}</style>", readTextResource("default_theme.css"))
                             End If
-                            headNode.InnerHtml += conc_jquery_semantic_ui_js
+                            headNode.InnerHtml += css_node
 
                         Else
 
                             If g_WebUI.useDefaultMasterPage Then
 
-                                conc_jquery_semantic_ui_js = $"<style>{readLocalTextResource("default_theme.css")}</style>"
+                                css_node = $"<style>{readLocalTextResource("default_theme.css")}</style>"
 
-                                headNode.InnerHtml += conc_jquery_semantic_ui_js
+                                headNode.InnerHtml += css_node
 
                             End If
                         End If
@@ -1250,7 +1250,7 @@ Public Class SchemeCLR
 
     Private Function mergeThisPageIntoTheMaster(thisPageMarkup As String, ByRef masterPageMarkup As String) As String
 
-        Dim mainContentID As String = ""
+        Dim viewsMarkup As String = ""
 
         Dim masterPageDOM As New HtmlAgilityPack.HtmlDocument()
         masterPageDOM.LoadHtml(masterPageMarkup)
@@ -1372,7 +1372,7 @@ Public Class SchemeCLR
         If Not views Is Nothing Then
 
             For Each view As HtmlNode In views
-                mainContentID &= view.OuterHtml
+                viewsMarkup &= view.OuterHtml
             Next
 
         End If
@@ -1534,9 +1534,9 @@ Public Class SchemeCLR
 
         End If
 
-        If mainContentID.Length > 0 Then
+        If viewsMarkup.Length > 0 Then
             Dim bodyTag As HtmlNode = masterPageDOM.DocumentNode.SelectSingleNode("//body")
-            bodyTag.InnerHtml &= mainContentID
+            bodyTag.InnerHtml &= viewsMarkup
         End If
 
         If contentReplacements.Count > 0 Then
