@@ -28,8 +28,8 @@ Public Class SchemeApp
 
         End If
         Dim url As String = request.Url
-        Dim resource_name As String = ""
-        Dim resource = Utils.getResourceNameFromURL(url, resource_name)
+        Dim query_string As String = ""
+        Dim resource = Utils.getResourceNameFromURL(url, query_string)
 
         Utils.GetProperFileNameCaseInAssembly(resource, Reflection.Assembly.GetEntryAssembly().GetName().Name, Reflection.Assembly.GetEntryAssembly())
         Dim extension = System.IO.Path.GetExtension(resource).ToLower().Replace(".", "")

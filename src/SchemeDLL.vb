@@ -21,8 +21,8 @@ Public Class SchemeDLL
 
 		Dim url As String = request.Url
 
-		Dim dest_page As String = ""
-		Dim dll_name As String = Utils.getResourceNameFromURL(url, dest_page)
+		Dim query_string As String = ""
+		Dim dll_name As String = Utils.getResourceNameFromURL(url, query_string)
 		Dim asm_page As String = Utils.GetProperFileNameCaseInAssembly(dll_name, Reflection.Assembly.GetExecutingAssembly.GetName().Name, Reflection.Assembly.GetExecutingAssembly())
 
 		' The extension is the text after the last dot, e.g. "app.min.js" gives "js"; a name with

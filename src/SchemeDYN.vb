@@ -15,16 +15,16 @@ Public Class SchemeDYN
 
 	Public Overrides Function ProcessRequestAsync(request As CefSharp.IRequest, callback As CefSharp.ICallback) As CefSharp.CefReturnValue
 
-		Dim dest_page As String = ""
-		Dim exe_name As String = Utils.getResourceNameFromURL(request.Url, dest_page)
+		Dim query_string As String = ""
+		Dim resource_name As String = Utils.getResourceNameFromURL(request.Url, query_string)
 		Dim parms As New Dictionary(Of String, Object)
-		' Query parameters are parsed only when a destination page was found; otherwise handlers
+		' Query parameters are parsed only when the URL has a query string; otherwise handlers
 		' get an empty dictionary.
-		If dest_page.Length > 0 Then
+		If query_string.Length > 0 Then
 			parms = Utils.dictionaryFromURL(request.Url)
 		End If
 
-		Dim last_part_ext As String = Path.GetExtension(exe_name)
+		Dim last_part_ext As String = Path.GetExtension(resource_name)
 
 		Using (callback)
 
@@ -34,11 +34,11 @@ Public Class SchemeDYN
 			' The active handler is asked first, and the master page handler only when the active
 			' one did not handle the name.
 			If Me._webUI.ActiveHandler IsNot Nothing Then
-				lv_handled = Me._webUI.ActiveHandler.OnDYNURLRequest(exe_name, parms, ret_obj)
+				lv_handled = Me._webUI.ActiveHandler.OnDYNURLRequest(resource_name, parms, ret_obj)
 			End If
 
 			If Not lv_handled AndAlso Me._webUI.masterPageHandler IsNot Nothing Then
-				lv_handled = Me._webUI.masterPageHandler.OnDYNURLRequest(exe_name, parms, ret_obj)
+				lv_handled = Me._webUI.masterPageHandler.OnDYNURLRequest(resource_name, parms, ret_obj)
 			End If
 
 			If Not lv_handled Then

@@ -9,8 +9,8 @@ Public Class SchemeEXE
 
 		Dim url As String = request.Url
 
-		Dim dest_page As String = ""
-		Dim exe_name As String = Utils.getResourceNameFromURL(url, dest_page)
+		Dim query_string As String = ""
+		Dim exe_name As String = Utils.getResourceNameFromURL(url, query_string)
 		Dim asm_page As String = Utils.GetProperFileNameCaseInAssembly(exe_name, Reflection.Assembly.GetEntryAssembly.GetName().Name, Reflection.Assembly.GetEntryAssembly())
 
 		Dim last_part As Integer = UBound(exe_name.Split("."))
