@@ -45,7 +45,7 @@ Public Class SchemeCLR
         Dim nvc As New Specialized.NameValueCollection()
         GetProperFileNameCaseInAssembly(resourceName, Reflection.Assembly.GetEntryAssembly().GetName().Name, Reflection.Assembly.GetEntryAssembly())
         Dim ext As String = resourceName.Split(".")(UBound(resourceName.Split(".")))
-        Me._typeName = resourceName.Split(".")(0).ToString()
+        Me._typeName = resourceName.Split(".")(0)
         If param.Length > 0 Then
             'some querystring param on the request
             nvc = System.Web.HttpUtility.ParseQueryString(param)
@@ -53,7 +53,7 @@ Public Class SchemeCLR
             _queryString = System.Web.HttpUtility.ParseQueryString(param)
 
             Dim newHandler As String = getParamFromNameValueCollection(nvc, "handler", "")
-            newHandler = newHandler.ToString.Replace("'", "")
+            newHandler = newHandler.Replace("'", "")
             If newHandler.Length > 0 Then
                 _typeName = newHandler
             End If
@@ -1311,7 +1311,7 @@ Public Class SchemeCLR
                     Not firstContentNode.Name.ToLower.StartsWith("head") And
                     Not firstContentNode.Name.ToLower.StartsWith("link") Then
 
-                    If firstContentNode.GetAttributeValue("data-content-id", "").ToString().Length = 0 Then
+                    If firstContentNode.GetAttributeValue("data-content-id", "").Length = 0 Then
                         firstContentNode.SetAttributeValue("data-content-id", "main")
 
                         'if scrolling allowed, attach eui-page
@@ -1489,7 +1489,7 @@ Public Class SchemeCLR
 
                 Dim href As String = lnk.GetAttributeValue("href", "")
 
-                If href.Length > 0 AndAlso lnk.GetAttributeValue("type", "").ToString().ToLower = "text/css" Then
+                If href.Length > 0 AndAlso lnk.GetAttributeValue("type", "").ToLower = "text/css" Then
                     inlineStyles &= vbTab & "<!-- style tag Injected via child page -->" & vbCrLf & vbTab & lnk.OuterHtml
                 End If
 
@@ -1510,7 +1510,7 @@ Public Class SchemeCLR
         If Not scripts Is Nothing Then
             For Each scrpt As HtmlNode In scripts
                 Dim src As String = scrpt.GetAttributeValue("src", "")
-                If src.Length > 0 AndAlso Not src.StartsWith("http://") AndAlso scrpt.GetAttributeValue("type", "").ToString().ToLower = "text/javascript" Then
+                If src.Length > 0 AndAlso Not src.StartsWith("http://") AndAlso scrpt.GetAttributeValue("type", "").ToLower = "text/javascript" Then
                     inlineScripts &= vbTab & "<!-- Injected via child page -->" & vbCrLf & vbTab & scrpt.OuterHtml
                 End If
             Next

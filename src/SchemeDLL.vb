@@ -28,7 +28,7 @@ Public Class SchemeDLL
 		' The extension is the text after the last dot, e.g. "app.min.js" gives "js"; a name with
 		' no dot yields the whole name.
 		Dim last_part As Integer = UBound(dll_name.Split("."))
-		Dim last_part_ext As String = dll_name.Split(".")(last_part).ToString()
+		Dim last_part_ext As String = dll_name.Split(".")(last_part)
 
 		Dim html As String = ""
 

@@ -14,7 +14,7 @@ Public Class SchemeEXE
 		Dim asm_page As String = Utils.GetProperFileNameCaseInAssembly(exe_name, Reflection.Assembly.GetEntryAssembly.GetName().Name, Reflection.Assembly.GetEntryAssembly())
 
 		Dim last_part As Integer = UBound(exe_name.Split("."))
-		Dim last_part_ext As String = exe_name.Split(".")(last_part).ToString()
+		Dim last_part_ext As String = exe_name.Split(".")(last_part)
 
 		Using (callback)
 			Dim memoryStream As IO.Stream = Nothing

@@ -413,7 +413,7 @@ Public Class Utils
             '
             Dim names As String() = url.Split("/"c)
             ' The fragment is kept; only the query is removed.
-            Return stripQueryStringFromURL(names(UBound(names)).ToString)
+            Return stripQueryStringFromURL(names(UBound(names)))
             '
         End If
         '
@@ -425,7 +425,7 @@ Public Class Utils
         '
         If (url.Contains("?")) Then
             '
-            Return url.Split("?"c)(0).ToString
+            Return url.Split("?"c)(0)
             '
         Else
             '
