@@ -46,9 +46,7 @@ Public Class ElectricSchemeHandlerFactory
             Throw New InvalidCastException(String.Format("Type '{0}' does not implement IPageHandler.", handlerType.FullName))
         End If
 
-        Dim pageHandler = CType(Activator.CreateInstance(handlerType), IPageHandler)
-
-        Return pageHandler
+        Return CType(Activator.CreateInstance(handlerType), IPageHandler)
 
     End Function
 
@@ -193,7 +191,6 @@ Public Class ElectricSchemeHandlerFactory
 
         End If
 
-        Dim pageModal As IPageModal
         Dim modalType As Type
 
         If (_dicTypes.ContainsKey(typeName.ToLower)) Then
@@ -208,9 +205,7 @@ Public Class ElectricSchemeHandlerFactory
             Throw New InvalidCastException(String.Format("Type '{0}' does not implement IPageModal.", modalType.FullName))
         End If
 
-        pageModal = CType(Activator.CreateInstance(modalType), IPageModal)
-
-        Return pageModal
+        Return CType(Activator.CreateInstance(modalType), IPageModal)
 
     End Function
 

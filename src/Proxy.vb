@@ -29,9 +29,7 @@ Public Class API
         Dim _dicRet As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
         Dim qsCol As System.Collections.Specialized.NameValueCollection = g_WebUI.queryString
 
-        Dim arr As String() = qsCol.AllKeys
-
-        For Each strkey As String In arr
+        For Each strkey As String In qsCol.AllKeys
             If _dicRet.ContainsKey(strkey) Then _dicRet.Remove(strkey)
             If IsNumeric(qsCol.Item(strkey)) Then
                 _dicRet.Add(strkey, Val(qsCol.Item(strkey)))
@@ -181,8 +179,7 @@ Public Class API
     Sub win(cmd As String)
         g_WebUI.runOnUIThread(Sub()
 
-                                  Dim lowerCase = cmd.ToLower
-                                  Select Case lowerCase
+                                  Select Case cmd.ToLower
                                       Case "expand"
                                           g_WebUI.setToLargestWindowed()
                                           Exit Select

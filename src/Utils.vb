@@ -1111,8 +1111,7 @@ Public Class Utils
                                 ' skipped below. Numeric text becomes a Double through Val, so "3"
                                 ' is passed as 3.0. A repeated name replaces the earlier value.
                                 For Each a As HtmlAgilityPack.HtmlAttribute In include.GetAttributes()
-                                    Dim attLowerCase As String = a.Name.ToLower
-                                    Select Case attLowerCase
+                                    Select Case a.Name.ToLower
                                         Case "data-strip-head"
                                             ' skip
                                         Case "data-embedded"
