@@ -1193,12 +1193,12 @@ Public Class Utils
                         '
                         isVBOrCS = True
                         '
-                        Dim x As String = includeURL
+                        Dim scriptURL As String = includeURL
                         ' Replace changes every .vb or .cs in the URL, not only the extension.
-                        x = x.Replace(".vb", ".js")
-                        x = x.Replace(".cs", ".js")
+                        scriptURL = scriptURL.Replace(".vb", ".js")
+                        scriptURL = scriptURL.Replace(".cs", ".js")
                         If (g_WebUI.ReadResourcesFromDisk) Then
-                            includeScript = readTextResourceFromDiskVBCS(x)
+                            includeScript = readTextResourceFromDiskVBCS(scriptURL)
                         Else
                             ' By this point classExistsInAssembly has rewritten className through
                             ' initTypesDic, so it reads as lower-case "<assembly name>.<type>".
@@ -1215,7 +1215,7 @@ Public Class Utils
                     Dim prefix As String = ""
                     '
                     '
-                    Dim aUri As New System.Collections.Specialized.NameValueCollection
+                    Dim queryParams As New System.Collections.Specialized.NameValueCollection
                     '
                     If (key.Contains("?")) Then
                         '
@@ -1223,16 +1223,16 @@ Public Class Utils
                         '
                         If queryString.Length > 0 Then
                             ' ParseQueryString skips the leading "?" that Uri.Query keeps.
-                            aUri = System.Web.HttpUtility.ParseQueryString(queryString)
+                            queryParams = System.Web.HttpUtility.ParseQueryString(queryString)
                         End If
                         '
                         Dim args As New Dictionary(Of String, Object)
-                        For Each s As String In aUri.AllKeys
+                        For Each s As String In queryParams.AllKeys
                             If args.ContainsKey(s) Then args.Remove(s)
-                            If IsNumeric(aUri(s)) Then
-                                args.Add(s, Val(aUri(s)))
+                            If IsNumeric(queryParams(s)) Then
+                                args.Add(s, Val(queryParams(s)))
                             Else
-                                args.Add(s, aUri(s))
+                                args.Add(s, queryParams(s))
                             End If
                         Next
                         Dim queryStringAsJson As String = Newtonsoft.Json.JsonConvert.SerializeObject(args)
