@@ -1,7 +1,6 @@
 Imports System.Data.SQLite
 Imports System.IO
 Imports CefSharp
-Imports CefSharp.Web
 
 Imports System.Net.Mime
 Imports System.Runtime.CompilerServices
@@ -46,7 +45,7 @@ Public Class SchemeCLR
         Dim nvc As New Specialized.NameValueCollection()
         GetProperFileNameCaseInAssembly(resourceName, Reflection.Assembly.GetEntryAssembly().GetName().Name, Reflection.Assembly.GetEntryAssembly())
         Dim ext As String = resourceName.Split(".")(UBound(resourceName.Split(".")))
-        Me._typeName = resourceName.Split(".")(0).ToString()
+        Me._typeName = resourceName.Split(".")(0)
         If param.Length > 0 Then
             'some querystring param on the request
             nvc = System.Web.HttpUtility.ParseQueryString(param)
@@ -54,7 +53,7 @@ Public Class SchemeCLR
             _queryString = System.Web.HttpUtility.ParseQueryString(param)
 
             Dim newHandler As String = getParamFromNameValueCollection(nvc, "handler", "")
-            newHandler = newHandler.ToString.Replace("'", "")
+            newHandler = newHandler.Replace("'", "")
             If newHandler.Length > 0 Then
                 _typeName = newHandler
             End If
@@ -250,8 +249,8 @@ Public Class SchemeCLR
                 If TypeOf Me._thisHandler Is ICustomPageBackground OrElse (TypeOf Me._thisHandler Is BasePageHandler AndAlso CType(Me._thisHandler, BasePageHandler).GetBackgroundURL.Length > 0) Then
 
                     'mod page scoped third
-                    Dim bg_htmlDoc1 As New HtmlDocument()
-                    bg_htmlDoc1.LoadHtml(newHTML)
+                    Dim handlerBgDoc As New HtmlDocument()
+                    handlerBgDoc.LoadHtml(newHTML)
                     Dim bg_url As String = ""
 
                     If TypeOf Me._thisHandler Is ICustomPageBackground Then
@@ -269,7 +268,7 @@ Public Class SchemeCLR
                         'do nothing
                     Else
                         If bg_url.Length > 0 Then
-                            Dim bodyNode As HtmlNode = bg_htmlDoc1.DocumentNode.SelectSingleNode("//body")
+                            Dim bodyNode As HtmlNode = handlerBgDoc.DocumentNode.SelectSingleNode("//body")
                             Dim styleNode As String = bodyNode.GetAttributeValue("style", "")
 
                             styleNode = $"{styleNode};background-image:url('{bg_url}')"
@@ -278,7 +277,7 @@ Public Class SchemeCLR
                         End If
 
 
-                        newHTML = bg_htmlDoc1.DocumentNode.OuterHtml
+                        newHTML = handlerBgDoc.DocumentNode.OuterHtml
                     End If
 
                 End If
@@ -289,17 +288,17 @@ Public Class SchemeCLR
 
             If pageAttributeBackgroundImage.Length > 0 Then
                 'last -- mod page attribute (lowest)
-                Dim bg_htmlDoc2 As New HtmlDocument()
-                bg_htmlDoc2.LoadHtml(newHTML)
+                Dim attributeBgDoc As New HtmlDocument()
+                attributeBgDoc.LoadHtml(newHTML)
 
-                Dim bodyNode As HtmlNode = bg_htmlDoc2.DocumentNode.SelectSingleNode($"//body")
+                Dim bodyNode As HtmlNode = attributeBgDoc.DocumentNode.SelectSingleNode($"//body")
                 Dim styleNode As String = bodyNode.GetAttributeValue("style", "")
 
                 styleNode = $"{styleNode};background-image:url('{pageAttributeBackgroundImage}')"
 
                 bodyNode.SetAttributeValue("style", styleNode)
 
-                newHTML = bg_htmlDoc2.DocumentNode.OuterHtml
+                newHTML = attributeBgDoc.DocumentNode.OuterHtml
 
             End If
 
@@ -568,10 +567,10 @@ Public Class SchemeCLR
 
         ret = handleIncludeTags(ret)
 
-        Dim modalMarkup1 As String = getAllModalMarkup(ret, url)
+        Dim mergedModalMarkup As String = getAllModalMarkup(ret, url)
         ret = deleteModalNodesFromIncludes(ret)
 
-        If modalMarkup1.Length > 0 Then ret = injectModalInTopOfPage(ret, modalMarkup1)
+        If mergedModalMarkup.Length > 0 Then ret = injectModalInTopOfPage(ret, mergedModalMarkup)
 
         ret = handleDefaultScriptTag(url, ret)
 
@@ -600,8 +599,7 @@ Public Class SchemeCLR
             Dim existingLibraries As String = head_tg.InnerHtml
             Dim injectLibraries As String = readLocalTextResource("inject_head.html", False)
 
-            Dim tempSchem As New SchemeCLR(Nothing, g_WebUI)
-            injectLibraries = tempSchem.doHeadPostProcessing(injectLibraries)
+            injectLibraries = New SchemeCLR(Nothing, g_WebUI).doHeadPostProcessing(injectLibraries)
 
             head_tg.InnerHtml = $"{existingLibraries} {injectLibraries}"
 
@@ -718,8 +716,8 @@ Public Class SchemeCLR
 
         End If
 
-        For Each webComponentNode2 As HtmlNode In deleteTheseNodes
-            webComponentNode2.Remove()  'remove this node (permanently
+        For Each webComponentNode As HtmlNode In deleteTheseNodes
+            webComponentNode.Remove()  'remove this node (permanently
         Next
 
         Return html_doc.DocumentNode.OuterHtml
@@ -905,10 +903,10 @@ Public Class SchemeCLR
 
                 'add eui-master-page-element class to all outermost nodes 
 
-                Dim html_doc3 As New HtmlDocument()
-                html_doc3.LoadHtml(dynamicMasterPage)
+                Dim masterDoc As New HtmlDocument()
+                masterDoc.LoadHtml(dynamicMasterPage)
 
-                Dim allNodes As HtmlNodeCollection = html_doc3.DocumentNode.SelectNodes("//*")
+                Dim allNodes As HtmlNodeCollection = masterDoc.DocumentNode.SelectNodes("//*")
 
                 For Each node As HtmlNode In allNodes
 
@@ -931,7 +929,7 @@ Public Class SchemeCLR
 
                 Next
 
-                dynamicMasterPage = html_doc3.DocumentNode.OuterHtml
+                dynamicMasterPage = masterDoc.DocumentNode.OuterHtml
             End If
 
         End If
@@ -963,17 +961,17 @@ Public Class SchemeCLR
                     'the master handler starts with each page that has the master; the query is the page's.
                     g_WebUI.masterPageHandler?.OnLoadStart(g_WebUI, _queryString)
 
-                    Dim html_doc2 As New HtmlDocument()
-                    html_doc2.LoadHtml(dynamicMasterPage)
-                    Dim headNode As HtmlNode = html_doc2.DocumentNode.SelectSingleNode("//head")
+                    Dim masterDoc As New HtmlDocument()
+                    masterDoc.LoadHtml(dynamicMasterPage)
+                    Dim headNode As HtmlNode = masterDoc.DocumentNode.SelectSingleNode("//head")
 
                     If headNode Is Nothing Then
 
-                        Dim rootNode As HtmlNode = html_doc2.DocumentNode.SelectSingleNode("//html")
-                        If rootNode Is Nothing Then rootNode = html_doc2.DocumentNode
-                        rootNode.PrependChild(html_doc2.CreateElement("head"))
+                        Dim rootNode As HtmlNode = masterDoc.DocumentNode.SelectSingleNode("//html")
+                        If rootNode Is Nothing Then rootNode = masterDoc.DocumentNode
+                        rootNode.PrependChild(masterDoc.CreateElement("head"))
 
-                        headNode = html_doc2.DocumentNode.SelectSingleNode("//head")
+                        headNode = masterDoc.DocumentNode.SelectSingleNode("//head")
 
                     End If
 
@@ -991,7 +989,7 @@ Public Class SchemeCLR
 
                         injectHead = readLocalTextResource(head_file)
                         Dim js_node As String = ""
-                        Dim conc_jquery_semantic_ui_js As String = ""
+                        Dim css_node As String = ""
                         Dim jalsarixmasterjs As String = ""
 
 
@@ -1075,66 +1073,66 @@ Public Class SchemeCLR
                         If textResourceExists("semantic_overrides.css") Then
 
                             If debuggerAttached() Then
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/semantic_overrides.css", _webUI.AppDir, ""))
+                                css_node = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/semantic_overrides.css", _webUI.AppDir, ""))
                             Else
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResource("semantic_overrides.css"))
+                                css_node = String.Format("<style>{0}</style>", readTextResource("semantic_overrides.css"))
                             End If
 
-                            headNode.InnerHtml += conc_jquery_semantic_ui_js
+                            headNode.InnerHtml += css_node
 
                         Else
                             If g_WebUI.useDefaultMasterPage Then
 
-                                conc_jquery_semantic_ui_js = $"<style>{readLocalTextResource("semantic_overrides.css")}</style>"
-                                headNode.InnerHtml += conc_jquery_semantic_ui_js
+                                css_node = $"<style>{readLocalTextResource("semantic_overrides.css")}</style>"
+                                headNode.InnerHtml += css_node
 
                             End If
                         End If
 
                         If textResourceExists("app.css") = True Then
                             If debuggerAttached() Then
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/app.css", _webUI.AppDir, ""))
+                                css_node = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/app.css", _webUI.AppDir, ""))
                             Else
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResource("app.css"))
+                                css_node = String.Format("<style>{0}</style>", readTextResource("app.css"))
                             End If
 
-                            headNode.InnerHtml += conc_jquery_semantic_ui_js
+                            headNode.InnerHtml += css_node
 
                         Else
 
                             If g_WebUI.useDefaultMasterPage Then
                                 If g_WebUI._useEmbeddedLibrariesAndCSS Then
-                                    conc_jquery_semantic_ui_js = $"<style>{readLocalTextResource("app.css")}</style>"
+                                    css_node = $"<style>{readLocalTextResource("app.css")}</style>"
                                 Else
-                                    conc_jquery_semantic_ui_js = $"<style>{readLocalTextResource("app_clean.css")}</style>"
+                                    css_node = $"<style>{readLocalTextResource("app_clean.css")}</style>"
                                 End If
 
 
-                                headNode.InnerHtml += conc_jquery_semantic_ui_js
+                                headNode.InnerHtml += css_node
 
                             End If
                         End If
 
                         If textResourceExists("default_theme.css") Then
                             If debuggerAttached() Then
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/default_theme.css", _webUI.AppDir, ""))
+                                css_node = String.Format("<style>{0}</style>", readTextResourceFromDisk("app", "app://html/css/default_theme.css", _webUI.AppDir, ""))
                             Else
-                                conc_jquery_semantic_ui_js = String.Format("<style>{0}</style>", readTextResource("default_theme.css"))
+                                css_node = String.Format("<style>{0}</style>", readTextResource("default_theme.css"))
                             End If
-                            headNode.InnerHtml += conc_jquery_semantic_ui_js
+                            headNode.InnerHtml += css_node
 
                         Else
 
                             If g_WebUI.useDefaultMasterPage Then
 
-                                conc_jquery_semantic_ui_js = $"<style>{readLocalTextResource("default_theme.css")}</style>"
+                                css_node = $"<style>{readLocalTextResource("default_theme.css")}</style>"
 
-                                headNode.InnerHtml += conc_jquery_semantic_ui_js
+                                headNode.InnerHtml += css_node
 
                             End If
                         End If
 
-                        Dim bodyNode As HtmlNode = html_doc2.DocumentNode.SelectSingleNode("//body")
+                        Dim bodyNode As HtmlNode = masterDoc.DocumentNode.SelectSingleNode("//body")
 
                         Dim inject_body As String = ""
 
@@ -1154,7 +1152,7 @@ Public Class SchemeCLR
 
                     End If
 
-                    Return html_doc2.DocumentNode.OuterHtml
+                    Return masterDoc.DocumentNode.OuterHtml
 
                 End If  ' End Injectable head area
             End If 'end Master page not found.
@@ -1252,7 +1250,7 @@ Public Class SchemeCLR
 
     Private Function mergeThisPageIntoTheMaster(thisPageMarkup As String, ByRef masterPageMarkup As String) As String
 
-        Dim mainContentID As String = ""
+        Dim viewsMarkup As String = ""
 
         Dim masterPageDOM As New HtmlAgilityPack.HtmlDocument()
         masterPageDOM.LoadHtml(masterPageMarkup)
@@ -1313,7 +1311,7 @@ Public Class SchemeCLR
                     Not firstContentNode.Name.ToLower.StartsWith("head") And
                     Not firstContentNode.Name.ToLower.StartsWith("link") Then
 
-                    If firstContentNode.GetAttributeValue("data-content-id", "").ToString().Length = 0 Then
+                    If firstContentNode.GetAttributeValue("data-content-id", "").Length = 0 Then
                         firstContentNode.SetAttributeValue("data-content-id", "main")
 
                         'if scrolling allowed, attach eui-page
@@ -1374,7 +1372,7 @@ Public Class SchemeCLR
         If Not views Is Nothing Then
 
             For Each view As HtmlNode In views
-                mainContentID &= view.OuterHtml
+                viewsMarkup &= view.OuterHtml
             Next
 
         End If
@@ -1491,7 +1489,7 @@ Public Class SchemeCLR
 
                 Dim href As String = lnk.GetAttributeValue("href", "")
 
-                If href.Length > 0 AndAlso lnk.GetAttributeValue("type", "").ToString().ToLower = "text/css" Then
+                If href.Length > 0 AndAlso lnk.GetAttributeValue("type", "").ToLower = "text/css" Then
                     inlineStyles &= vbTab & "<!-- style tag Injected via child page -->" & vbCrLf & vbTab & lnk.OuterHtml
                 End If
 
@@ -1512,7 +1510,7 @@ Public Class SchemeCLR
         If Not scripts Is Nothing Then
             For Each scrpt As HtmlNode In scripts
                 Dim src As String = scrpt.GetAttributeValue("src", "")
-                If src.Length > 0 AndAlso Not src.StartsWith("http://") AndAlso scrpt.GetAttributeValue("type", "").ToString().ToLower = "text/javascript" Then
+                If src.Length > 0 AndAlso Not src.StartsWith("http://") AndAlso scrpt.GetAttributeValue("type", "").ToLower = "text/javascript" Then
                     inlineScripts &= vbTab & "<!-- Injected via child page -->" & vbCrLf & vbTab & scrpt.OuterHtml
                 End If
             Next
@@ -1536,9 +1534,9 @@ Public Class SchemeCLR
 
         End If
 
-        If mainContentID.Length > 0 Then
+        If viewsMarkup.Length > 0 Then
             Dim bodyTag As HtmlNode = masterPageDOM.DocumentNode.SelectSingleNode("//body")
-            bodyTag.InnerHtml &= mainContentID
+            bodyTag.InnerHtml &= viewsMarkup
         End If
 
         If contentReplacements.Count > 0 Then

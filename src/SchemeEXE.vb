@@ -9,12 +9,12 @@ Public Class SchemeEXE
 
 		Dim url As String = request.Url
 
-		Dim dest_page As String = ""
-		Dim exe_name As String = Utils.getResourceNameFromURL(url, dest_page)
+		Dim query_string As String = ""
+		Dim exe_name As String = Utils.getResourceNameFromURL(url, query_string)
 		Dim asm_page As String = Utils.GetProperFileNameCaseInAssembly(exe_name, Reflection.Assembly.GetEntryAssembly.GetName().Name, Reflection.Assembly.GetEntryAssembly())
 
 		Dim last_part As Integer = UBound(exe_name.Split("."))
-		Dim last_part_ext As String = exe_name.Split(".")(last_part).ToString()
+		Dim last_part_ext As String = exe_name.Split(".")(last_part)
 
 		Using (callback)
 			Dim memoryStream As IO.Stream = Nothing

@@ -413,7 +413,7 @@ Public Class Utils
             '
             Dim names As String() = url.Split("/"c)
             ' The fragment is kept; only the query is removed.
-            Return stripQueryStringFromURL(names(UBound(names)).ToString)
+            Return stripQueryStringFromURL(names(UBound(names)))
             '
         End If
         '
@@ -425,7 +425,7 @@ Public Class Utils
         '
         If (url.Contains("?")) Then
             '
-            Return url.Split("?"c)(0).ToString
+            Return url.Split("?"c)(0)
             '
         Else
             '
@@ -1111,8 +1111,7 @@ Public Class Utils
                                 ' skipped below. Numeric text becomes a Double through Val, so "3"
                                 ' is passed as 3.0. A repeated name replaces the earlier value.
                                 For Each a As HtmlAgilityPack.HtmlAttribute In include.GetAttributes()
-                                    Dim attLowerCase As String = a.Name.ToLower
-                                    Select Case attLowerCase
+                                    Select Case a.Name.ToLower
                                         Case "data-strip-head"
                                             ' skip
                                         Case "data-embedded"
@@ -1194,12 +1193,12 @@ Public Class Utils
                         '
                         isVBOrCS = True
                         '
-                        Dim x As String = includeURL
+                        Dim scriptURL As String = includeURL
                         ' Replace changes every .vb or .cs in the URL, not only the extension.
-                        x = x.Replace(".vb", ".js")
-                        x = x.Replace(".cs", ".js")
+                        scriptURL = scriptURL.Replace(".vb", ".js")
+                        scriptURL = scriptURL.Replace(".cs", ".js")
                         If (g_WebUI.ReadResourcesFromDisk) Then
-                            includeScript = readTextResourceFromDiskVBCS(x)
+                            includeScript = readTextResourceFromDiskVBCS(scriptURL)
                         Else
                             ' By this point classExistsInAssembly has rewritten className through
                             ' initTypesDic, so it reads as lower-case "<assembly name>.<type>".
@@ -1216,7 +1215,7 @@ Public Class Utils
                     Dim prefix As String = ""
                     '
                     '
-                    Dim aUri As New System.Collections.Specialized.NameValueCollection
+                    Dim queryParams As New System.Collections.Specialized.NameValueCollection
                     '
                     If (key.Contains("?")) Then
                         '
@@ -1224,16 +1223,16 @@ Public Class Utils
                         '
                         If queryString.Length > 0 Then
                             ' ParseQueryString skips the leading "?" that Uri.Query keeps.
-                            aUri = System.Web.HttpUtility.ParseQueryString(queryString)
+                            queryParams = System.Web.HttpUtility.ParseQueryString(queryString)
                         End If
                         '
                         Dim args As New Dictionary(Of String, Object)
-                        For Each s As String In aUri.AllKeys
+                        For Each s As String In queryParams.AllKeys
                             If args.ContainsKey(s) Then args.Remove(s)
-                            If IsNumeric(aUri(s)) Then
-                                args.Add(s, Val(aUri(s)))
+                            If IsNumeric(queryParams(s)) Then
+                                args.Add(s, Val(queryParams(s)))
                             Else
-                                args.Add(s, aUri(s))
+                                args.Add(s, queryParams(s))
                             End If
                         Next
                         Dim queryStringAsJson As String = Newtonsoft.Json.JsonConvert.SerializeObject(args)
