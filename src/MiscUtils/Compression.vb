@@ -148,11 +148,11 @@ Public Class Compression
 
         ms.Position = 0
         Using ocms As MemoryStream = New MemoryStream()
-            Dim writer As Byte() = New Byte(CInt(ms.Length - 1)) {}
+            Dim gzipData As Byte() = New Byte(CInt(ms.Length - 1)) {}
 
-            ms.Read(writer, 0, writer.Length)
-            Dim gZipBuffer As Byte() = New Byte(writer.Length + 3) {}
-            System.Buffer.BlockCopy(writer, 0, gZipBuffer, 4, writer.Length)
+            ms.Read(gzipData, 0, gzipData.Length)
+            Dim gZipBuffer As Byte() = New Byte(gzipData.Length + 3) {}
+            System.Buffer.BlockCopy(gzipData, 0, gZipBuffer, 4, gzipData.Length)
             ' The prefix is the UTF-16 byte count, not the character count: "abc" stores 6.
             System.Buffer.BlockCopy(BitConverter.GetBytes(buffer.Length), 0, gZipBuffer, 0, 4)
             Return Convert.ToBase64String(gZipBuffer)
