@@ -197,7 +197,6 @@ Public Class Compression
                                                Optional deleteZip As Boolean = True,
                                                Optional overwriteFiles As Boolean = True) As Boolean
 
-        Dim curDir As String = My.Application.Info.DirectoryPath
         Dim zip As String = Path.Combine(targetPath, zipName)
 
         Try
