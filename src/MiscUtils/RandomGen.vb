@@ -249,12 +249,12 @@ Public Class RandomGen
         Dim num As Integer = 0
         Do While num <> n
             ' A position already taken is simply redrawn.
-            Dim stlp As Integer = randomRange(0, lst.Count - 1)
-            If dicAlreadyGot.ContainsKey(stlp) Then
+            Dim pos As Integer = randomRange(0, lst.Count - 1)
+            If dicAlreadyGot.ContainsKey(pos) Then
                 Continue Do
             End If
-            lstReturn.Add(lst(stlp))
-            dicAlreadyGot.Add(stlp, True)
+            lstReturn.Add(lst(pos))
+            dicAlreadyGot.Add(pos, True)
             num += 1
         Loop
         Return lstReturn
