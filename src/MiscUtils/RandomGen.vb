@@ -178,7 +178,6 @@ Public Class RandomGen
         ' one table through GlobalCache.
         Dim key As String = String.Format("rnd_{0}", JsonConvert.SerializeObject(_lstPossibleResults))
         If Not GlobalCache.exists(key) Then
-            Dim lstRnd As New Random
             ' figure out how many options we can cover
             _totalOptions = 0
             For Each itm In _lstPossibleResults
