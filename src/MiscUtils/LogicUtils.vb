@@ -57,7 +57,7 @@ Public Class LogicUtils
         End If
         ' Example: 80 and 100 give 0.2, within range for dRng 0.25; equal values return True
         ' before dRangePercDiff is set.
-        dRangePercDiff = CDbl(1) - CDbl(lmin / lmax)
+        dRangePercDiff = 1 - lmin / lmax
 
         Return dRangePercDiff <= dRng
     End Function
