@@ -167,11 +167,8 @@ Public Class Audio
     ''' </summary>
     Public Sub [stop](file As String)
 
-        Dim _f As String = file
         If My.Computer.FileSystem.FileExists(Path.Combine(_baseDir, file)) Then
             file = Path.Combine(_baseDir, file)
-        Else
-            file = _f
         End If
 
         If dicFileNames IsNot Nothing AndAlso dicFileNames.Count <> 0 Then
