@@ -211,13 +211,12 @@ Public Class Audio
     ''' </summary>
     Public Function playFromResource(filename As String, Optional loopSound As Boolean = False) As Integer
 
-        Dim _hold_file As String = filename
         Dim resultFile As Integer = 0
         Dim isMP3 As Boolean = False
 
         ' The format is decided by the extension alone. Names ending in .mp3 (any case) are
         ' decoded as MP3, and every other name is read as WAV.
-        If _hold_file.ToLower().EndsWith(".mp3") Then isMP3 = True
+        If filename.ToLower().EndsWith(".mp3") Then isMP3 = True
 
         g_WebUI.runOnUIThread(Sub()
                                   Dim data As Byte() = Nothing
@@ -227,12 +226,12 @@ Public Class Audio
                                   ' the fallback when that returns Nothing. In internal mode only
                                   ' readBytesLocal is used.
                                   If _internalMode = False Then
-                                      data = g_WebUI.Resources.readBytes(_hold_file, True)
+                                      data = g_WebUI.Resources.readBytes(filename, True)
                                       If data Is Nothing Then
-                                          data = Utils.GetResourceAsByteArray(_hold_file)
+                                          data = Utils.GetResourceAsByteArray(filename)
                                       End If
                                   Else
-                                      data = g_WebUI.Resources.readBytesLocal(_hold_file, True)
+                                      data = g_WebUI.Resources.readBytesLocal(filename, True)
                                   End If
 
                                   resultFile = getAvailableChannel()
@@ -244,7 +243,7 @@ Public Class Audio
                                       ' search rules that out for dicAudioChannels.
                                       If resultFile <> 0 Then
                                           dicAudioChannels.Add(resultFile, True)
-                                          dicFileNames.Add(resultFile, _hold_file)
+                                          dicFileNames.Add(resultFile, filename)
                                           ' A looping sound is wrapped in a LoopStream below, as
                                           ' play does.
                                           If loopSound = True Then
