@@ -418,25 +418,25 @@ Public Class Audio
     ''' taken only when the previous path does not exist.
     ''' </summary>
     Friend Function AudioFileIsOnDisk(f As String) As Boolean
-        Dim s1 As String = f
+        Dim filePath As String = f
 
-        If _baseDir.Length > 0 Then s1 = Path.Combine(_baseDir, s1)
+        If _baseDir.Length > 0 Then filePath = Path.Combine(_baseDir, filePath)
 
-        If My.Computer.FileSystem.FileExists(s1) = False Then
-            ' s1 already holds the base folder. For example, with base folder C:\snd and name hit,
+        If My.Computer.FileSystem.FileExists(filePath) = False Then
+            ' filePath already holds the base folder. For example, with base folder C:\snd and name hit,
             ' the checks are C:\snd\hit and then C:\snd\hit.wav.
-            s1 = String.Format("{0}.wav", s1)
+            filePath = String.Format("{0}.wav", filePath)
         Else
             Return True
         End If
 
-        If My.Computer.FileSystem.FileExists(s1) = False Then
-            s1 = Path.ChangeExtension(s1, ".mp3")
+        If My.Computer.FileSystem.FileExists(filePath) = False Then
+            filePath = Path.ChangeExtension(filePath, ".mp3")
         Else
             Return True
         End If
 
-        Return My.Computer.FileSystem.FileExists(s1)
+        Return My.Computer.FileSystem.FileExists(filePath)
 
     End Function
 
