@@ -205,9 +205,9 @@ Public Class XMLConfigReader
         Dim xn As HtmlNodeCollection = _documentNode.SelectNodes(nodesPath)
         ' Only the first matched node is read. No match returns Nothing, while a node without
         ' attributes returns an empty dictionary.
-        Dim au As HtmlNode = If(xn IsNot Nothing AndAlso xn.Count > 0, xn(0), Nothing)
-        If au IsNot Nothing Then
-            For Each xattr As HtmlAttribute In au.Attributes
+        Dim node As HtmlNode = If(xn IsNot Nothing AndAlso xn.Count > 0, xn(0), Nothing)
+        If node IsNot Nothing Then
+            For Each xattr As HtmlAttribute In node.Attributes
                 Dim resultValue As Object = Nothing
                 Dim rv As String = xattr.Value & ""
                 Select Case castAttrValues
