@@ -85,7 +85,7 @@ Public Class SQLServer
     ''' </summary>
     Public Function InsertUpdateSingle(sql As String, dataObject As Object, Optional transaction As IDbTransaction = Nothing) As Integer
         Dim rowID As Integer = 0
-        If CBool(Not sql.ToLower().Contains("SCOPE_IDENTITY".ToLower())) Then sql += ";SELECT SCOPE_IDENTITY();"
+        If Not sql.ToLower().Contains("SCOPE_IDENTITY".ToLower()) Then sql += ";SELECT SCOPE_IDENTITY();"
 
         Using con As IDbConnection = If(transaction Is Nothing, GetNewConnection(), Nothing)
             ' SCOPE_IDENTITY() comes back as a decimal. CInt throws OverflowException for
@@ -96,7 +96,7 @@ Public Class SQLServer
         Return rowID
     End Function
     Public Function InsertUpdateSingle(Of T)(sql As String, dataObject As T, Optional transaction As IDbTransaction = Nothing) As Integer
-        If CBool(Not sql.ToLower().Contains("SCOPE_IDENTITY".ToLower())) Then sql += ";SELECT SCOPE_IDENTITY();"
+        If Not sql.ToLower().Contains("SCOPE_IDENTITY".ToLower()) Then sql += ";SELECT SCOPE_IDENTITY();"
 
         Using con As IDbConnection = If(transaction Is Nothing, GetNewConnection(), Nothing)
             Return CInt(Dapper.SqlMapper.ExecuteScalar(If(con, transaction.Connection), sql, dataObject, transaction))
@@ -104,7 +104,7 @@ Public Class SQLServer
     End Function
     Public Function InsertUpdateSingle(sql As String, fldValuePairs As Dictionary(Of String, Object), Optional transaction As IDbTransaction = Nothing) As Integer
         Dim rowID As Integer = 0
-        If CBool(Not sql.ToLower().Contains("SCOPE_IDENTITY".ToLower())) Then sql += ";SELECT SCOPE_IDENTITY();"
+        If Not sql.ToLower().Contains("SCOPE_IDENTITY".ToLower()) Then sql += ";SELECT SCOPE_IDENTITY();"
 
         Using con As IDbConnection = If(transaction Is Nothing, GetNewConnection(), Nothing)
             rowID = CInt(Dapper.SqlMapper.ExecuteScalar(If(con, transaction.Connection), sql, fldValuePairs, transaction))

@@ -171,12 +171,12 @@ Namespace Au.DataAccess
             ' last_insert_rowid()" is already present, semicolon included. An UPDATE-only
             ' statement returns the rowid of the last earlier insert on this shared connection, or
             ' 0 if there was none.
-            If CBool(Not sql.ToLower().Contains(";Select last_insert_rowid()".ToLower())) Then sql += ";Select last_insert_rowid()"
+            If Not sql.ToLower().Contains(";Select last_insert_rowid()".ToLower()) Then sql += ";Select last_insert_rowid()"
 
             Return CInt(SqlMapper.ExecuteScalar(IDBConnection, sql, dataObject, transaction))
         End Function
         Public Function InsertUpdateSingle(Of T)(sql As String, dataObject As T, Optional transaction As IDbTransaction = Nothing) As Integer
-            If CBool(Not sql.ToLower().Contains(";Select last_insert_rowid()".ToLower())) Then sql += ";Select last_insert_rowid()"
+            If Not sql.ToLower().Contains(";Select last_insert_rowid()".ToLower()) Then sql += ";Select last_insert_rowid()"
 
             Return CInt(SqlMapper.ExecuteScalar(IDBConnection, sql, dataObject, transaction))
         End Function
