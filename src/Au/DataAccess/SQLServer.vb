@@ -135,7 +135,7 @@ Public Class SQLServer
     ''' CInt(Nothing) is 0 in Visual Basic.
     ''' </summary>
     Public Function ExecuteScalar(sql As String) As Integer
-        Dim rowsAffected As Integer = 0
+        Dim result As Integer = 0
 
         Using conn As SqlConnection = GetNewConnection()
             Try
@@ -146,7 +146,7 @@ Public Class SQLServer
                     .CommandTimeout = 300
                 }
                 Using cmmd As SqlCommand = command
-                    rowsAffected = CInt(cmmd.ExecuteScalar())
+                    result = CInt(cmmd.ExecuteScalar())
                 End Using
 
             Catch ex As Exception
@@ -154,7 +154,7 @@ Public Class SQLServer
             End Try
         End Using
 
-        Return rowsAffected
+        Return result
     End Function
 End Class
 End Namespace
