@@ -140,12 +140,11 @@ Public Class SQLServer
         Using conn As SqlConnection = GetNewConnection()
             Try
                 ' The timeout is 300 seconds, against the SqlClient default of 30.
-                Dim command As New SqlCommand() With {
+                Using cmmd As New SqlCommand() With {
                     .Connection = conn,
                     .CommandText = sql,
                     .CommandTimeout = 300
                 }
-                Using cmmd As SqlCommand = command
                     result = CInt(cmmd.ExecuteScalar())
                 End Using
 
