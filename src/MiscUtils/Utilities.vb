@@ -519,7 +519,7 @@ Namespace MiscUtils
             ' Keys are collected first because removing from a Dictionary while enumerating it
             ' throws InvalidOperationException.
             For Each item As KeyValuePair(Of String, Object) In objects
-                If item.Key.ToString.ToLower.Contains(forceClearParialKey.ToLower) Then
+                If item.Key.ToLower.Contains(forceClearParialKey.ToLower) Then
                     keyList.Add(item.Key)
                 End If
             Next
