@@ -122,8 +122,6 @@ Namespace MiscUtils
                     varsTo = String.Format("{0}, ease: {1}", varsTo, _lstEasingStrings(CInt(easingStyle)))
                 End If
 
-                varsTo = String.Format("{0}", varsTo)
-
                 If onComplete IsNot Nothing Then
                     Dim onCompleteParams As New OnTweenCompleteParams
                     Dim uuid As String = Guid.NewGuid().ToString()
@@ -182,8 +180,6 @@ Namespace MiscUtils
                 ElseIf Not varsTo.Contains("ease:") AndAlso easingStyle <> EasingStyles.ease_Power0_None Then
                     varsTo = String.Format("{0}, ease: {1}", varsTo, _lstEasingStrings(CInt(easingStyle)))
                 End If
-
-                varsTo = String.Format("{0}", varsTo)
 
                 If onComplete IsNot Nothing Then
                     Dim onCompleteParams As New OnTweenCompleteParams
