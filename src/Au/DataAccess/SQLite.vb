@@ -45,7 +45,6 @@ Namespace Au.DataAccess
             _fileName = fileName
             Me._connStringSQLite = $"Data Source={fileName}"
             _inMemoryDB = False
-            Me._connStringSQLite = $"{Me._connStringSQLite}"
             ' Opening a file that isn't there creates it.
             CreatedNewDatabaseFile = Not IO.File.Exists(fileName)
             _friendConnection = getNewConnection(Me._connStringSQLite)
