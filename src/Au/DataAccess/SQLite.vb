@@ -256,10 +256,7 @@ Namespace Au.DataAccess
 
             ' A passed connection takes priority. Otherwise the shared one is used, which is
             ' Nothing after Dispose.
-            getConn = If(conn Is Nothing, If(_friendConnection IsNot Nothing, _friendConnection, Nothing), conn)
-
-
-            Return getConn
+            Return If(conn Is Nothing, _friendConnection, conn)
         End Function
 
         ''' <summary>
