@@ -167,11 +167,8 @@ Public Class Audio
     ''' </summary>
     Public Sub [stop](file As String)
 
-        Dim _f As String = file
         If My.Computer.FileSystem.FileExists(Path.Combine(_baseDir, file)) Then
             file = Path.Combine(_baseDir, file)
-        Else
-            file = _f
         End If
 
         If dicFileNames IsNot Nothing AndAlso dicFileNames.Count <> 0 Then
@@ -214,13 +211,12 @@ Public Class Audio
     ''' </summary>
     Public Function playFromResource(filename As String, Optional loopSound As Boolean = False) As Integer
 
-        Dim _hold_file As String = filename
         Dim resultFile As Integer = 0
         Dim isMP3 As Boolean = False
 
         ' The format is decided by the extension alone. Names ending in .mp3 (any case) are
         ' decoded as MP3, and every other name is read as WAV.
-        If _hold_file.ToLower().EndsWith(".mp3") Then isMP3 = True
+        If filename.ToLower().EndsWith(".mp3") Then isMP3 = True
 
         g_WebUI.runOnUIThread(Sub()
                                   Dim data As Byte() = Nothing
@@ -230,12 +226,12 @@ Public Class Audio
                                   ' the fallback when that returns Nothing. In internal mode only
                                   ' readBytesLocal is used.
                                   If _internalMode = False Then
-                                      data = g_WebUI.Resources.readBytes(_hold_file, True)
+                                      data = g_WebUI.Resources.readBytes(filename, True)
                                       If data Is Nothing Then
-                                          data = Utils.GetResourceAsByteArray(_hold_file)
+                                          data = Utils.GetResourceAsByteArray(filename)
                                       End If
                                   Else
-                                      data = g_WebUI.Resources.readBytesLocal(_hold_file, True)
+                                      data = g_WebUI.Resources.readBytesLocal(filename, True)
                                   End If
 
                                   resultFile = getAvailableChannel()
@@ -247,7 +243,7 @@ Public Class Audio
                                       ' search rules that out for dicAudioChannels.
                                       If resultFile <> 0 Then
                                           dicAudioChannels.Add(resultFile, True)
-                                          dicFileNames.Add(resultFile, _hold_file)
+                                          dicFileNames.Add(resultFile, filename)
                                           ' A looping sound is wrapped in a LoopStream below, as
                                           ' play does.
                                           If loopSound = True Then
@@ -422,25 +418,25 @@ Public Class Audio
     ''' taken only when the previous path does not exist.
     ''' </summary>
     Friend Function AudioFileIsOnDisk(f As String) As Boolean
-        Dim s1 As String = f
+        Dim filePath As String = f
 
-        If _baseDir.Length > 0 Then s1 = Path.Combine(_baseDir, s1)
+        If _baseDir.Length > 0 Then filePath = Path.Combine(_baseDir, filePath)
 
-        If My.Computer.FileSystem.FileExists(s1) = False Then
-            ' s1 already holds the base folder. For example, with base folder C:\snd and name hit,
+        If My.Computer.FileSystem.FileExists(filePath) = False Then
+            ' filePath already holds the base folder. For example, with base folder C:\snd and name hit,
             ' the checks are C:\snd\hit and then C:\snd\hit.wav.
-            s1 = String.Format("{0}.wav", s1)
+            filePath = String.Format("{0}.wav", filePath)
         Else
             Return True
         End If
 
-        If My.Computer.FileSystem.FileExists(s1) = False Then
-            s1 = Path.ChangeExtension(s1, ".mp3")
+        If My.Computer.FileSystem.FileExists(filePath) = False Then
+            filePath = Path.ChangeExtension(filePath, ".mp3")
         Else
             Return True
         End If
 
-        Return My.Computer.FileSystem.FileExists(s1)
+        Return My.Computer.FileSystem.FileExists(filePath)
 
     End Function
 

@@ -178,7 +178,6 @@ Public Class RandomGen
         ' one table through GlobalCache.
         Dim key As String = String.Format("rnd_{0}", JsonConvert.SerializeObject(_lstPossibleResults))
         If Not GlobalCache.exists(key) Then
-            Dim lstRnd As New Random
             ' figure out how many options we can cover
             _totalOptions = 0
             For Each itm In _lstPossibleResults
@@ -249,12 +248,12 @@ Public Class RandomGen
         Dim num As Integer = 0
         Do While num <> n
             ' A position already taken is simply redrawn.
-            Dim stlp As Integer = randomRange(0, lst.Count - 1)
-            If dicAlreadyGot.ContainsKey(stlp) Then
+            Dim pos As Integer = randomRange(0, lst.Count - 1)
+            If dicAlreadyGot.ContainsKey(pos) Then
                 Continue Do
             End If
-            lstReturn.Add(lst(stlp))
-            dicAlreadyGot.Add(stlp, True)
+            lstReturn.Add(lst(pos))
+            dicAlreadyGot.Add(pos, True)
             num += 1
         Loop
         Return lstReturn

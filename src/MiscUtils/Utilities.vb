@@ -122,8 +122,6 @@ Namespace MiscUtils
                     varsTo = String.Format("{0}, ease: {1}", varsTo, _lstEasingStrings(CInt(easingStyle)))
                 End If
 
-                varsTo = String.Format("{0}", varsTo)
-
                 If onComplete IsNot Nothing Then
                     Dim onCompleteParams As New OnTweenCompleteParams
                     Dim uuid As String = Guid.NewGuid().ToString()
@@ -182,8 +180,6 @@ Namespace MiscUtils
                 ElseIf Not varsTo.Contains("ease:") AndAlso easingStyle <> EasingStyles.ease_Power0_None Then
                     varsTo = String.Format("{0}, ease: {1}", varsTo, _lstEasingStrings(CInt(easingStyle)))
                 End If
-
-                varsTo = String.Format("{0}", varsTo)
 
                 If onComplete IsNot Nothing Then
                     Dim onCompleteParams As New OnTweenCompleteParams
@@ -519,7 +515,7 @@ Namespace MiscUtils
             ' Keys are collected first because removing from a Dictionary while enumerating it
             ' throws InvalidOperationException.
             For Each item As KeyValuePair(Of String, Object) In objects
-                If item.Key.ToString.ToLower.Contains(forceClearParialKey.ToLower) Then
+                If item.Key.ToLower.Contains(forceClearParialKey.ToLower) Then
                     keyList.Add(item.Key)
                 End If
             Next

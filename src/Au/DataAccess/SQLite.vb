@@ -45,7 +45,6 @@ Namespace Au.DataAccess
             _fileName = fileName
             Me._connStringSQLite = $"Data Source={fileName}"
             _inMemoryDB = False
-            Me._connStringSQLite = $"{Me._connStringSQLite}"
             ' Opening a file that isn't there creates it.
             CreatedNewDatabaseFile = Not IO.File.Exists(fileName)
             _friendConnection = getNewConnection(Me._connStringSQLite)
@@ -171,12 +170,12 @@ Namespace Au.DataAccess
             ' last_insert_rowid()" is already present, semicolon included. An UPDATE-only
             ' statement returns the rowid of the last earlier insert on this shared connection, or
             ' 0 if there was none.
-            If CBool(Not sql.ToLower().Contains(";Select last_insert_rowid()".ToLower())) Then sql += ";Select last_insert_rowid()"
+            If Not sql.ToLower().Contains(";Select last_insert_rowid()".ToLower()) Then sql += ";Select last_insert_rowid()"
 
             Return CInt(SqlMapper.ExecuteScalar(IDBConnection, sql, dataObject, transaction))
         End Function
         Public Function InsertUpdateSingle(Of T)(sql As String, dataObject As T, Optional transaction As IDbTransaction = Nothing) As Integer
-            If CBool(Not sql.ToLower().Contains(";Select last_insert_rowid()".ToLower())) Then sql += ";Select last_insert_rowid()"
+            If Not sql.ToLower().Contains(";Select last_insert_rowid()".ToLower()) Then sql += ";Select last_insert_rowid()"
 
             Return CInt(SqlMapper.ExecuteScalar(IDBConnection, sql, dataObject, transaction))
         End Function
@@ -257,10 +256,7 @@ Namespace Au.DataAccess
 
             ' A passed connection takes priority. Otherwise the shared one is used, which is
             ' Nothing after Dispose.
-            getConn = If(conn Is Nothing, If(_friendConnection IsNot Nothing, _friendConnection, Nothing), conn)
-
-
-            Return getConn
+            Return If(conn Is Nothing, _friendConnection, conn)
         End Function
 
         ''' <summary>
