@@ -1,6 +1,6 @@
 ' Stand-in for CefSharp (the Chromium browser for .NET): the settings, scheme registration, resource
-' handler, request, handler interfaces, event arguments and enums that JalsaRix's code uses, written
-' from its callers. There is no Chromium here; the browser control is in CefSharp.WinForms.vb.
+' handler, request, handler interfaces, event arguments and enums that JalsaRix's code uses. There
+' is no Chromium here; the browser control is in CefSharp.WinForms.vb.
 Imports System.Linq
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
