@@ -5,8 +5,8 @@ Imports CefSharp
 Public Class frmFind
     Implements CefSharp.IFindHandler
 
-    Private _webUI As WebUI = Nothing 'reference to htmlGUI obj
-    Private _findStack As Integer = 0
+    Private _webUI As WebUI = Nothing 'reference to the WebUI obj
+    Private _matchCount As Integer = 0
 
     Public Sub New(ByVal webUI As WebUI)
         InitializeComponent()
@@ -18,7 +18,7 @@ Public Class frmFind
     Public Sub OnFindResult(chromiumWebBrowser As IWebBrowser, browser As IBrowser, identifier As Integer, count As Integer, selectionRect As CefSharp.Structs.Rect, activeMatchOrdinal As Integer, finalUpdate As Boolean) Implements IFindHandler.OnFindResult
 
         _webUI.runOnUIThread(sub()
-             _findStack = count
+             _matchCount = count
              If count > 0 Then
                 btnNext.Enabled = activeMatchOrdinal >= 0
                 btnPrev.Enabled = activeMatchOrdinal >= 1
@@ -36,15 +36,15 @@ Public Class frmFind
     Private Sub txtFind_TextChanged(sender As Object, e As System.EventArgs) Handles txtFind.TextChanged
         CefSharp.WebBrowserExtensions.StopFinding(_webUI.Browser, True)
         btnNext.Enabled = txtFind.Text.Length > 0
-        btnPrev.Enabled = (txtFind.Text.Length > 0) AndAlso _findStack > 0
+        btnPrev.Enabled = (txtFind.Text.Length > 0) AndAlso _matchCount > 0
     End Sub
 
     Private Sub btnNext_Click(sender As Object, e As System.EventArgs) Handles btnNext.Click
-        CefSharp.WebBrowserExtensions.Find(_webUI.Browser, 0, txtFind.Text, True, False, _findStack > 0)
+        CefSharp.WebBrowserExtensions.Find(_webUI.Browser, 0, txtFind.Text, True, False, _matchCount > 0)
     End Sub
 
     Private Sub btnPrev_Click(sender As Object, e As System.EventArgs) Handles btnPrev.Click
-        CefSharp.WebBrowserExtensions.Find(_webUI.Browser, 0, txtFind.Text, False, False, _findStack > 0)
+        CefSharp.WebBrowserExtensions.Find(_webUI.Browser, 0, txtFind.Text, False, False, _matchCount > 0)
     End Sub
 
     Private Sub txtFind_GotFocus(sender As Object, e As System.EventArgs) Handles txtFind.GotFocus
@@ -56,7 +56,7 @@ Public Class frmFind
         If (txtFind.Text.Length > 0) Then
 
             CefSharp.WebBrowserExtensions.StopFinding(_webUI.Browser, True)
-            CefSharp.WebBrowserExtensions.Find(_webUI.Browser, 0, txtFind.Text, True, False, _findStack > 0)
+            CefSharp.WebBrowserExtensions.Find(_webUI.Browser, 0, txtFind.Text, True, False, _matchCount > 0)
 
 
         End If
