@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Runtime.InteropServices.ComTypes
 Imports CefSharp
+Imports CefSharp.Handler
 Imports CefSharp.ResourceHandler
 Imports CefSharp.Structs
 Imports Newtonsoft.Json

@@ -1,6 +1,7 @@
 Imports System.Data.SQLite
 Imports System.IO
 Imports CefSharp
+Imports CefSharp.Web
 
 Imports System.Net.Mime
 Imports System.Runtime.CompilerServices
